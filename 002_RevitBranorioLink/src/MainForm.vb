@@ -1,0 +1,78 @@
+Imports System.Runtime.Remoting
+Imports Autodesk.Revit
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+
+
+Partial Public Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Private Async Sub ImportRCBFileButton_Click(sender As Object, e As EventArgs)
+        ' Import is refused while any model is already read or open, so two models never mix in
+        ' one session.
+        If isAnymodelSucceffulyRead() OrElse isAnyREVITModelsOpened() Then
+            Dim Result As DialogResult = MessageBox.Show("There is a model opened. Please manually close it first.", "Import Model", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
+        DisableMainForm()
+        Form1.Refresh()
+        Me.Refresh()
+        OpenFileDialog1.InitialDirectory = DATA_DIR
+        OpenFileDialog1.FileName = FILE_NAME
+        If LegacyCheckbox.Checked Then
+            OpenFileDialog1.Filter = "R/C Building data files (*.rcb)|*.rcb"
+        Else
+            OpenFileDialog1.Filter = "RCB data files (*.rcbx)|*.rcbx"
+        End If
+        OpenFileDialog1.FilterIndex = 1
+        ' Cancel must re-enable the form itself, because the form stays disabled until
+        ' EnableMainForm runs.
+        If OpenFileDialog1.ShowDialog() = DialogResult.Cancel Then
+            EnableMainForm()
+            Exit Sub
+        End If
+        Dim selectedFileName = OpenFileDialog1.FileName
+        OpenFilterIndex = OpenFileDialog1.FilterIndex
+
+        Dim nError = 0
+
+        ' Start a transaction
+        Dim curTransaction_1 As New Autodesk.Revit.DB.Transaction(Command.rvtDoc.Document, "BuildingTransactionBug")
+        ' The whole import is one transaction, so a rollback removes every load case, material and
+        ' element it created.
+        curTransaction_1.Start()
+
+        Try
+            If LegacyCheckbox.Checked Then
+                ImportRCBuildingDataFile_2009(selectedFileName, nError)
+            Else
+                ImportRCBDatafile_2016(selectedFileName, nError)
+            End If
+            ' A nonzero reader error skips element creation, but the transaction is still
+            ' committed.
+            If Not nError = 0 Then GoTo DONE
+            '--------------------------------------------------------------------------------------------
+            '   Create elements
+            '--------------------------------------------------------------------------------------------
+            Await CreateElements_fromRCBuilding()
+DONE:
+            '--------------------------------------------------------------------------------------------
+            '  End transaction
+            '--------------------------------------------------------------------------------------------
+            ' End the transaction
+            curTransaction_1.Commit()
+        Catch ex As Exception
+            ' Any exception rolls back the whole import and re-enables the form before the final
+            ' cleanup below.
+            EnableMainForm()
+            Form1.ErrorReportButton.Visible = False
+            curTransaction_1.RollBack()
+        End Try
+
+        ' The error report button is hidden on every path.
+        Form1.ErrorReportButton.Visible = False
+
+        EnableMainForm()
+    End Sub
+
+End Class
