@@ -7,7 +7,6 @@ Imports System.Windows.Forms
 Imports Autodesk.Revit.DB.Plumbing
 Imports System.IO
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 

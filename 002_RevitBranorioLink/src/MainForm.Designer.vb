@@ -37,6 +37,7 @@ Partial Class MainForm
         Me.LegacyCheckbox = New System.Windows.Forms.CheckBox()
         Me.Label9 = New System.Windows.Forms.Label()
         Me.LineloadCheckbox = New System.Windows.Forms.CheckBox()
+        Me.AreaLoadCheckbox = New System.Windows.Forms.CheckBox()
         Me.WallCheckbox = New System.Windows.Forms.CheckBox()
         Me.PointloadCheckbox = New System.Windows.Forms.CheckBox()
         Me.BeamCheckbox = New System.Windows.Forms.CheckBox()
@@ -138,6 +139,7 @@ Partial Class MainForm
         'GroupBox1
         '
         Me.GroupBox1.Controls.Add(Me.LegacyCheckbox)
+        Me.GroupBox1.Controls.Add(Me.AreaLoadCheckbox)
         Me.GroupBox1.Controls.Add(Me.Label9)
         Me.GroupBox1.Controls.Add(Me.LineloadCheckbox)
         Me.GroupBox1.Controls.Add(Me.WallCheckbox)
@@ -183,6 +185,18 @@ Partial Class MainForm
         Me.LineloadCheckbox.TabIndex = 1
         Me.LineloadCheckbox.Text = "Lineload"
         Me.LineloadCheckbox.UseVisualStyleBackColor = True
+        '
+        'AreaLoadCheckbox
+        '
+        Me.AreaLoadCheckbox.Checked = True
+        Me.AreaLoadCheckbox.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.AreaLoadCheckbox.ForeColor = System.Drawing.Color.Gray
+        Me.AreaLoadCheckbox.Location = New System.Drawing.Point(15, 192)
+        Me.AreaLoadCheckbox.Name = "AreaLoadCheckbox"
+        Me.AreaLoadCheckbox.Size = New System.Drawing.Size(332, 22)
+        Me.AreaLoadCheckbox.TabIndex = 1
+        Me.AreaLoadCheckbox.Text = "Area/Pressure load"
+        Me.AreaLoadCheckbox.UseVisualStyleBackColor = True
         '
         'WallCheckbox
         '
@@ -287,6 +301,7 @@ Partial Class MainForm
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Private WithEvents Label9 As Label
     Public WithEvents LineloadCheckbox As CheckBox
+    Public WithEvents AreaLoadCheckbox As CheckBox
     Public WithEvents WallCheckbox As CheckBox
     Public WithEvents PointloadCheckbox As CheckBox
     Public WithEvents BeamCheckbox As CheckBox

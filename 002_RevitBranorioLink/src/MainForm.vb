@@ -75,4 +75,22 @@ DONE:
         EnableMainForm()
     End Sub
 
+    ''' <summary>
+    ''' The FilterIndex the file dialog returned for the last import.
+    ''' </summary>
+    Public OpenFilterIndex As Integer
+
+    ''' <summary>
+    ''' Locks the import button and the options while an import runs; EnableMainForm unlocks them.
+    ''' </summary>
+    Public Sub DisableMainForm()
+        ImportRCBButton.Enabled = False
+        GroupBox1.Enabled = False
+    End Sub
+
+    Public Sub EnableMainForm()
+        ImportRCBButton.Enabled = True
+        GroupBox1.Enabled = True
+    End Sub
+
 End Class

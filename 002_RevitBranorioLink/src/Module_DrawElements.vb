@@ -66,12 +66,12 @@ Module Module_DrawElements
         End If
 
         ' Find an existing load nature with the specified name
-        Dim loadNaturecollector As ICollection(Of Element) = New FilteredElementCollector(doc).OfClass(GetType(LoadNature)).ToElements()
-        Dim loadNatureEntity As LoadNature = Nothing
+        Dim loadNaturecollector As ICollection(Of Element) = New FilteredElementCollector(doc).OfClass(GetType(DB.Structure.LoadNature)).ToElements()
+        Dim loadNatureEntity As DB.Structure.LoadNature = Nothing
 
         ' Natures are matched by exact name and created only when absent, so cases of the same
         ' nature share one LoadNature.
-        For Each nat As LoadNature In loadNaturecollector
+        For Each nat As DB.Structure.LoadNature In loadNaturecollector
             If nat.Name = LoadCasenature Then
                 loadNatureEntity = nat
                 Exit For
@@ -80,7 +80,7 @@ Module Module_DrawElements
 
         'If the nature is not found, create a new load nature with the specified name
         If loadNatureEntity Is Nothing Then
-            loadNatureEntity = LoadNature.Create(doc, LoadCasenature)
+            loadNatureEntity = DB.Structure.LoadNature.Create(doc, LoadCasenature)
         End If
 
         ' If creation throws, for example because the name is already used, the error is discarded

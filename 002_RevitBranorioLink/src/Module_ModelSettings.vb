@@ -29,7 +29,7 @@ Module Module_ModelSettings
             SetMaterialProperties_SLABS4()
         End If
 
-        If itype = ExportImportType.Revit_2_SLABS4 Then
+        If itype = ExportImportType.SLAB4 Then
             SetMaterialProperties_SLABS4()
 
         End If

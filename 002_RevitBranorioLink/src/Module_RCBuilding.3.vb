@@ -29,7 +29,7 @@ Partial Module Module_RCBuilding
             PrintLine(nFile, FileName)
             ' The time is a second argument, so PrintLine puts it in the next print zone on the
             ' same line as the date.
-            PrintLine(nFile, CStr(Day(Now)) & "/" & Month(Now) & "/" & Year(Now), Hour(Now) & ":" & Minute(Now))
+            PrintLine(nFile, CStr(DateAndTime.Day(Now)) & "/" & Month(Now) & "/" & Year(Now), Hour(Now) & ":" & Minute(Now))
             PrintLine(nFile, "")
             PrintLine(nFile, "")
             PrintLine(nFile, "(blank)")

@@ -402,7 +402,7 @@ Partial Module Module_RCBuilding
         Form1.ProgressBar1.Value = 0
         Form1.Label4.Text = " Importing structural elements..."
         Form1.Label4.Refresh()
-        Form1.ImportRCBFileButton.Refresh()
+        Form1.ImportRCBButton.Refresh()
         Form1.Refresh()
         ' Progress(Of T) captures the UI context when it is built, so reports from the passes
         ' update the bar on the UI thread.

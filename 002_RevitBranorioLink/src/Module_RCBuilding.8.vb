@@ -10,5 +10,6 @@ Module Module_RCBuilding
     ''' The import handler declares a local of the same name, which hides this one there.
     ''' </summary>
     Public BuildingError As Integer
+    Dim NSTOREYG As Integer '!NUMBER OF STOREYS
 
 End Module

@@ -1,7 +1,6 @@
 Imports RevitBranorioLink.Module_Declaration
 
 Partial Module Module_RCBuilding
-    Dim NSTOREYG As Integer '!NUMBER OF STOREYS
 
 
     Sub REVITModelInformation(itype As ExportImportType)

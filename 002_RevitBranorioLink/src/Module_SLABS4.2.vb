@@ -44,7 +44,7 @@ Partial Module Module_SLABS4
 
                     ' The line after the header holds the units code and the design code,
                     ' comma-separated.
-                    astr = LTrim(sr.ReadLine).Split(",", StringSplitOptions.None)
+                    astr = LTrim(sr.ReadLine).Split({","}, StringSplitOptions.None)
                     UNITS = CInt(astr(0))
                     DCODE = CShort(astr(1))
                 End Using
@@ -78,7 +78,7 @@ Partial Module Module_SLABS4
 
                         For i = 1 To NSLAB
                             a = LTrim(fp.ReadLine())
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             SLABS(i).label = LTrim(astr(1))
                             SLABS(i).thickness = CSng(astr(2))
@@ -118,7 +118,7 @@ Partial Module Module_SLABS4
                         If ifound = 1 Then ' then there is mesh to import or not
                             For i = 1 To NSLAB    'sequence data
                                 a = LTrim(fp.ReadLine)
-                                astr = a.Split(",", StringSplitOptions.None)
+                                astr = a.Split({","}, StringSplitOptions.None)
                                 ' Despite its name, this value is the number of profiles for slab
                                 ' i, not a corner count. Val turns a non-numeric field into 0
                                 ' profiles.
@@ -129,7 +129,7 @@ Partial Module Module_SLABS4
 
                                 For ipress = 1 To noCorners
                                     a = LTrim(fp.ReadLine)
-                                    astr = a.Split(",", StringSplitOptions.None)
+                                    astr = a.Split({","}, StringSplitOptions.None)
                                     Dim NoCorner As Integer = LTrim(CStr(Val(astr(0))))
 
 
@@ -176,7 +176,7 @@ Partial Module Module_SLABS4
                                 ' before this import.
                                 ReDim SLABS(i).pressure(LCASE_MAX_SLABS4)
                                 a = LTrim(fp.ReadLine)
-                                astr = a.Split(",", StringSplitOptions.None)
+                                astr = a.Split({","}, StringSplitOptions.None)
 
                                 For ipress = 1 To LCASE_MAX_SLABS4
                                     SLABS(i).pressure(ipress) = CSng(astr(ipress))
@@ -214,7 +214,7 @@ Partial Module Module_SLABS4
                             NGEOMETRYLINEGROUP = Val(a)
 
                             For j = 1 To NGEOMETRYLINEGROUP
-                                astr = LTrim(fp.ReadLine).Split(",", StringSplitOptions.None)
+                                astr = LTrim(fp.ReadLine).Split({","}, StringSplitOptions.None)
 
                                 GEOMETRYLINEGROUPS(j).label = LTrim(astr(1))
                                 GEOMETRYLINEGROUPS(j).ncorner = CShort(CInt(astr(2)))
@@ -255,7 +255,7 @@ Partial Module Module_SLABS4
 
                                 For j = 1 To NGEOMETRYLINEGROUP
                                     GEOMETRYLINEGROUPS(j).fromRevit = 1
-                                    astr = LTrim(fp.ReadLine).Split(",", StringSplitOptions.None)
+                                    astr = LTrim(fp.ReadLine).Split({","}, StringSplitOptions.None)
                                     GEOMETRYLINEGROUPS(j).thickness = CSng(Val(astr(1)))
                                     GEOMETRYLINEGROUPS(j).offset = CSng(Val(astr(2)))
                                 Next
@@ -279,7 +279,7 @@ Partial Module Module_SLABS4
 
                                 For j = 1 To NGEOMETRYLINEGROUP
                                     ReDim Preserve GEOMETRYLINEGROUPS(j).pressure(LCASE_MAX_SLABS4)
-                                    astr = LTrim(fp.ReadLine).Split(",", StringSplitOptions.None)
+                                    astr = LTrim(fp.ReadLine).Split({","}, StringSplitOptions.None)
 
                                     For k = 1 To LCASE_MAX_SLABS4
                                         GEOMETRYLINEGROUPS(j).pressure(k) = CSng(astr(k))
@@ -362,7 +362,7 @@ Partial Module Module_SLABS4
 
                         For i = 1 To NBEAM
                             a = LTrim(fp.ReadLine)
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             BEAMS(i).label = astr(1)
                             BEAMS(i).x1 = CSng(astr(2))
@@ -404,7 +404,7 @@ Partial Module Module_SLABS4
 
                         For i = 1 To NWALL
                             a = LTrim(fp.ReadLine)
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             WALLS(i).label = LTrim(astr(1))
                             WALLS(i).x1 = CSng(astr(2))
@@ -468,7 +468,7 @@ Partial Module Module_SLABS4
                         For i = 1 To NCOL
                             'input geometric data
                             a = LTrim(fp.ReadLine)
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             COLUMNS(i).label = LTrim(astr(1))
                             COLUMNS(i).x = CSng(astr(2))
@@ -507,7 +507,7 @@ Partial Module Module_SLABS4
                                 COLUMNS(i).CurveArray(1).ncorner = a
 
                                 a = LTrim(fp.ReadLine)
-                                astr = a.Split(",", StringSplitOptions.None)
+                                astr = a.Split({","}, StringSplitOptions.None)
                                 ReDim COLUMNS(i).CurveArray(1).x(COLUMNS(i).CurveArray(1).ncorner)
                                 ReDim COLUMNS(i).CurveArray(1).y(COLUMNS(i).CurveArray(1).ncorner)
 
@@ -574,7 +574,7 @@ Partial Module Module_SLABS4
 
                         For i = 1 To NLINELOAD
                             a = fp.ReadLine
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             ' Double quotes are removed from every field so that quoted numbers
                             ' convert.
@@ -622,7 +622,7 @@ Partial Module Module_SLABS4
 
                         For i = 1 To NPOINTLOAD
                             a = fp.ReadLine
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
 
                             For j = 1 To astr.Length
                                 astr(j - 1) = astr(j - 1).Replace("""", "")
@@ -660,7 +660,7 @@ Partial Module Module_SLABS4
                         For ipress = 1 To NAREALOAD
                             If Form1.ProgressBar1.Visible = True Then ProgressBarUpdate(ipress, NAREALOAD, Form1.ProgressBar1)
                             a = LTrim(fp.ReadLine)
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
                             AREALOADS(ipress).label = LTrim(astr(2))
 
                             noCorners = 0
@@ -683,7 +683,7 @@ Partial Module Module_SLABS4
                             ' The magnitude is on its own line after the outline. Field 0 is
                             ' converted implicitly, so a non-numeric value raises an error.
                             a = LTrim(fp.ReadLine)
-                            astr = a.Split(",", StringSplitOptions.None)
+                            astr = a.Split({","}, StringSplitOptions.None)
                             AREALOADS(ipress).magnitute = astr(0)
 
                         Next
@@ -784,7 +784,7 @@ Partial Module Module_SLABS4
                     ' field 2.
                     For k = 1 To LCASE_MAX_SLABS4
                         a = LTrim(fp.ReadLine)
-                        astr = a.Split(",", StringSplitOptions.None)
+                        astr = a.Split({","}, StringSplitOptions.None)
 
                         Material.LoadCombLabels(k) = astr(1)
                         For i = 1 To LCASE_MAX_SLABS4

@@ -49,7 +49,7 @@ Module Module_SLABS4
 
         ' create levels: assume 4 meters typical level height
         Dim collector1 As FilteredElementCollector = New FilteredElementCollector(Command.rvtDoc.Document)
-        Dim levels As IList(Of Element) = collector1.OfClass(GetType(Level)).ToElements()
+        Dim levelElements As IList(Of Element) = collector1.OfClass(GetType(Level)).ToElements()
 
         Dim F1 As Level = Nothing
         Dim F2 As Level = Nothing
