@@ -15,7 +15,8 @@ Module Module_DrawElements
     ''' <summary>
     ''' Filled by create_Newloadcase at the load-case number it was given. Point, line and area
     ''' loads read slot loadcase + 1, while pressure loads read the slot number directly. VB array
-    ''' bounds are inclusive, so slots 0 through LCASE_MAX_SLABS4 exist.
+    ''' bounds are inclusive, so slots 0 through LCASE_MAX_SLABS4 exist; create_Newloadcase adds
+    ''' slots for higher case numbers.
     ''' </summary>
     Public AvailableLoadCases(LCASE_MAX_SLABS4) As LoadCase
     Public iColumnSymbolType_RectangularShape As FamilySymbol = Nothing
@@ -83,6 +84,7 @@ Module Module_DrawElements
             loadNatureEntity = DB.Structure.LoadNature.Create(doc, LoadCasenature)
         End If
 
+        If iloadcase > UBound(AvailableLoadCases) Then ReDim Preserve AvailableLoadCases(iloadcase)
         ' If creation throws, for example because the name is already used, the error is discarded
         ' and the slot keeps its previous value.
         Try
@@ -223,11 +225,9 @@ Module Module_DrawElements
             Dim refPanel As AnalyticalPanel = Nothing
 
             For Each item As Slabs_Structure In SLABS
-                ' LEVELS is indexed in reverse of levelID. With NLEVEL = 5, levelID 0 maps to
-                ' LEVELS(5) and levelID 4 maps to LEVELS(1). Is compares object identity, so
-                ' iLevel must be the same Level instance stored in LEVELS, not a fresh lookup of
-                ' the same level.
-                If LEVELS(NLEVEL - item.levelID).Level Is iLevel Then
+                ' Only slabs whose panel lies at iLevel's elevation, i.e. slabs drawn on that
+                ' level, are tried.
+                If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
 
                     ' Only slabs already drawn by CreateSlab or CreateSlab_SLABMeshGroups have a
                     ' panel here, so slabs must be created before the loads on their level.
@@ -301,7 +301,7 @@ Module Module_DrawElements
         Dim refPanel As AnalyticalPanel = Nothing
 
         For Each item As Slabs_Structure In SLABS
-            If LEVELS(NLEVEL - item.levelID).Level Is iLevel Then
+            If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
 
                 If Not item.CreatedRevitElement Is Nothing Then
                     Dim lo As CurveLoop = CType(item.CreatedRevitElement, AnalyticalSurfaceBase).GetOuterContour()
@@ -397,7 +397,7 @@ Module Module_DrawElements
 
                 For Each item As Slabs_Structure In SLABS
 
-                    If LEVELS(NLEVEL - item.levelID).Level Is iLevel Then
+                    If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
 
                         If Not item.CreatedRevitElement Is Nothing Then
                             ncount = 0
@@ -590,13 +590,17 @@ Module Module_DrawElements
             End If
         End If
 
+        Dim wallStructure As CompoundStructure = newWallType.GetCompoundStructure()
+
         If thickness > 0 Then
-            newWallType.GetCompoundStructure().SetLayerWidth(0, thickness)
+            wallStructure.SetLayerWidth(0, thickness)
         End If
 
         If Not mat Is Nothing Then
-            newWallType.GetCompoundStructure().SetMaterialId(0, mat.Id)
+            wallStructure.SetMaterialId(0, mat.Id)
         End If
+
+        newWallType.SetCompoundStructure(wallStructure)
 
         ' Building imports are always treated as Above, so the Below branch runs only for other
         ' imports.
@@ -755,13 +759,17 @@ Module Module_DrawElements
                 End If
             End If
 
+            Dim floorStructure As CompoundStructure = newFloorType.GetCompoundStructure()
+
             If thickness > 0 Then
-                newFloorType.GetCompoundStructure().SetLayerWidth(0, thickness)
+                floorStructure.SetLayerWidth(0, thickness)
             End If
 
             If Not mat Is Nothing Then
-                newFloorType.GetCompoundStructure().SetMaterialId(0, mat.Id)
+                floorStructure.SetMaterialId(0, mat.Id)
             End If
+
+            newFloorType.SetCompoundStructure(floorStructure)
 
             Dim newFloor As Floor = Floor.Create(project.Document, New List(Of CurveLoop) From {Loop1}, newFloorType.Id, iLevel.Id)
             Dim revPanel As AnalyticalPanel = AnalyticalPanel.Create(project.Document, Loop1)
@@ -916,16 +924,20 @@ Module Module_DrawElements
                         End If
                     End If
 
+                    Dim floorStructure As CompoundStructure = newFloorType.GetCompoundStructure()
+
                     If Not mat Is Nothing Then
-                        newFloorType.GetCompoundStructure().SetMaterialId(0, mat.Id)
+                        floorStructure.SetMaterialId(0, mat.Id)
                     End If
 
                     ' The width goes on the first core layer, not layer 0 as in CreateSlab.
-                    Dim idLayerToChange = newFloorType.GetCompoundStructure().GetFirstCoreLayerIndex()
+                    Dim idLayerToChange = floorStructure.GetFirstCoreLayerIndex()
 
                     If thickness > 0 Then
-                        newFloorType.GetCompoundStructure().SetLayerWidth(idLayerToChange, CType(thickness, Double))
+                        floorStructure.SetLayerWidth(idLayerToChange, CType(thickness, Double))
                     End If
+
+                    newFloorType.SetCompoundStructure(floorStructure)
 
                     Dim newFloor As Floor = Floor.Create(project.Document, loopList, newFloorType.Id, iLevel.Id)
                     ' The panel is stored on the slab right away, so loads find it even if the

@@ -17,7 +17,7 @@ Public Module AddInHost
 
     ''' <summary>Texts of the message boxes shown during the last Run.</summary>
     Public Messages As New List(Of String)
-    ''' <summary>How the next file dialog is answered: a file name, or Nothing for Cancel.</summary>
+    ''' <summary>How file dialogs are answered: the file to open, or Nothing for Cancel.</summary>
     Public FileToPick As String
     ''' <summary>How a Yes/No question is answered.</summary>
     Public Answer As DialogResult = DialogResult.Yes
@@ -40,7 +40,7 @@ Public Module AddInHost
     End Function
 
     Public Function DataFile(name As String) As String
-        Return Path.Combine(Path.GetDirectoryName(GetType(AddInHost).Assembly.Location), "Data", name)
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", name)
     End Function
 
     ''' <summary>
@@ -52,7 +52,10 @@ Public Module AddInHost
         Dim failure As Exception = Nothing
         Dim done As New ManualResetEventSlim()
         Work.Add(Sub()
+                     ' Each run starts as a freshly loaded add-in: no model read, no status text.
                      Messages.Clear()
+                     MakeZero()
+                     Form1.RichTextBox1.Text = ""
                      Dim dialogs As New System.Windows.Forms.Timer With {.Interval = 50}
                      Dim start As New System.Windows.Forms.Timer With {.Interval = 50}
                      AddHandler dialogs.Tick, Sub() AnswerDialogs()
@@ -89,11 +92,62 @@ Public Module AddInHost
             If text IsNot Nothing Then
                 Messages.Add(CStr(text.GetValue(f)))
                 f.DialogResult = Answer
-            Else
+                f.Close()
+            ElseIf FileToPick Is Nothing Then
                 f.DialogResult = DialogResult.Cancel
+                f.Close()
+            Else
+                ' A file dialog: type the file's path into its name box and press Open, as a user does.
+                Dim all = Descendants(f)
+                all.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = FileToPick
+                FileToPick = Nothing
+                all.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
             End If
-            f.Close()
         Next
     End Sub
+
+    ''' <summary>
+    ''' Clicks "Start Import" with the Legacy box set as given; the file dialog opens file (a name
+    ''' under Data, or Nothing to cancel it).
+    ''' </summary>
+    Public Sub StartImport(file As String, legacy As Boolean)
+        Form1.LegacyCheckbox.Checked = legacy
+        FileToPick = If(file Is Nothing OrElse Path.IsPathRooted(file), file, DataFile(file))
+        Form1.ImportRCBButton.PerformClick()
+    End Sub
+
+    Public Function Elements(Of T As Element)(doc As Document) As List(Of T)
+        Return New FilteredElementCollector(doc).OfClass(GetType(T)).Cast(Of T).ToList()
+    End Function
+
+    Public Function Named(Of T As Element)(doc As Document, name As String) As T
+        Return Elements(Of T)(doc).Single(Function(e) e.Name = name)
+    End Function
+
+    ''' <summary>A point in metres, rounded to the millimetre: "(x,y,z)".</summary>
+    Public Function Metres(p As XYZ) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0},{1},{2})", Math.Round(p.X * 0.3048, 3), Math.Round(p.Y * 0.3048, 3), Math.Round(p.Z * 0.3048, 3))
+    End Function
+
+    Public Function Metres(c As Curve) As String
+        Return Metres(c.GetEndPoint(0)) & "-" & Metres(c.GetEndPoint(1))
+    End Function
+
+    Public Function Metres(l As CurveLoop) As String
+        Return String.Join(" ", l.Select(Function(c) Metres(c.GetEndPoint(0))))
+    End Function
+
+    Public Function Metres(feet As Double) As Double
+        Return Math.Round(feet * 0.3048, 3)
+    End Function
+
+    Private Function Descendants(c As Control) As List(Of Control)
+        Dim all As New List(Of Control)
+        For Each child As Control In c.Controls
+            all.Add(child)
+            all.AddRange(Descendants(child))
+        Next
+        Return all
+    End Function
 
 End Module
