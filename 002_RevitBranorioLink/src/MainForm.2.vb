@@ -72,7 +72,7 @@ Partial Public Class MainForm
 
                 If LegacyCheckbox.Checked = True Then
                     'Import Legacy R/C Building data file - for R/C Buildings for Revit up to version 2009
-                    ImportRCBuildingDataFile_2009(RCBFile, BuildingError)
+                    ImportRCBuildingDataFile(RCBFile, BuildingError)
                 Else
                     'Import primary R/C Building data file - for R/C Buildings for Revit 2016 or highers
                     ImportRCBDatafile_2016(RCBFile, BuildingError)

@@ -52,7 +52,7 @@ Partial Public Class MainForm
                 Try
                     If LegacyCheckbox.Checked Then
                         '2009 version
-                        ImportRCBuildingDataFile_2009(strFileName, nStatus)
+                        ImportRCBuildingDataFile(strFileName, nStatus)
 
                     Else
                         '-----------------------

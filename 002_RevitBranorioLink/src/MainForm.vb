@@ -44,7 +44,7 @@ Partial Public Class MainForm
 
         Try
             If LegacyCheckbox.Checked Then
-                ImportRCBuildingDataFile_2009(selectedFileName, nError)
+                ImportRCBuildingDataFile(selectedFileName, nError)
             Else
                 ImportRCBDatafile_2016(selectedFileName, nError)
             End If

@@ -241,6 +241,7 @@ Partial Module Module_RCBuilding
                 WALLS(i).X2 = CSng(arr(4))
                 WALLS(i).Y2 = CSng(arr(5))
                 WALLS(i).thickness = CSng(arr(6))
+                WALLS(i).type = 1
 
 
             Next
@@ -261,13 +262,14 @@ Partial Module Module_RCBuilding
                 Next
 
                 BEAMS(i).levelID = NLEVEL - LTrim(arr(0))
-                BEAMS(i).label = LTrim(arr(0))
+                BEAMS(i).label = LTrim(arr(1))
                 BEAMS(i).X1 = CSng(arr(2))
                 BEAMS(i).Y1 = CSng(arr(3))
                 BEAMS(i).X2 = CSng(arr(4))
                 BEAMS(i).Y2 = CSng(arr(5))
                 BEAMS(i).width = CSng(arr(6))
                 BEAMS(i).depth = CSng(arr(7))
+                BEAMS(i).type = 1
 
             Next
 
@@ -288,7 +290,7 @@ Partial Module Module_RCBuilding
 
 
                 SLABS(i).levelID = NLEVEL - LTrim(arr(0))
-                SLABS(i).label = LTrim(arr(0))
+                SLABS(i).label = LTrim(arr(1))
 
                 ' Slabs are always read as four corners, with corner j at fields 2j and 2j+1
                 ' (fields 2 to 9). Thickness comes from field 2*nc+2, which is field 10.
@@ -352,6 +354,7 @@ Partial Module Module_RCBuilding
                 End If
 
                 SLABS(i).thickness = CSng(arr(2 * nc + 2))
+                SLABS(i).type = 1
 
             Next
 
@@ -488,8 +491,8 @@ Partial Module Module_RCBuilding
                     POINTLOADS(j).X = CSng(arr(2))
                     POINTLOADS(j).Y = CSng(arr(3))
                     POINTLOADS(j).magnitute = CSng(arr(4))
-                    ' Point-load cases are stored exactly as written in the file.
-                    POINTLOADS(j).loadcase = CInt(arr(5))
+                    ' Point-load cases are stored as the file value minus one, as line-load cases are.
+                    POINTLOADS(j).loadcase = CInt(arr(5)) - 1
                     POINTLOADS(j).Z = 0
                     POINTLOADS(j).levelID = NLEVEL - CInt(arr(0))
 

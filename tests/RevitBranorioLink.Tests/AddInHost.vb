@@ -124,6 +124,11 @@ Public Module AddInHost
         Return Elements(Of T)(doc).Single(Function(e) e.Name = name)
     End Function
 
+    ''' <summary>Every element of the document with its name, and each level's elevation.</summary>
+    Public Function Snapshot(doc As Document) As List(Of String)
+        Return New FilteredElementCollector(doc).OfClass(GetType(Element)).Select(Function(e) e.Id.ToString() & " " & e.Name & " " & If(TryCast(e, Level)?.Elevation, 0)).ToList()
+    End Function
+
     ''' <summary>A point in metres, rounded to the millimetre: "(x,y,z)".</summary>
     Public Function Metres(p As XYZ) As String
         Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0},{1},{2})", Math.Round(p.X * 0.3048, 3), Math.Round(p.Y * 0.3048, 3), Math.Round(p.Z * 0.3048, 3))

@@ -82,11 +82,6 @@ Public Class RcbxImportTests
 
     Private Const Refused As String = "There is a model opened. Please manually close it first."
 
-    ''' <summary>Every element of the document with its name, and each level's elevation.</summary>
-    Private Shared Function Snapshot(doc As Document) As List(Of String)
-        Return New FilteredElementCollector(doc).OfClass(GetType(Element)).Select(Function(e) e.Id.ToString() & " " & e.Name & " " & If(TryCast(e, Level)?.Elevation, 0)).ToList()
-    End Function
-
     <Fact>
     Public Sub Start_Import_is_refused_while_a_model_is_read_or_a_saved_model_is_open()
         Dim doc = NewDocument()

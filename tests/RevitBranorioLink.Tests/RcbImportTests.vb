@@ -1,0 +1,45 @@
+Imports Autodesk.Revit.DB.Structure
+
+''' <summary>J2: "Start Import" with the Legacy box checked reads a "BUILDING 2000" .rcb file.</summary>
+Public Class RcbImportTests
+
+    <Fact>
+    Public Sub Start_Import_builds_the_legacy_rcb_model_in_the_document()
+        Dim doc = NewDocument()
+        AddInHost.Run(doc, Sub()
+                               StartImport("building.rcb", legacy:=True)
+                               Assert.Equal("Import successful.", Form1.RichTextBox1.Text)
+                           End Sub)
+        Assert.Empty(Messages)
+        Dim levelName = Function(id As ElementId) doc.GetElement(id).Name
+
+        Assert.Equal({"Ground Floor 0", "First Floor 3.5", "Roof 7"}, Elements(Of Level)(doc).OrderBy(Function(l) l.Elevation).Select(Function(l) l.Name & " " & Metres(l.Elevation)))
+        Assert.Equal({"MC_WALL_200 Ground Floor (0,0,0)-(0,5,0) 3.5", "MC_WALL_250 First Floor (6,0,0)-(6,5,0) 3.5"},
+                     Elements(Of Wall)(doc).Select(Function(w) w.WallType.Name & " " & levelName(w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble())))
+        Dim instances = Elements(Of FamilyInstance)(doc)
+        Assert.Equal({"MC_BEAM_300-500 First Floor (0,0,3.5)-(6,0,3.5)", "MC_BEAM_300-600 First Floor (0,5,3.5)-(6,5,3.5)"},
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Beam).Select(Function(b) b.Symbol.Name & " " & levelName(b.LevelId) & " " & Metres(CType(b.Location, LocationCurve).Curve)))
+        Assert.Equal({"C1 Concrete-Rectangular-Column Ground Floor (3,0,0) 0.4", "C2 Concrete-Round-Column First Floor (3,5,0) 0.5"},
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & levelName(c.LevelId) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
+
+        Dim floor = Elements(Of Floor)(doc).Single()
+        Assert.Equal("MC_FLOOR_200 0.2 First Floor", floor.FloorType.Name & " " & Metres(floor.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & levelName(floor.LevelId))
+        Assert.Equal("(0,0,3.5) (6,0,3.5) (6,5,3.5) (0,5,3.5)", Metres(floor.Profile.Single()))
+
+        Dim lineLoad = Elements(Of LineLoad)(doc).Single()
+        Assert.Equal("(1,1,3.5)-(5,1,3.5) -10000 Dead Load", Metres(lineLoad.StartPoint) & "-" & Metres(lineLoad.EndPoint) & " " & lineLoad.ForceVector1.Z & " " & doc.GetElement(lineLoad.LoadCaseId).Name)
+        Dim pointLoad = Elements(Of PointLoad)(doc).Single()
+        Assert.Equal("(4.5,2.5,3.5) -65617 Live Load", Metres(pointLoad.Point) & " " & Math.Round(pointLoad.ForceVector.Z) & " " & doc.GetElement(pointLoad.LoadCaseId).Name)
+        Assert.Equal("B1 S1", BEAMS(1).label & " " & SLABS(1).label)
+    End Sub
+
+    <Fact>
+    Public Sub A_file_without_BUILDING_2000_is_refused_and_creates_nothing()
+        Dim doc = NewDocument()
+        Dim before = Snapshot(doc)
+        AddInHost.Run(doc, Sub() StartImport("building.rcbx", legacy:=True))
+        Assert.Equal({"File is not R/C Building data file."}, Messages)
+        Assert.Equal(before, Snapshot(doc))
+    End Sub
+
+End Class
