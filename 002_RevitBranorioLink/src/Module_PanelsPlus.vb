@@ -597,8 +597,8 @@ On Error GoTo 0
     ''' Writes the whole project file the panel design program reads. Sections follow in a fixed
     ''' order, each opened by a title line and closed by a "#" line, and several start with a count
     ''' that sets how many records follow. Keep the order and the line count of every record as
-    ''' written. WALLS must hold metres on entry; the wall corners and openings are left scaled to
-    ''' the output unit afterwards.
+    ''' written. WALLS must hold metres; the wall corners and openings are written in the output
+    ''' unit and WALLS is left as it was.
     ''' </summary>
     Public Sub file_save_PanelsPlus(FileName As String, ByRef ierr As Integer)
 
@@ -699,11 +699,8 @@ On Error GoTo 0
                     outfile.WriteLine(WALLS(i).label)  'We should saveit became the UID of the RevitPanel
                     outfile.WriteLine(1)
                     For j = 1 To N_BoundCorner
-                        ' Corners are overwritten with millimetre values, not copied, so the WALLS
-                        ' data is no longer in metres after this loop.
-                        WALLS(i).BoundaryCorners(j).X = WALLS(i).BoundaryCorners(j).X * 1000
-                        WALLS(i).BoundaryCorners(j).Y = WALLS(i).BoundaryCorners(j).Y * 1000
-                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y)
+                        ' Corners are written in millimetres; WALLS keeps its metres.
+                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * 1000 + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * 1000)
                     Next j
 
                     ' The offset grows after the wall is written, so each wall uses the sum of the
@@ -739,35 +736,35 @@ On Error GoTo 0
                 For i = 1 To NWALL
                     For j = 1 To WALLS(i).nDoorWindows
 
-                        ' Every opening is scaled in place, including those with iflag 2 that are
-                        ' not written.
-                        WALLS(i).DoorWindows(j).x0 = WALLS(i).DoorWindows(j).x0 * 1000
-                        WALLS(i).DoorWindows(j).y0 = WALLS(i).DoorWindows(j).y0 * 1000
-                        WALLS(i).DoorWindows(j).width = WALLS(i).DoorWindows(j).width * 1000
-                        WALLS(i).DoorWindows(j).height = WALLS(i).DoorWindows(j).height * 1000
+                        ' The opening is scaled on a copy, so WALLS keeps its metres.
+                        Dim opening As Wall_DoorWindow_structure = WALLS(i).DoorWindows(j)
+                        opening.x0 = opening.x0 * 1000
+                        opening.y0 = opening.y0 * 1000
+                        opening.width = opening.width * 1000
+                        opening.height = opening.height * 1000
 
-                        If WALLS(i).DoorWindows(j).iflag <> 2 Then
+                        If opening.iflag <> 2 Then
 
                             n_opening = n_opening + 1
                             outfile.WriteLine(n_opening.ToString)
 
                             outfile.WriteLine(i.ToString)
 
-                            N_PointProfile = WALLS(i).DoorWindows(j).nPointProfile
+                            N_PointProfile = opening.nPointProfile
                             outfile.WriteLine(N_PointProfile.ToString)
                             ' The four corners of the opening rectangle, going round from the
                             ' lower left. For x0 = 1000, y0 = 0, width 900 and height 2100 on the
                             ' second wall, offset 3050: 4050,0 then 4950,0 then 4950,2100 then
                             ' 4050,2100.
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS) & "," & WALLS(i).DoorWindows(j).y0)
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS + WALLS(i).DoorWindows(j).width).ToString &
-                                                "," & WALLS(i).DoorWindows(j).y0 _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) & "," & opening.y0)
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                                                "," & opening.y0 _
                                                 )
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS + WALLS(i).DoorWindows(j).width).ToString &
-                                                "," & (WALLS(i).DoorWindows(j).y0 + WALLS(i).DoorWindows(j).height).ToString _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                                                "," & (opening.y0 + opening.height).ToString _
                                                 )
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS) &
-                                                "," & (WALLS(i).DoorWindows(j).y0 + WALLS(i).DoorWindows(j).height).ToString _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) &
+                                                "," & (opening.y0 + opening.height).ToString _
                                                 )
                         End If
                     Next j
@@ -792,9 +789,7 @@ On Error GoTo 0
                     outfile.WriteLine("P" & WALLS(i).label)  'We should saveit became the UID of the RevitPanel
                     outfile.WriteLine(1)
                     For j = 1 To N_BoundCorner
-                        WALLS(i).BoundaryCorners(j).X = WALLS(i).BoundaryCorners(j).X * (1000 * m)
-                        WALLS(i).BoundaryCorners(j).Y = WALLS(i).BoundaryCorners(j).Y * (1000 * m)
-                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y)
+                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * (1000 * m) + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * (1000 * m))
                     Next j
 
                     ' The 50 mm gap becomes about 1.9685 in. A 3 m wall moves the next one by
@@ -825,27 +820,28 @@ On Error GoTo 0
                 For i = 1 To NWALL
                     For j = 1 To WALLS(i).nDoorWindows
 
-                        WALLS(i).DoorWindows(j).x0 = WALLS(i).DoorWindows(j).x0 * (1000 * m)
-                        WALLS(i).DoorWindows(j).y0 = WALLS(i).DoorWindows(j).y0 * (1000 * m)
-                        WALLS(i).DoorWindows(j).width = WALLS(i).DoorWindows(j).width * (1000 * m)
-                        WALLS(i).DoorWindows(j).height = WALLS(i).DoorWindows(j).height * (1000 * m)
+                        Dim opening As Wall_DoorWindow_structure = WALLS(i).DoorWindows(j)
+                        opening.x0 = opening.x0 * (1000 * m)
+                        opening.y0 = opening.y0 * (1000 * m)
+                        opening.width = opening.width * (1000 * m)
+                        opening.height = opening.height * (1000 * m)
 
-                        If WALLS(i).DoorWindows(j).iflag <> 2 Then
+                        If opening.iflag <> 2 Then
                             n_opening = n_opening + 1
                             outfile.WriteLine(n_opening.ToString)
 
                             outfile.WriteLine(i.ToString)
-                            N_PointProfile = WALLS(i).DoorWindows(j).nPointProfile
+                            N_PointProfile = opening.nPointProfile
                             outfile.WriteLine(N_PointProfile.ToString)
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS) & "," & WALLS(i).DoorWindows(j).y0)
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS + WALLS(i).DoorWindows(j).width).ToString &
-                                                "," & WALLS(i).DoorWindows(j).y0 _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) & "," & opening.y0)
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                                                "," & opening.y0 _
                                                 )
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS + WALLS(i).DoorWindows(j).width).ToString &
-                                                "," & (WALLS(i).DoorWindows(j).y0 + WALLS(i).DoorWindows(j).height).ToString _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                                                "," & (opening.y0 + opening.height).ToString _
                                                 )
-                            outfile.WriteLine((WALLS(i).DoorWindows(j).x0 + DeltaY_WALLS) &
-                                                "," & (WALLS(i).DoorWindows(j).y0 + WALLS(i).DoorWindows(j).height).ToString _
+                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) &
+                                                "," & (opening.y0 + opening.height).ToString _
                                                 )
                         End If
                     Next j

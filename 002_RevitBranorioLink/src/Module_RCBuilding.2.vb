@@ -246,9 +246,6 @@ Partial Module Module_RCBuilding
 
             sw.WriteLine("#")
             sw.WriteLine("SLABS")
-            ' NSLAB is reset here, so the slab count is always written as 0 and the global stays 0
-            ' after the export.
-            NSLAB = 0
             sw.WriteLine(NSLAB)
             For i = 1 To NSLAB
                 MyString = ""
@@ -414,8 +411,8 @@ Partial Module Module_RCBuilding
                 MyString = MyString & LINELOADS(k).x2.ToString & ","
                 MyString = MyString & LINELOADS(k).y2.ToString & ","
                 MyString = MyString & LINELOADS(k).magnitute.ToString & ","
-                ' Line loads add one to the stored load case. Point loads below write theirs
-                ' unchanged.
+                ' Load cases are stored one below the file's number, so one is added back. Point
+                ' loads below do the same.
                 MyString = MyString & (LINELOADS(k).loadcase + 1).ToString
 
                 sw.WriteLine(MyString)
@@ -477,7 +474,7 @@ Partial Module Module_RCBuilding
                 MyString = MyString & POINTLOADS(k).x.ToString & ","
                 MyString = MyString & POINTLOADS(k).y.ToString & ","
                 MyString = MyString & POINTLOADS(k).magnitute.ToString & ","
-                MyString = MyString & CInt(POINTLOADS(k).loadcase).ToString
+                MyString = MyString & (CInt(POINTLOADS(k).loadcase) + 1).ToString
 
                 sw.WriteLine(MyString)
             Next k
