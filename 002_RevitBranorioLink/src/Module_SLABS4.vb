@@ -43,7 +43,11 @@ Partial Module Module_SLABS4
             PrintLine(fileNo, Str(UNITS) & "," & Str(DCODE))
             PrintLine(fileNo, "#")
             PrintLine(fileNo, "SLAB PANELS")
-            PrintLine(fileNo, Str(0))
+            nsl = 0
+            For i = 1 To NSLAB
+                If SLABS(i).levelID = LEVELS(SELECTED_LEVELINDEX).ID Then nsl = nsl + 1
+            Next i
+            PrintLine(fileNo, Str(nsl))
             ' Progress moves to 20, 40, 60, 80 and 100 percent, and only while the bar is visible.
             If Form1.ProgressBar1.Visible = True Then ProgressBarUpdate(20, 100, Form1.ProgressBar1)
             ' Slabs keep their global index i as their number. A level holding slabs 2 and 5
@@ -217,7 +221,8 @@ Partial Module Module_SLABS4
             If Form1.ProgressBar1.Visible = True Then ProgressBarUpdate(60, 100, Form1.ProgressBar1)
             For i = 1 To NLINELOAD
                 If LINELOADS(i).levelID = LEVELS(SELECTED_LEVELINDEX).ID Then
-                    line = Str(i) & ","
+                    ' The first field is the level, counted from the top as the readers expect.
+                    line = Str(NLEVEL - SELECTED_LEVELINDEX) & ","
                     line = line & removeCommas(LINELOADS(i).label) & ","
                     line = line & (LINELOADS(i).x1).ToString & "," & (LINELOADS(i).y1).ToString & ","
                     line = line & (LINELOADS(i).x2).ToString & "," & (LINELOADS(i).y2).ToString & ","
@@ -244,7 +249,7 @@ Partial Module Module_SLABS4
             If Form1.ProgressBar1.Visible = True Then ProgressBarUpdate(80, 100, Form1.ProgressBar1)
             For i = 1 To NPOINTLOAD
                 If POINTLOADS(i).levelID = LEVELS(SELECTED_LEVELINDEX).ID Then
-                    line = Str(i) & ","
+                    line = Str(NLEVEL - SELECTED_LEVELINDEX) & ","
                     line = line & removeCommas(POINTLOADS(i).label) & ","
                     line = line & (POINTLOADS(i).x).ToString & "," & (POINTLOADS(i).y).ToString & ","
                     line = line & (POINTLOADS(i).magnitute).ToString & ","
@@ -625,8 +630,6 @@ Partial Module Module_SLABS4
             PrintLine(fileNo, "#")
 
             'print additional slab stuff
-            NSLABGEOMETRYLINEGROUP = 0
-            NSLABGEOMETRYLINE = 0
             Dim SlabLines() As SlabGeometryLine_Structure = Nothing
             Dim SlabGeometryLineElement() As String = Nothing
             Dim NSGeometryLineGroupInLevel = 0

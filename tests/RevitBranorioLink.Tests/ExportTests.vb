@@ -22,6 +22,7 @@ Public Class ExportTests
         For i = 1 To NSLAB : m.Add($"slab {SLABS(i).levelID} {String.Join(" ", Enumerable.Range(1, SLABS(i).ncorner).Select(Function(k) $"{SLABS(i).x(k)},{SLABS(i).y(k)}"))} {SLABS(i).thickness}") : Next
         For i = 1 To NLINELOAD : m.Add($"line load {LINELOADS(i).levelID} {LINELOADS(i).x1},{LINELOADS(i).y1}-{LINELOADS(i).x2},{LINELOADS(i).y2} {LINELOADS(i).magnitute} case {LINELOADS(i).loadcase}") : Next
         For i = 1 To NPOINTLOAD : m.Add($"point load {POINTLOADS(i).levelID} {POINTLOADS(i).x},{POINTLOADS(i).y} {POINTLOADS(i).magnitute} case {POINTLOADS(i).loadcase}") : Next
+        m.Add($"geometry lines {NSLABGEOMETRYLINE} in groups {NSLABGEOMETRYLINEGROUP}")
         m.Add("cases " & String.Join(",", Material.LoadCaseLabels.Skip(1).Take(3).Select(Function(l) Trim(l))))
         m.Add("factors " & String.Join(",", Enumerable.Range(1, 3).Select(Function(c) Material.LoadCombFactors(1, c))))
         Return m
@@ -71,6 +72,34 @@ Public Class ExportTests
         Assert.Equal({"POINT LOAD 2009", "2", " 1,P1,4.5,2.5,20, 1, 0, 1", " 2,P2,1.5,3.5,15, 12, 0, 1"}, text.SkipWhile(Function(l) l <> "POINT LOAD 2009").Take(4))
         Assert.Equal({"LOAD CASE LABEL 2009", "1", "Dead Load", "Live Load", "Wind Load"}, text.SkipWhile(Function(l) l <> "LOAD CASE LABEL 2009").Take(5))
         Assert.StartsWith(" 1,Strength 1.2G+1.5Q,1.2", text.SkipWhile(Function(l) l <> "LOAD COMBINATION LABEL AND FACTORS 2009").ElementAt(2))
+    End Sub
+
+    <Fact>
+    Public Sub Export2SLABS_writes_the_selected_level_as_a_SLABS4_file_that_reads_back()
+        Dim file = TempFile(), ierr As Integer
+        Dim before As List(Of String) = Nothing, after As List(Of String) = Nothing
+        ' The slab outline also as four slab geometry lines in one group.
+        Dim data = TempFile()
+        IO.File.WriteAllText(data, IO.File.ReadAllText(DataFile("building.slabs4")) & String.Join(vbLf, "SLAB GEOMETRY LINE", "4", "1,G1,2,2,0,0,6,0", "2,G2,2,2,6,0,6,5",
+                                                                                                    "3,G3,2,2,6,5,0,5", "4,G4,2,2,0,5,0,0", "#", "SLAB Geometry Line Group", "1", "2", "1,2,3,4,", "#", ""))
+        AfterReading(Sub(f) ImportSlab4Datafile(f, ierr), data,
+                     Sub()
+                         before = ModelData()
+                         SELECTED_LEVELINDEX = 0
+                         Export2SLABS(file, ierr)
+                         Assert.Equal(0, ierr)
+                         MakeZero()
+                         ImportSlab4Datafile(file, ierr)
+                         after = ModelData()
+                     End Sub)
+        Dim text = IO.File.ReadAllLines(file)
+        Assert.Equal({"SLAB PANELS", " 1", " 1, 4,S1, 0, 0, 6, 0, 6, 5, 0, 5, .2, 0, 1, 0, 0, 0"}, text.SkipWhile(Function(l) l <> "SLAB PANELS").Take(3))
+        Assert.Equal({"LINE LOAD", "1", " 0,,1,1,5,1,10, 1"}, text.SkipWhile(Function(l) l <> "LINE LOAD").Take(3))
+        Assert.Equal(before, after)
+        Assert.Equal({"SLAB GEOMETRY LINE", "4", " 1,G1,2,2, 0, 0, 6, 0,"}, text.SkipWhile(Function(l) l <> "SLAB GEOMETRY LINE").Take(3))
+        Assert.Contains("geometry lines 4 in groups 1", after)
+        Assert.Contains("slab 0 0,0 6,0 6,5 0,5 0.2", after)
+        Assert.Contains("point load 0 4.5,2.5 20 case LC2", after)
     End Sub
 
     <Fact>
