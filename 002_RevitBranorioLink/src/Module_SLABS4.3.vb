@@ -380,7 +380,7 @@ Partial Module Module_SLABS4
                             ' Reaching the end of the file here stops the import through the outer
                             ' Catch, not through ierr. VB's / gives a Double, so 0/0 is NaN, and
                             ' converting NaN to Integer throws OverflowException. So a missing
-                            ' SLAB PRESSURE header shows a message and leaves ierr at 0.
+                            ' SLAB PRESSURE header shows a message and sets ierr to 1.
                             xx = xx / 0
                         End If
                         str = LTrim(fin.ReadLine)
@@ -1073,9 +1073,10 @@ Partial Module Module_SLABS4
 
         Catch ex As Exception
 
-            ' Any conversion, index or file error ends the import here. ierr stays 0 and the
-            ' arrays keep what was read before the error.
+            ' Any conversion, index or file error ends the import here with ierr = 1. The arrays
+            ' keep what was read before the error.
             MessageBox.Show(ex.Message)
+            ierr = 1
 
         End Try
 

@@ -52,13 +52,18 @@ Public Class SlabsImportTests
     End Sub
 
     <Fact>
-    Public Sub ImportSlab4Datafile_reads_a_SLABS4_file()
+    Public Sub ImportSlab4Datafile_reads_a_SLABS4_file_and_refuses_one_without_SLAB_PRESSURE()
         Dim ierr = -1
+        Dim noPressure = Path.GetTempFileName()
+        File.WriteAllText(noPressure, File.ReadAllText(DataFile("building.slabs4")).Replace("SLAB PRESSURE", "#"))
         AddInHost.Run(NewDocument(), Sub()
+                                         ImportSlab4Datafile(noPressure, ierr)
+                                         Assert.Equal(1, ierr)
+                                         Assert.Single(Messages)
                                          ImportSlab4Datafile(DataFile("building.slabs4"), ierr)
                                          Assert.Equal("Showing in REVIT...", Form1.RichTextBox1.Text)
                                      End Sub)
-        Assert.Empty(Messages)
+        Assert.Single(Messages)
         Assert.Equal(0, ierr)
         Assert.Equal("S1 0.2 0 0,0 6,0 6,5 0,5 1.5 2.5", SLABS(1).label & " " & SLABS(1).thickness & " " & SLABS(1).nProfile & " " &
                      String.Join(" ", Enumerable.Range(1, SLABS(1).ncorner).Select(Function(k) SLABS(1).x(k) & "," & SLABS(1).y(k))) & " " & SLABS(1).pressure(1) & " " & SLABS(1).pressure(2))
