@@ -13,12 +13,6 @@ Namespace Autodesk.Revit.DB
             Value = id
         End Sub
 
-        Public ReadOnly Property IntegerValue As Integer
-            Get
-                Return CInt(Value)
-            End Get
-        End Property
-
         Public Overrides Function Equals(obj As Object) As Boolean
             Dim o = TryCast(obj, ElementId)
             Return o IsNot Nothing AndAlso o.Value = Value

@@ -191,9 +191,6 @@ Namespace Autodesk.Revit.DB
         Public Function AsDouble() As Double
             Return If(StorageType = StorageType.Double, CDbl(Value), 0)
         End Function
-        Public Function AsInteger() As Integer
-            Return If(StorageType = StorageType.Integer, CInt(Value), 0)
-        End Function
         Public Function AsElementId() As ElementId
             Return If(StorageType = StorageType.ElementId, DirectCast(Value, ElementId), ElementId.InvalidElementId)
         End Function
@@ -430,18 +427,8 @@ Namespace Autodesk.Revit.DB
             Return Copy()._layers
         End Function
 
-        Public ReadOnly Property LayerCount As Integer
-            Get
-                Return _layers.Count
-            End Get
-        End Property
-
         Public Function GetFirstCoreLayerIndex() As Integer
             Return _firstCore
-        End Function
-
-        Public Function GetWidth() As Double
-            Return _layers.Sum(Function(l) l.Width)
         End Function
 
         Public Sub SetLayerWidth(layerIdx As Integer, width As Double)
@@ -497,9 +484,7 @@ Namespace Autodesk.Revit.DB
         Public Shared Function Create(document As Document, profile As IList(Of CurveLoop), floorTypeId As ElementId, levelId As ElementId) As Floor
             If Not TypeOf document.GetElement(floorTypeId) Is FloorType Then Throw New ArgumentException("floorTypeId is not a floor type.")
             If Not TypeOf document.GetElement(levelId) Is Level Then Throw New ArgumentException("levelId is not a level.")
-            If profile Is Nothing OrElse profile.Count = 0 OrElse profile.Any(Function(l) l.IsOpen() OrElse Not l.HasPlane() OrElse Math.Abs(l.GetPlane().Normal.Z) < 0.999999) Then
-                Throw New ArgumentException("The floor profile must be closed, planar and horizontal.")
-            End If
+            If profile Is Nothing OrElse profile.Count = 0 OrElse profile.Any(Function(l) l.IsOpen()) Then Throw New ArgumentException("The floor profile must be closed.")
             Dim f As New Floor(document, levelId, floorTypeId, profile)
             f.AddParameter("Height Offset From Level", BuiltInParameter.FLOOR_HEIGHTABOVELEVEL_PARAM, StorageType.Double, 0.0)
             f.AddParameter("Structural Material", BuiltInParameter.INVALID, StorageType.ElementId, ElementId.InvalidElementId)

@@ -13,7 +13,6 @@ Namespace Autodesk.Revit.DB
 
         Public Shared ReadOnly Property Zero As New XYZ(0, 0, 0)
         Public Shared ReadOnly Property BasisX As New XYZ(1, 0, 0)
-        Public Shared ReadOnly Property BasisY As New XYZ(0, 1, 0)
         Public Shared ReadOnly Property BasisZ As New XYZ(0, 0, 1)
 
         Public Shared Operator +(a As XYZ, b As XYZ) As XYZ
@@ -47,20 +46,9 @@ Namespace Autodesk.Revit.DB
         Public Function DistanceTo(b As XYZ) As Double
             Return (b - Me).GetLength()
         End Function
-        Public Function IsAlmostEqualTo(b As XYZ) As Boolean
-            Return DistanceTo(b) < 0.000000001
-        End Function
         Public Overrides Function ToString() As String
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0}, {1}, {2})", X, Y, Z)
         End Function
-    End Class
-
-    Public Class Plane
-        Public ReadOnly Property Origin As XYZ
-        Public ReadOnly Property Normal As XYZ
-        Friend Sub New(o As XYZ, n As XYZ)
-            Origin = o : Normal = n
-        End Sub
     End Class
 
     Public MustInherit Class Curve
@@ -76,16 +64,6 @@ Namespace Autodesk.Revit.DB
             If index = 0 Then Return P0
             If index = 1 Then Return P1
             Throw New ArgumentOutOfRangeException(NameOf(index))
-        End Function
-
-        Public ReadOnly Property Length As Double
-            Get
-                Return If(IsBound, P0.DistanceTo(P1), Double.PositiveInfinity)
-            End Get
-        End Property
-
-        Public Function Tessellate() As IList(Of XYZ)
-            Return New List(Of XYZ) From {GetEndPoint(0), GetEndPoint(1)}
         End Function
 
         ' The same kind of curve with every defining point mapped by f (used to move, copy and rotate).
@@ -138,38 +116,8 @@ Namespace Autodesk.Revit.DB
             _curves.Add(curve)
         End Sub
 
-        Public Function NumberOfCurves() As Integer
-            Return _curves.Count
-        End Function
-
         Public Function IsOpen() As Boolean
             Return _curves.Count = 0 OrElse _curves.Last().GetEndPoint(1).DistanceTo(_curves(0).GetEndPoint(0)) > Tol
-        End Function
-
-        ' Newell's normal of the loop's corner points; Nothing when the points span no plane.
-        Private Function PlaneOrNothing() As Plane
-            Dim pts = _curves.Select(Function(c) c.GetEndPoint(0)).ToList()
-            If _curves.Count > 0 Then pts.Add(_curves.Last().GetEndPoint(1))
-            Dim nx, ny, nz As Double
-            For i = 0 To pts.Count - 1
-                Dim a = pts(i), b = pts((i + 1) Mod pts.Count)
-                nx += (a.Y - b.Y) * (a.Z + b.Z) : ny += (a.Z - b.Z) * (a.X + b.X) : nz += (a.X - b.X) * (a.Y + b.Y)
-            Next
-            Dim n As New XYZ(nx, ny, nz)
-            If n.GetLength() < 0.000000001 Then Return Nothing
-            n = n.Normalize()
-            If pts.Any(Function(p) Math.Abs((p - pts(0)).DotProduct(n)) > Tol) Then Return Nothing
-            Return New Plane(pts(0), n)
-        End Function
-
-        Public Function HasPlane() As Boolean
-            Return PlaneOrNothing() IsNot Nothing
-        End Function
-
-        Public Function GetPlane() As Plane
-            Dim p = PlaneOrNothing()
-            If p Is Nothing Then Throw New InvalidOperationException("The curve loop is not planar.")
-            Return p
         End Function
 
         Friend Function Copy() As CurveLoop

@@ -35,7 +35,7 @@ Namespace Autodesk.Revit.DB.[Structure]
         Private ReadOnly _contour As CurveLoop
         Friend Sub New(doc As Document, cat As BuiltInCategory, contour As CurveLoop)
             MyBase.New(doc, cat)
-            If contour Is Nothing OrElse contour.IsOpen() OrElse Not contour.HasPlane() Then Throw New ArgumentException("The contour must be a closed planar loop.")
+            If contour Is Nothing OrElse contour.IsOpen() Then Throw New ArgumentException("The contour must be a closed loop.")
             _contour = contour.Copy()
         End Sub
 
@@ -305,7 +305,7 @@ Namespace Autodesk.Revit.DB.[Structure]
         Private Sub New(doc As Document, host As ElementId, loops As IList(Of CurveLoop), f As XYZ, t As AreaLoadType)
             MyBase.New(doc, BuiltInCategory.OST_AreaLoads, host, t)
             If loops Is Nothing Then loops = {DirectCast(doc.GetElement(host), AnalyticalSurfaceBase).GetOuterContour()}
-            If loops.Count = 0 OrElse loops.Any(Function(l) l.IsOpen() OrElse Not l.HasPlane()) Then Throw New ArgumentException("The loops must be closed and planar.")
+            If loops.Count = 0 OrElse loops.Any(Function(l) l.IsOpen()) Then Throw New ArgumentException("The loops must be closed.")
             _loops = loops.Select(Function(l) l.Copy()).ToList()
             ForceVector1 = f
         End Sub
