@@ -46,7 +46,7 @@ Public Class ExportTests
                      End Sub)
         Dim text = IO.File.ReadAllLines(file)
         Assert.Equal("BUILDING 2000", text(0))
-        Assert.Equal({"SLABS", "1", "1, ,0,0,6,0,6,5,0,5,0.2,1"}, text.SkipWhile(Function(l) l <> "SLABS").Take(3))
+        Assert.Equal({"SLABS", "2", "1, ,0,0,6,0,6,5,0,5,0.2,1", "2, ,0,0,6,0,6,5,0,0,0.2,1"}, text.SkipWhile(Function(l) l <> "SLABS").Take(4))
         Assert.Equal({"LINE LOAD", "1", "1, ,1,1,5,1,10,1"}, text.SkipWhile(Function(l) l <> "LINE LOAD").Take(3))
         Assert.Equal({"POINT LOAD", "1", "1, ,4.5,2.5,20,2"}, text.SkipWhile(Function(l) l <> "POINT LOAD").Take(3))
         ' The reader skips a fixed block of lines before it looks for LINE LOAD, which this file

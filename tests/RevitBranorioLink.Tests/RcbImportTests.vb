@@ -22,15 +22,15 @@ Public Class RcbImportTests
         Assert.Equal({"C1 Concrete-Rectangular-Column Ground Floor (3,0,0) 0.4", "C2 Concrete-Round-Column First Floor (3,5,0) 0.5"},
                      instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & levelName(c.LevelId) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
 
-        Dim floor = Elements(Of Floor)(doc).Single()
-        Assert.Equal("MC_FLOOR_200 0.2 First Floor", floor.FloorType.Name & " " & Metres(floor.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & levelName(floor.LevelId))
-        Assert.Equal("(0,0,3.5) (6,0,3.5) (6,5,3.5) (0,5,3.5)", Metres(floor.Profile.Single()))
+        ' S2 repeats a corner: it is kept as a triangle.
+        Assert.Equal({"MC_FLOOR_200 0.2 First Floor (0,0,3.5) (6,0,3.5) (6,5,3.5) (0,5,3.5)", "MC_FLOOR_200 0.2 Ground Floor (0,0,0) (6,0,0) (6,5,0)"},
+                     Elements(Of Floor)(doc).Select(Function(f) f.FloorType.Name & " " & Metres(f.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & levelName(f.LevelId) & " " & Metres(f.Profile.Single())))
 
         Dim lineLoad = Elements(Of LineLoad)(doc).Single()
         Assert.Equal("(1,1,3.5)-(5,1,3.5) -10000 Dead Load", Metres(lineLoad.StartPoint) & "-" & Metres(lineLoad.EndPoint) & " " & lineLoad.ForceVector1.Z & " " & doc.GetElement(lineLoad.LoadCaseId).Name)
         Dim pointLoad = Elements(Of PointLoad)(doc).Single()
         Assert.Equal("(4.5,2.5,3.5) -65617 Live Load", Metres(pointLoad.Point) & " " & Math.Round(pointLoad.ForceVector.Z) & " " & doc.GetElement(pointLoad.LoadCaseId).Name)
-        Assert.Equal("B1 S1", BEAMS(1).label & " " & SLABS(1).label)
+        Assert.Equal("B1 S1 S2", BEAMS(1).label & " " & SLABS(1).label & " " & SLABS(2).label)
     End Sub
 
     <Fact>
