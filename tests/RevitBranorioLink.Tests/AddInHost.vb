@@ -124,6 +124,11 @@ Public Module AddInHost
         Return Elements(Of T)(doc).Single(Function(e) e.Name = name)
     End Function
 
+    ''' <summary>The name of the element with this id.</summary>
+    Public Function ElementName(doc As Document, id As ElementId) As String
+        Return doc.GetElement(id).Name
+    End Function
+
     ''' <summary>Every element of the document with its name, and each level's elevation.</summary>
     Public Function Snapshot(doc As Document) As List(Of String)
         Return New FilteredElementCollector(doc).OfClass(GetType(Element)).Select(Function(e) e.Id.ToString() & " " & e.Name & " " & If(TryCast(e, Level)?.Elevation, 0)).ToList()

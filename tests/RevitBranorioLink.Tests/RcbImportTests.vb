@@ -11,20 +11,19 @@ Public Class RcbImportTests
                                Assert.Equal("Import successful.", Form1.RichTextBox1.Text)
                            End Sub)
         Assert.Empty(Messages)
-        Dim levelName = Function(id As ElementId) doc.GetElement(id).Name
 
         Assert.Equal({"Ground Floor 0", "First Floor 3.5", "Roof 7"}, Elements(Of Level)(doc).OrderBy(Function(l) l.Elevation).Select(Function(l) l.Name & " " & Metres(l.Elevation)))
         Assert.Equal({"MC_WALL_200 Ground Floor (0,0,0)-(0,5,0) 3.5", "MC_WALL_250 First Floor (6,0,0)-(6,5,0) 3.5"},
-                     Elements(Of Wall)(doc).Select(Function(w) w.WallType.Name & " " & levelName(w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble())))
+                     Elements(Of Wall)(doc).Select(Function(w) w.WallType.Name & " " & ElementName(doc, w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble())))
         Dim instances = Elements(Of FamilyInstance)(doc)
         Assert.Equal({"MC_BEAM_300-500 First Floor (0,0,3.5)-(6,0,3.5)", "MC_BEAM_300-600 First Floor (0,5,3.5)-(6,5,3.5)"},
-                     instances.Where(Function(i) i.StructuralType = StructuralType.Beam).Select(Function(b) b.Symbol.Name & " " & levelName(b.LevelId) & " " & Metres(CType(b.Location, LocationCurve).Curve)))
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Beam).Select(Function(b) b.Symbol.Name & " " & ElementName(doc, b.LevelId) & " " & Metres(CType(b.Location, LocationCurve).Curve)))
         Assert.Equal({"C1 Concrete-Rectangular-Column Ground Floor (3,0,0) 0.4", "C2 Concrete-Round-Column First Floor (3,5,0) 0.5"},
-                     instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & levelName(c.LevelId) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & ElementName(doc, c.LevelId) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
 
         ' S2 repeats a corner: it is kept as a triangle.
         Assert.Equal({"MC_FLOOR_200 0.2 First Floor (0,0,3.5) (6,0,3.5) (6,5,3.5) (0,5,3.5)", "MC_FLOOR_200 0.2 Ground Floor (0,0,0) (6,0,0) (6,5,0)"},
-                     Elements(Of Floor)(doc).Select(Function(f) f.FloorType.Name & " " & Metres(f.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & levelName(f.LevelId) & " " & Metres(f.Profile.Single())))
+                     Elements(Of Floor)(doc).Select(Function(f) f.FloorType.Name & " " & Metres(f.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & ElementName(doc, f.LevelId) & " " & Metres(f.Profile.Single())))
 
         Dim lineLoad = Elements(Of LineLoad)(doc).Single()
         Assert.Equal("(1,1,3.5)-(5,1,3.5) -10000 Dead Load", Metres(lineLoad.StartPoint) & "-" & Metres(lineLoad.EndPoint) & " " & lineLoad.ForceVector1.Z & " " & doc.GetElement(lineLoad.LoadCaseId).Name)

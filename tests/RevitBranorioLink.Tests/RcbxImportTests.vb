@@ -3,10 +3,6 @@ Imports Autodesk.Revit.DB.Structure
 ''' <summary>J1 and J3: "Start Import" with an .rcbx file, and the checks on the way.</summary>
 Public Class RcbxImportTests
 
-    Private Shared Function NameOf_(doc As Document, id As ElementId) As String
-        Return doc.GetElement(id).Name
-    End Function
-
     Private Shared Function Material(e As Element) As String
         Return e.Document.GetElement(e.LookupParameter("Structural Material").AsElementId()).Name
     End Function
@@ -31,7 +27,7 @@ Public Class RcbxImportTests
 
         Dim walls = Elements(Of Wall)(doc).OrderBy(Function(w) w.Name).ToList()
         Assert.Equal({"MC_WALL_200 Ground Floor (0,0,0)-(0,5,0) 0.2", "MC_WALL_250 First Floor (6,0,0)-(6,5,0) 0.25"},
-                     walls.Select(Function(w) w.WallType.Name & " " & NameOf_(doc, w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.WallType.GetCompoundStructure().GetLayers()(0).Width)))
+                     walls.Select(Function(w) w.WallType.Name & " " & ElementName(doc, w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.WallType.GetCompoundStructure().GetLayers()(0).Width)))
         For Each w In walls
             Assert.Equal(3.5, Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble()))
             Assert.Equal("Branorio_MaterialC32", Material(w))
@@ -50,11 +46,11 @@ Public Class RcbxImportTests
         Assert.Equal({0.4, 0.6}, {Metres(c1.Symbol.LookupParameter("b").AsDouble()), Metres(c1.Symbol.LookupParameter("h").AsDouble())})
         Assert.Equal("(3,0,0)", Metres(CType(c1.Location, LocationPoint).Point))
         Assert.Equal(Math.PI / 6, CType(c1.Location, LocationPoint).Rotation, 5)
-        Assert.Equal("Ground Floor First Floor", NameOf_(doc, c1.LevelId) & " " & NameOf_(doc, c1.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()))
+        Assert.Equal("Ground Floor First Floor", ElementName(doc, c1.LevelId) & " " & ElementName(doc, c1.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()))
         Dim c2 = instances.Single(Function(i) i.Symbol.Name = "C2")
         Assert.Equal("Concrete-Round-Column", c2.Symbol.FamilyName)
         Assert.Equal(0.5, Metres(c2.Symbol.LookupParameter("b").AsDouble()))
-        Assert.Equal("First Floor Roof", NameOf_(doc, c2.LevelId) & " " & NameOf_(doc, c2.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()))
+        Assert.Equal("First Floor Roof", ElementName(doc, c2.LevelId) & " " & ElementName(doc, c2.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()))
 
         Dim floor = Elements(Of Floor)(doc).Single()
         Assert.Equal(firstFloor, floor.LevelId)
@@ -68,12 +64,12 @@ Public Class RcbxImportTests
 
         Dim lineLoads = Elements(Of LineLoad)(doc)
         Assert.Equal({"(1,1,3.5)-(5,1,3.5) -10000 Dead Load", "(1,4,3.5)-(5,4,3.5) -5000 Live Load"},
-                     lineLoads.Select(Function(l) Metres(l.StartPoint) & "-" & Metres(l.EndPoint) & " " & l.ForceVector1.Z & " " & NameOf_(doc, l.LoadCaseId)))
+                     lineLoads.Select(Function(l) Metres(l.StartPoint) & "-" & Metres(l.EndPoint) & " " & l.ForceVector1.Z & " " & ElementName(doc, l.LoadCaseId)))
         Dim pointLoads = Elements(Of PointLoad)(doc)
         Assert.Equal({"(4.5,2.5,3.5) -65617 Dead Load", "(1.5,3.5,3.5) -49213 LoadCase12"},
-                     pointLoads.Select(Function(p) Metres(p.Point) & " " & Math.Round(p.ForceVector.Z) & " " & NameOf_(doc, p.LoadCaseId)))
+                     pointLoads.Select(Function(p) Metres(p.Point) & " " & Math.Round(p.ForceVector.Z) & " " & ElementName(doc, p.LoadCaseId)))
         Dim pressures = Elements(Of AreaLoad)(doc)
-        Assert.Equal({"-457.2 Dead Load", "-762 Live Load"}, pressures.Select(Function(a) Math.Round(a.ForceVector1.Z, 1) & " " & NameOf_(doc, a.LoadCaseId)))
+        Assert.Equal({"-457.2 Dead Load", "-762 Live Load"}, pressures.Select(Function(a) Math.Round(a.ForceVector1.Z, 1) & " " & ElementName(doc, a.LoadCaseId)))
         Assert.All(lineLoads.Cast(Of LoadBase).Concat(pointLoads).Concat(pressures), Sub(l) Assert.Equal(panel.Id, l.HostElementId))
 
         Assert.Equal(20, Elements(Of LoadCase)(doc).Count)

@@ -98,31 +98,30 @@ Public Class SlabsImportTests
                                Assert.Equal("Import successful.", Form1.RichTextBox1.Text)
                            End Sub)
         Assert.Empty(Messages)
-        Dim nameOfId = Function(id As ElementId) doc.GetElement(id).Name
         Dim mat = Named(Of Autodesk.Revit.DB.Material)(doc, "Branorio_MaterialC")
         Assert.Equal("9144000 0.2", Math.Round(mat.get_Parameter(BuiltInParameter.PHY_MATERIAL_PARAM_YOUNG_MOD1).AsDouble()) & " " & Math.Round(mat.get_Parameter(BuiltInParameter.PHY_MATERIAL_PARAM_POISSON_MOD1).AsDouble(), 6))
 
         Assert.Equal({"Level 1 -3.5", "Level 2 0", "Level 3 3"}, Elements(Of Level)(doc).OrderBy(Function(l) l.Elevation).Select(Function(l) l.Name & " " & Metres(l.Elevation)))
         Assert.Equal({"MC_WALL_200 Level 1 (0,0,0)-(0,5,0) 0.2 3.5", "MC_WALL_250 Level 1 (6,0,0)-(6,5,0) 0.25 3.5"},
-                     Elements(Of Wall)(doc).Select(Function(w) w.WallType.Name & " " & nameOfId(w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.WallType.GetCompoundStructure().GetLayers()(0).Width) & " " & Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble())))
+                     Elements(Of Wall)(doc).Select(Function(w) w.WallType.Name & " " & ElementName(doc, w.LevelId) & " " & Metres(CType(w.Location, LocationCurve).Curve) & " " & Metres(w.WallType.GetCompoundStructure().GetLayers()(0).Width) & " " & Metres(w.get_Parameter(BuiltInParameter.WALL_USER_HEIGHT_PARAM).AsDouble())))
         Dim instances = Elements(Of FamilyInstance)(doc)
         Assert.Equal({"C1 Concrete-Rectangular-Column Level 1 Level 2 (3,0,0) 0.4", "C2 Concrete-Round-Column Level 2 Level 3 (3,5,0) 0.5"},
-                     instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & nameOfId(c.LevelId) & " " & nameOfId(c.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Column).Select(Function(c) c.Symbol.Name & " " & c.Symbol.FamilyName & " " & ElementName(doc, c.LevelId) & " " & ElementName(doc, c.get_Parameter(BuiltInParameter.FAMILY_TOP_LEVEL_PARAM).AsElementId()) & " " & Metres(CType(c.Location, LocationPoint).Point) & " " & Metres(c.Symbol.LookupParameter("b").AsDouble())))
         Dim c1 = instances.Single(Function(i) i.Symbol.Name = "C1")
         Assert.Equal("0.6 0.5236", Metres(c1.Symbol.LookupParameter("h").AsDouble()) & " " & Math.Round(CType(c1.Location, LocationPoint).Rotation, 4))
         Assert.Equal({"MC_BEAM_300-500 Level 2 (0,0,0)-(6,0,0)", "MC_BEAM_300-600 Level 2 (0,5,0)-(6,5,0)"},
-                     instances.Where(Function(i) i.StructuralType = StructuralType.Beam).Select(Function(b) b.Symbol.Name & " " & nameOfId(b.LevelId) & " " & Metres(CType(b.Location, LocationCurve).Curve)))
+                     instances.Where(Function(i) i.StructuralType = StructuralType.Beam).Select(Function(b) b.Symbol.Name & " " & ElementName(doc, b.LevelId) & " " & Metres(CType(b.Location, LocationCurve).Curve)))
 
         Dim floor = Elements(Of Floor)(doc).Single()
-        Assert.Equal("MC_FLOOR_200 0.2 Level 2 (0,0,0) (6,0,0) (6,5,0) (0,5,0)", floor.FloorType.Name & " " & Metres(floor.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & nameOfId(floor.LevelId) & " " & Metres(floor.Profile.Single()))
+        Assert.Equal("MC_FLOOR_200 0.2 Level 2 (0,0,0) (6,0,0) (6,5,0) (0,5,0)", floor.FloorType.Name & " " & Metres(floor.FloorType.GetCompoundStructure().GetLayers()(0).Width) & " " & ElementName(doc, floor.LevelId) & " " & Metres(floor.Profile.Single()))
         Dim panel = AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(doc).GetAssociatedElementId(floor.Id)
 
         Dim lineLoad = Elements(Of LineLoad)(doc).Single()
-        Assert.Equal("(1,1,0)-(5,1,0) -10000 Dead Load", Metres(lineLoad.StartPoint) & "-" & Metres(lineLoad.EndPoint) & " " & lineLoad.ForceVector1.Z & " " & nameOfId(lineLoad.LoadCaseId))
+        Assert.Equal("(1,1,0)-(5,1,0) -10000 Dead Load", Metres(lineLoad.StartPoint) & "-" & Metres(lineLoad.EndPoint) & " " & lineLoad.ForceVector1.Z & " " & ElementName(doc, lineLoad.LoadCaseId))
         Dim pointLoad = Elements(Of PointLoad)(doc).Single()
-        Assert.Equal("(4.5,2.5,0) -65617 Live Load", Metres(pointLoad.Point) & " " & Math.Round(pointLoad.ForceVector.Z) & " " & nameOfId(pointLoad.LoadCaseId))
+        Assert.Equal("(4.5,2.5,0) -65617 Live Load", Metres(pointLoad.Point) & " " & Math.Round(pointLoad.ForceVector.Z) & " " & ElementName(doc, pointLoad.LoadCaseId))
         Dim areaLoad = Elements(Of AreaLoad)(doc).Single()
-        Assert.Equal("(1,1,0) (2,1,0) (2,2,0) (1,2,0) -1524 Dead Load", Metres(areaLoad.GetLoops().Single()) & " " & Math.Round(areaLoad.ForceVector1.Z) & " " & nameOfId(areaLoad.LoadCaseId))
+        Assert.Equal("(1,1,0) (2,1,0) (2,2,0) (1,2,0) -1524 Dead Load", Metres(areaLoad.GetLoops().Single()) & " " & Math.Round(areaLoad.ForceVector1.Z) & " " & ElementName(doc, areaLoad.LoadCaseId))
         Assert.All({lineLoad.HostElementId, pointLoad.HostElementId, areaLoad.HostElementId}, Sub(h) Assert.Equal(panel, h))
     End Sub
 
