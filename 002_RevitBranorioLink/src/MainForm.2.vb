@@ -79,7 +79,8 @@ Partial Public Class MainForm
                 End If
 
 
-                ' A nonzero code skips element creation but still reaches the commit below.
+                ' A nonzero code skips element creation and rolls back what the reader made.
+                If BuildingError <> 0 Then t3.RollBack()
                 If BuildingError = 0 Then
                     'Create the Revit R/C Building (Buildings, Levels, StoryWalls, Floor, Columns, StructuralLocal, MEP groups)
                     Dim MyTask As Task(Of Integer) = Module_RCBuilding.CreateElements_fromRCBuilding()
@@ -96,6 +97,7 @@ Partial Public Class MainForm
 
                 'We have generated an exception... but what we create thanks to the RCB geometry generation? -> RollBack
                 t3.RollBack()
+                MessageBox.Show(ex.Message)
 
             End Try
 

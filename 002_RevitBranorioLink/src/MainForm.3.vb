@@ -65,8 +65,9 @@ Partial Public Class MainForm
                     '--------------------------------
                     'Evaluating the results
                     If nStatus <> 0 Then
-                        ' A nonzero status skips element creation; the transaction is still
-                        ' started and gets committed below.
+                        ' A nonzero status skips element creation and rolls back what the reader
+                        ' made, such as the levels.
+                        t.RollBack()
                         Exit Try
                     End If
 
@@ -76,6 +77,7 @@ Partial Public Class MainForm
                     Me.EnableMainForm()
 
                     t.RollBack()
+                    MessageBox.Show(ex.Message)
                 End Try
 
                 ' After RollBack the status is no longer Started, so a commit only follows a run

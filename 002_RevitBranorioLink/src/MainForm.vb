@@ -48,9 +48,11 @@ Partial Public Class MainForm
             Else
                 ImportRCBDatafile_2016(selectedFileName, nError)
             End If
-            ' A nonzero reader error skips element creation, but the transaction is still
-            ' committed.
-            If Not nError = 0 Then GoTo DONE
+            ' A nonzero reader error skips element creation and rolls back what the reader made.
+            If Not nError = 0 Then
+                curTransaction_1.RollBack()
+                GoTo DONE
+            End If
             '--------------------------------------------------------------------------------------------
             '   Create elements
             '--------------------------------------------------------------------------------------------
@@ -60,13 +62,14 @@ DONE:
             '  End transaction
             '--------------------------------------------------------------------------------------------
             ' End the transaction
-            curTransaction_1.Commit()
+            If Not curTransaction_1.GetStatus() = TransactionStatus.RolledBack Then curTransaction_1.Commit()
         Catch ex As Exception
             ' Any exception rolls back the whole import and re-enables the form before the final
             ' cleanup below.
             EnableMainForm()
             Form1.ErrorReportButton.Visible = False
             curTransaction_1.RollBack()
+            MessageBox.Show(ex.Message)
         End Try
 
         ' The error report button is hidden on every path.

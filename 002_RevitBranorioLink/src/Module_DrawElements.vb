@@ -211,12 +211,12 @@ Module Module_DrawElements
         If lineloadType Is Nothing Then
             Try
                 lineloadType = AvailableLineloadType(1).Duplicate(lineloadlabel)
+                nAvailableLineloadType += 1
+                ReDim Preserve AvailableLineloadType(nAvailableLineloadType)
+                AvailableLineloadType(nAvailableLineloadType) = lineloadType
             Catch ex As Exception
                 Dim error1 = ex
             End Try
-            nAvailableLineloadType += 1
-            ReDim Preserve AvailableLineloadType(nAvailableLineloadType)
-            AvailableLineloadType(nAvailableLineloadType) = lineloadType
         End If
 
         Dim eLineload As LineLoad = Nothing
@@ -653,9 +653,8 @@ Module Module_DrawElements
 
             revPanel = AnalyticalPanel.Create(project.Document, loop1)
             revPanel.StructuralRole = AnalyticalStructuralRole.StructuralRolePanel
-            ' WALLS(iwall).type must be a filled slot (1 or more) here, since it is used without a
-            ' check.
-            revPanel.MaterialId = AvailableMaterialConcreteType(WALLS(iwall).type).Id
+            ' Type 0 leaves the panel's material unchanged, as for the wall below.
+            If WALLS(iwall).type > 0 Then revPanel.MaterialId = AvailableMaterialConcreteType(WALLS(iwall).type).Id
             revPanel.Thickness = CType(thickness, Double)
 
             If NewWall Is Nothing Then
@@ -777,7 +776,7 @@ Module Module_DrawElements
             ' when the floor came back as Nothing.
             SLABS(islab).CreatedRevitElement = revPanel
             revPanel.StructuralRole = AnalyticalStructuralRole.StructuralRolePanel
-            revPanel.MaterialId = AvailableMaterialConcreteType(SLABS(islab).type).Id
+            If SLABS(islab).type > 0 Then revPanel.MaterialId = AvailableMaterialConcreteType(SLABS(islab).type).Id
 
             If newFloor Is Nothing Then
                 MessageBox.Show("Creating floor failed: slab no. " & islab.ToString)
@@ -945,7 +944,7 @@ Module Module_DrawElements
                     Dim revPanel As AnalyticalPanel = AnalyticalPanel.Create(project.Document, Loop1)
                     SLABS(islab).CreatedRevitElement = revPanel
                     revPanel.StructuralRole = AnalyticalStructuralRole.StructuralRolePanel
-                    revPanel.MaterialId = AvailableMaterialConcreteType(SLABS(islab).type).Id
+                    If SLABS(islab).type > 0 Then revPanel.MaterialId = AvailableMaterialConcreteType(SLABS(islab).type).Id
                     revPanel.Thickness = CType(thickness, Double)
 
                     If Not newFloor Is Nothing Then
@@ -1415,9 +1414,8 @@ Module Module_DrawElements
             pLoadWall.StructuralRole = AnalyticalStructuralRole.StructuralRoleColumn
             pLoadWall.SectionTypeId = columnType.Id
 
-            ' COLUMNS(icol).type must be a filled slot (1 or more) of
-            ' AvailableMaterialConcreteType, since it is used here without the check made above.
-            pLoadWall.MaterialId = AvailableMaterialConcreteType(COLUMNS(icol).type).Id
+            ' Type 0 leaves the member's material unchanged, as in the check made above.
+            If COLUMNS(icol).type > 0 Then pLoadWall.MaterialId = AvailableMaterialConcreteType(COLUMNS(icol).type).Id
             AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(project.Document).AddAssociation(pLoadWall.Id, familyInstance1.Id)
 
             ' Angle is in degrees, so 90 gives π/2 rad. The physical column is turned about the
@@ -1861,6 +1859,7 @@ Module Module_DrawElements
                     Catch ex As Exception
                         Dim error1 = ex
                     End Try
+                    If mat Is Nothing Then Continue For
 
                     nAvailableMaterialConcreteType += 1
                     ReDim Preserve AvailableMaterialConcreteType(nAvailableMaterialConcreteType)

@@ -38,14 +38,12 @@ Module Module_ModelSettings
         ' = 0 the grid takes the Fps branch and the RCBuilding defaults apply.
         UNITS = 0 'set to Imperial Unit
         If itype = ExportImportType.RCBuilding Then
+            ' This re-dims Material.LoadCaseLabels, LoadCombLabels and LoadCombFactors and blanks
+            ' entries 1 to the maximum, so it runs before SetMaterialProperties_RCBUILDING fills
+            ' them from the defaults and the settings files.
+            SetLoadCombinationAndLoadCase(LCASE_MAX_RCBuilding)
             SetMaterialProperties_RCBUILDING()
             SetGridSize()
-            ' This re-dims Material.LoadCaseLabels, LoadCombLabels and LoadCombFactors and blanks
-            ' entries 1 to the maximum. The labels and factors that
-            ' SetMaterialProperties_RCBUILDING just filled, including those read from the settings
-            ' files, are therefore not kept. LoadCaseNature and LoadCombEnvelope keep their
-            ' values.
-            SetLoadCombinationAndLoadCase(LCASE_MAX_RCBuilding)
         End If
 
         ' Only the first call resolves DATA_DIR. The file's last line wins, since each read
@@ -477,8 +475,8 @@ Module Module_ModelSettings
     Public Function is_orthogonal(ByVal ptA As PointF, ByVal ptB As PointF, ByVal ptC As PointF) As Boolean
         'determine if two Vectors AB and BC are orthogonal
 
-        If (ptB.X - ptA.X) * (ptB.X - ptC.X) + (ptB.Y - ptA.Y) * _
-            (ptB.Y - ptC.Y) < ZERO Then
+        If Abs((ptB.X - ptA.X) * (ptB.X - ptC.X) + (ptB.Y - ptA.Y) * _
+            (ptB.Y - ptC.Y)) <= ZERO Then
             is_orthogonal = True
         Else
             is_orthogonal = False
@@ -538,8 +536,7 @@ Module Module_ModelSettings
             Material.BasicAstBtm = 0.0 '(mm2)
             Material.BasicAstTop = 0.0
             ' Index 6 gives BeamStiffFactor 4.0 via SetBeamStiffnessFactor. ReadMaterialDefaults
-            ' may later replace the index from form3.1st without this routine recomputing the
-            ' factor.
+            ' may later replace the index from form3.1st and recompute the factor.
             Material.BeamStiffFactorIndex = 6
             SetBeamStiffnessFactor()
             Material.BeamTorsionInclude = 0
@@ -894,7 +891,7 @@ Module Module_ModelSettings
                 F_value = sr.ReadLine : Material.SlabAstCompress = F_value
                 F_value = sr.ReadLine : Material.BeamCover = F_value
                 F_value = sr.ReadLine : Material.BeamAstCompress = F_value
-                F_value = sr.ReadLine : Material.BeamStiffFactorIndex = F_value
+                F_value = sr.ReadLine : Material.BeamStiffFactorIndex = F_value : SetBeamStiffnessFactor()
                 F_value = sr.ReadLine : Material.LoadCombMs = F_value
                 F_value = sr.ReadLine : Material.LoadCombMs1 = F_value
                 F_value = sr.ReadLine : Material.IeffMethod = F_value
@@ -1254,21 +1251,20 @@ Module Module_ModelSettings
 
     ''' <summary>
     ''' Deletes every level except those named exactly "Level 1" and "Level 2". Deleting needs an
-    ''' open Revit transaction. The whole loop sits in one Try, so the first failed delete silently
-    ''' stops the rest.
+    ''' open Revit transaction. A level that cannot be deleted is skipped silently.
     ''' </summary>
     Public Sub deleteAllLevels()
         Dim levelElements As IList(Of Element) = (New FilteredElementCollector(Command.rvtDoc.Document)).OfClass(GetType(Level)).ToElements()
         Dim item As Element
-        Try
-            For Each item In levelElements
+        For Each item In levelElements
+            Try
                 Dim lvl As Level = CType(item, Level)
                 If lvl IsNot Nothing AndAlso lvl.Name <> "Level 2" AndAlso lvl.Name <> "Level 1" Then
                     Command.rvtDoc.Document.Delete(lvl.Id)
                 End If
-            Next
-        Catch ex As Exception
-        End Try
+            Catch ex As Exception
+            End Try
+        Next
     End Sub
     Public Sub deleteExistingRevitElements()
         Dim collector As FilteredElementCollector = New FilteredElementCollector(Command.rvtDoc.Document)
@@ -1332,7 +1328,7 @@ Module Module_ModelSettings
     End Sub
 
     ''' <summary>
-    ''' This follows the same pattern as deleteAllLevels: one failed delete ends the loop silently.
+    ''' One failed delete ends the loop silently.
     ''' Only instances are collected, not element types.
     ''' </summary>
     Public Sub deleteAllloadcase_category()
@@ -1392,7 +1388,7 @@ Module Module_ModelSettings
             ' When the family file is missing, nothing is loaded and no message is shown. Loading
             ' needs an open transaction.
             If [IO].File.Exists(filename) Then
-                If Command.rvtDoc.Document.LoadFamilySymbol(filename,
+                If Not Command.rvtDoc.Document.LoadFamilySymbol(filename,
                                     "") Then
                     MsgBox("Loading round column family symbol failed.", MsgBoxStyle.Critical)
                 End If
@@ -1415,7 +1411,7 @@ Module Module_ModelSettings
 
         While iterator.MoveNext()
             Dim obj As Object = iterator.Current
-            Dim symbol As FamilySymbol = TryCast(obj, FamilySymbol)
+            Dim symbol As FamilySymbol = TryCast(obj, FamilyInstance)?.Symbol
 
             If symbol IsNot Nothing AndAlso Not (symbol.Category Is Nothing) Then
                 If symbol.Family.Name = "Concrete-Round-Column" Then

@@ -109,12 +109,12 @@ Partial Module Module_RCBuilding
             For iLevel = 1 To NLEVEL
                 PrintLine(nFile, LEVELS(iLevel).Name)
                 ' Elevations are rounded to two decimals.
-                PrintLine(nFile, Math.Round(LEVELS(iLevel).Elevation, 2).ToString)
+                PrintLine(nFile, Math.Round(LEVELS(iLevel).Elevation, 2).ToString(Globalization.CultureInfo.InvariantCulture))
                 If iLevel < NLEVEL Then
                     ' The storey height is the next level's elevation minus this one, for example
                     ' 6.25 - 3.00 = 3.25. It is only positive when LEVELS is in ascending
                     ' elevation order. The top level gets 0.
-                    PrintLine(nFile, Math.Round((LEVELS(iLevel + 1).Elevation - LEVELS(iLevel).Elevation), 2))
+                    PrintLine(nFile, Math.Round((LEVELS(iLevel + 1).Elevation - LEVELS(iLevel).Elevation), 2).ToString(Globalization.CultureInfo.InvariantCulture))
                 Else
                     PrintLine(nFile, "0")
                 End If
@@ -260,10 +260,10 @@ Partial Module Module_RCBuilding
                     PrintLine(nFile, SRSbuffer)
                     For j = 1 To WALLS(i).nDoorWindows
                         SRSbuffer = ""
-                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).x0.ToString + ","
-                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).y0.ToString + ","
-                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).width.ToString + ","
-                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).height.ToString
+                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).x0.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).y0.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).width.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                        SRSbuffer = SRSbuffer + WALLS(i).DoorWindows(j).height.ToString(Globalization.CultureInfo.InvariantCulture)
                         PrintLine(nFile, SRSbuffer)
                     Next j
                 End If
@@ -325,8 +325,8 @@ Partial Module Module_RCBuilding
             Dim nq As Integer
             For nq = 1 To NLINELOAD
                 SRS = Str(nq) + "," + removeCommas(LINELOADS(nq).label) + ","
-                SRS = SRS + LINELOADS(nq).x1.ToString + "," + LINELOADS(nq).y1.ToString + "," + LINELOADS(nq).x2.ToString + "," + LINELOADS(nq).y2.ToString + ","
-                SRS = SRS + LINELOADS(nq).magnitute.ToString + ","
+                SRS = SRS + LINELOADS(nq).x1.ToString(Globalization.CultureInfo.InvariantCulture) + "," + LINELOADS(nq).y1.ToString(Globalization.CultureInfo.InvariantCulture) + "," + LINELOADS(nq).x2.ToString(Globalization.CultureInfo.InvariantCulture) + "," + LINELOADS(nq).y2.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                SRS = SRS + LINELOADS(nq).magnitute.ToString(Globalization.CultureInfo.InvariantCulture) + ","
                 ' Load cases are written one higher than stored, so loadcase 0 is written as " 1".
                 SRS = SRS + Str(LINELOADS(nq).loadcase + 1) + ","
                 SRS = SRS + Str(0) + ","
@@ -342,8 +342,8 @@ Partial Module Module_RCBuilding
 
             For nr = 1 To NPOINTLOAD
                 SRS = Str(nr) + "," + removeCommas(POINTLOADS(nr).label) + ","
-                SRS = SRS + POINTLOADS(nr).x.ToString + "," + POINTLOADS(nr).y.ToString + ","
-                SRS = SRS + POINTLOADS(nr).magnitute.ToString + ","
+                SRS = SRS + POINTLOADS(nr).x.ToString(Globalization.CultureInfo.InvariantCulture) + "," + POINTLOADS(nr).y.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                SRS = SRS + POINTLOADS(nr).magnitute.ToString(Globalization.CultureInfo.InvariantCulture) + ","
                 SRS = SRS + Str(POINTLOADS(nr).loadcase + 1) + ","
                 SRS = SRS + Str(0) + ","
                 SRS = SRS + Str(NLEVEL - POINTLOADS(nr).levelID) 'Using Struct level numbering
@@ -370,7 +370,7 @@ Partial Module Module_RCBuilding
                 SRS = Str(iLoadcase) + "," + removeCommas(Material.LoadCombLabels(iLoadcase)) + ","
                 SRSbuffer = ""
                 For iFactor = 1 To LCASE_MAX_RCBuilding
-                    SRSbuffer = SRSbuffer + Material.LoadCombFactors(iLoadcase, iFactor).ToString + ","
+                    SRSbuffer = SRSbuffer + Material.LoadCombFactors(iLoadcase, iFactor).ToString(Globalization.CultureInfo.InvariantCulture) + ","
                 Next iFactor
                 SRS = SRS + SRSbuffer
                 SRS = SRS.Remove(SRS.Length - 1, 1)
@@ -441,7 +441,7 @@ Partial Module Module_RCBuilding
                     PrintLine(nFile, SRS)
                     PrintLine(nFile, NLEVEL - AREALOADS(nAreaLoad).levelID) 'Using Struct level numbering
                     SRS = ""
-                    SRS = SRS + AREALOADS(nAreaLoad).magnitute.ToString + ","
+                    SRS = SRS + AREALOADS(nAreaLoad).magnitute.ToString(Globalization.CultureInfo.InvariantCulture) + ","
                     SRS = SRS + Str(AREALOADS(nAreaLoad).loadcase) + ","
                     SRS = SRS + " ,"
                     ' " ," is appended and its last character cut, so magnitude 5 with loadcase 2
@@ -509,9 +509,9 @@ Partial Module Module_RCBuilding
                 SRS = "0,"
                 SRS = SRS + ConcreteMaterial(i) + ","
                 ' Ec is multiplied by 1000, so 30 is written as 30000.
-                SRS = SRS + (Ec(i) * 1000).ToString + ","
-                SRS = SRS + Poisson_concrete(i).ToString + ","
-                SRS = SRS + Unit_Weight_concrete(i).ToString
+                SRS = SRS + (Ec(i) * 1000).ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                SRS = SRS + Poisson_concrete(i).ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                SRS = SRS + Unit_Weight_concrete(i).ToString(Globalization.CultureInfo.InvariantCulture)
                 PrintLine(nFile, SRS)
             Next i
             PrintLine(nFile, "#")
@@ -521,7 +521,7 @@ Partial Module Module_RCBuilding
                 ' The strength line is empty when the element index is 0. Otherwise it is strength
                 ' × 1000 with two decimals, for example 32 becomes "32000.00".
                 If iConcreteMaterialTypes(i, 3) <> 0 Then
-                    SRS2 = (Strength_concrete(i) * 1000).ToString("0.00")
+                    SRS2 = (Strength_concrete(i) * 1000).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
                 End If
                 PrintLine(nFile, SRS2)
             Next i
@@ -529,11 +529,14 @@ Partial Module Module_RCBuilding
             FileClose(nFile)
 
         Catch ex As Exception
-            ' Any exception closes the file and is then discarded, and the lines already written
+            ' Any exception closes the file, is shown and sets ierr; the lines already written
             ' stay in the file.
             FileClose(nFile)
+            ierr = 1
+            MessageBox.Show(ex.Message)
+            Exit Sub
         End Try
-        ' This message runs whether or not the Try block finished.
+        ' This message runs only when the Try block finished.
         Form1.RichTextBox1.Clear()
         Form1.RichTextBox1.Text = "Export successfully."
     End Sub

@@ -27,7 +27,7 @@ Partial Module Module_RCBuilding
             str = sr.ReadLine
             ' Only the first line is checked, and the text may appear anywhere in it. The model
             ' has already been reset before this check, so a rejected file leaves it reset.
-            If Not (str.Contains("BUILDING 2000")) Then
+            If str Is Nothing OrElse Not (str.Contains("BUILDING 2000")) Then
                 MessageBox.Show("File is not R/C Building data file.", "Error", MessageBoxButtons.OK)
                 ierr = 1
                 Return
@@ -635,10 +635,11 @@ Partial Module Module_RCBuilding
                     fields = LTrim(sr.ReadLine).Split(""""c)
 
                     m = 0
+                    arr = {"", "", "", "", ""}
                     For jj = 1 To fields.Length
                         If fields(jj - 1) <> "" And fields(jj - 1) <> "," Then
                             m = m + 1
-                            ReDim Preserve arr(m)
+                            If m > 4 Then ReDim Preserve arr(m)
                             arr(m) = fields(jj - 1)
                         End If
                     Next jj

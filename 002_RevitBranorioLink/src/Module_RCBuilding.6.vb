@@ -56,8 +56,12 @@ Partial Module Module_RCBuilding
                     Exit For
                 End If
             Next j
-            ' Height is the gap between the two levels, e.g. 3.5 - 0.0 = 3.5 in LEVELS units. If
-            ' no level matched, ilevel and ilevel2 keep the previous wall's levels.
+            ' A wall on no level, or on the top level, has no level above it and is not made.
+            If idx = 0 OrElse idx = NLEVEL Then
+                MessageBox.Show("Creating wall failed: wall no. " & i.ToString)
+                Continue For
+            End If
+            ' Height is the gap between the two levels, e.g. 3.5 - 0.0 = 3.5 in LEVELS units.
             WALLS(i).Height = LEVELS(j + 1).Elevation - LEVELS(j).Elevation
             CreateWall(ilevel, ilevel2, i, Command.rvtDoc)
         Next i
@@ -234,9 +238,8 @@ Partial Module Module_RCBuilding
         cnt_pbar = 0
 
         For i = 1 To NSLAB
-            ' The first slab with no profile ends the whole pass, so no later slab gets pressure
-            ' loads, even one that has a profile.
-            If SLABS(i).nProfile = 0 Then Return False
+            ' A slab with no profile gets no pressure loads; the pass goes on to the next slab.
+            If SLABS(i).nProfile = 0 Then Continue For
             If Math.Abs(Int(i * 10 / NSLAB) - (i * 10 / NSLAB)) <= (100.0 / NSLAB) Then
                 Debug.Print("Creating beam #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NSLAB) : progress.Report(percent)
@@ -281,8 +284,8 @@ Partial Module Module_RCBuilding
                 If Not progress Is Nothing Then percent = Int(100 * i / NCOL) : progress.Report(percent)
             End If
 
-            ' An exception while placing a column is swallowed, so one failing column does not
-            ' stop the rest.
+            ' An exception while placing a column, e.g. one on the top level, is reported, and
+            ' one failing column does not stop the rest.
             Try
                 If COLUMNS(i).Shape = Shape.Circular Then
                     ' A column is skipped when no family symbol was found for its shape. A shape
@@ -303,6 +306,7 @@ Partial Module Module_RCBuilding
                 Next j
                 Call CreateColumn(ilevel, ilevel2, i, Command.rvtDoc)
             Catch ex As Exception
+                MessageBox.Show("Creating column failed: column no. " + i.ToString)
             End Try
 
 
@@ -335,9 +339,10 @@ Partial Module Module_RCBuilding
             ' which is feet.
             elevLevel = (LEVELS(p).Elevation) / (factor_Foot2Meter)
             For Each iLevel In iRevitLevels
-                ' Matching uses exact equality, so a level whose elevation differs by any rounding
-                ' is not reused here and is handled by the next loop.
-                If elevLevel = iLevel.Elevation Then
+                ' Matching uses exact equality at single precision, so a level whose elevation
+                ' differs by more than that rounding is not reused here and is handled by the next
+                ' loop.
+                If elevLevel = CSng(iLevel.Elevation) Then
                     LEVELS(p).Level = iLevel
                     ' The " - RC" suffix keeps names apart while levels are being matched, since
                     ' Revit rejects two levels with the same name. The plain names are set further
@@ -377,16 +382,17 @@ Partial Module Module_RCBuilding
             End If
         Next
 
+        ' Only project levels that matched nothing and were not reused are left in this list.
+        ' They go before the renaming, so their names are free for the imported levels.
+        For Each unusedLevel In iRevitLevels
+            Command.rvtDoc.Document.Delete(unusedLevel.Id)
+        Next
+
         For i = 1 To NLEVEL
             ' From here on LEVELS(i).ID equals i. The element passes compare each levelID against
             ' these values.
             LEVELS(i).ID = i
             LEVELS(i).Level.Name = LEVELS(i).Name
-        Next
-
-        ' Only project levels that matched nothing and were not reused are left in this list.
-        For Each unusedLevel In iRevitLevels
-            Command.rvtDoc.Document.Delete(unusedLevel.Id)
         Next
 
     End Sub

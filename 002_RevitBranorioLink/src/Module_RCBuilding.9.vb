@@ -4,7 +4,7 @@ Imports Autodesk.Revit.DB
 Imports System.Math
 Imports Autodesk.Revit.UI.Selection
 
-Module Module_RCBuilding
+Partial Module Module_RCBuilding
     ''' <summary>
     ''' Creates load cases, combinations and materials, then each checked element type in a fixed
     ''' order, then rotates columns.

@@ -249,7 +249,7 @@ Partial Module Module_ReadElements
                 Dim StructuralMaterialClass As String = beamMat.MaterialClass
 
                 ' If concrete material
-                If beamMatStrength.StorageType = StorageType.Integer OrElse StructuralMaterialClass.Contains("Concrete") Then
+                If (beamMatStrength IsNot Nothing AndAlso beamMatStrength.StorageType = StorageType.Integer) OrElse StructuralMaterialClass.Contains("Concrete") Then
                     ' Get from concrete material
                     BEAMS(NBEAM).Material.Type = MaterialType.Concrete
                     Dim poisson As Double, mElast As Double, uWeight As Double, mStrength As Double, mTGrad As Double
@@ -260,7 +260,7 @@ Partial Module Module_ReadElements
                     BEAMS(NBEAM).Material.Poisson = poisson
                     BEAMS(NBEAM).Material.UnitWeight = uWeight * factor_UnitWeight  '' convert from foot to meter
                     BEAMS(NBEAM).Material.Strength = (mStrength / (10 ^ 6 * factor_Foot2Meter))
-                ElseIf beamMatStrength.StorageType = StorageType.Double Then
+                ElseIf beamMatStrength Is Nothing OrElse beamMatStrength.StorageType = StorageType.Double Then
                     ' A non-concrete beam is logged with its beam index but still kept in BEAMS,
                     ' with material type NotKnown.
                     Errorlist.Add(New ErrorList_Structure(Enum_StructureType.BEAM, fam.Id.Value.ToString, ErrorDescription.Not_Concrete_Material_Error, NBEAM))
@@ -286,7 +286,7 @@ Partial Module Module_ReadElements
 
     Public Sub readElements_Lineload()
         Dim lineloadCtgFilter As New ElementCategoryFilter(BuiltInCategory.OST_LineLoads)
-        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(lineloadCtgFilter).ToElements
+        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(lineloadCtgFilter).WhereElementIsNotElementType.ToElements
 
         Dim error_count As Integer = 0
         Dim error_list As String = ""
@@ -375,7 +375,7 @@ Partial Module Module_ReadElements
 
     Public Sub readElements_Pointload()
         Dim lineloadCtgFilter As New ElementCategoryFilter(BuiltInCategory.OST_PointLoads)
-        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(lineloadCtgFilter).ToElements
+        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(lineloadCtgFilter).WhereElementIsNotElementType.ToElements
 
         Dim error_count As Integer = 0
         Dim error_list As String = ""

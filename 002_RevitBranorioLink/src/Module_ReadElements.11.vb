@@ -16,7 +16,7 @@ Partial Module Module_ReadElements
         'fiter categories of the "FloorCoveringsAndAreaLoads"
         Dim CatId_AreaLoad As Int64 = -2005203
         Dim myOutlineCatFilter As New ElementCategoryFilter(CatId_AreaLoad)
-        Dim ListOfElements As Collections.Generic.IList(Of Element) = New FilteredElementCollector(Command.rvtDoc.Document).WherePasses(myOutlineCatFilter).ToElements
+        Dim ListOfElements As Collections.Generic.IList(Of Element) = New FilteredElementCollector(Command.rvtDoc.Document).WherePasses(myOutlineCatFilter).WhereElementIsNotElementType.ToElements
 
         Dim ErrNum As Int32 = 0
         Dim ErrList = ""
@@ -41,6 +41,7 @@ Partial Module Module_ReadElements
             If lstlst_pts Is Nothing OrElse lstlst_pts.Count = 0 Then GoTo skeepOutlineADD
 
             'Get level ID
+            levelID = 0
             Dim myLevel As Level = e.Document.GetElement(e.LevelId)
             ' If the load has no level of its own, the host element's level is used.
             If myLevel Is Nothing AndAlso myAreaLoad.IsHosted AndAlso myAreaLoad.HostElementId IsNot Nothing Then myLevel = e.Document.GetElement(e.Document.GetElement(myAreaLoad.HostElementId).LevelId)
@@ -126,8 +127,14 @@ skeepOutlineADD:
                 If e.Category.Name.Contains("Doors") Or e.Category.Name.Contains("Rectangular Straight Wall Opening") Then
 
                     Dim myOpen As FamilyInstance = TryCast(e, FamilyInstance)
-                    Dim ElementLocation As LocationCurve
-                    ElementLocation = CType(myOpen.Location, LocationCurve)
+                    Dim ElementLocation As LocationPoint
+                    ElementLocation = CType(myOpen.Location, LocationPoint)
+                    ' A door's location is the middle of its sill; its two lower corners lie half
+                    ' the door width either side along the hand direction.
+                    Dim dwWidth As Double = myOpen.Symbol.get_Parameter(BuiltInParameter.DOOR_WIDTH).AsDouble
+                    Dim dwHeight As Double = myOpen.Symbol.get_Parameter(BuiltInParameter.DOOR_HEIGHT).AsDouble
+                    Dim dwEnd0 As XYZ = ElementLocation.Point - myOpen.HandOrientation * (dwWidth / 2)
+                    Dim dwEnd1 As XYZ = ElementLocation.Point + myOpen.HandOrientation * (dwWidth / 2)
 
                     NDoorWindow += 1
                     ReDim Preserve DoorWindow(NDoorWindow)
@@ -135,13 +142,22 @@ skeepOutlineADD:
                     ' The host id is later matched against WALLS().RevitElementNo to attach the
                     ' opening.
                     DoorWindow(NDoorWindow).hostID = myOpen.Host.Id.Value 'external wall
-                    'middle and lower points  
-                    DoorWindow(NDoorWindow).x1 = (ElementLocation.Curve.GetEndPoint(0).X * factor_Foot2Meter)
-                    DoorWindow(NDoorWindow).y1 = (ElementLocation.Curve.GetEndPoint(0).Y * factor_Foot2Meter)
-                    DoorWindow(NDoorWindow).z1 = (ElementLocation.Curve.GetEndPoint(0).Z * factor_Foot2Meter)
-                    DoorWindow(NDoorWindow).x2 = (ElementLocation.Curve.GetEndPoint(1).X * factor_Foot2Meter)
-                    DoorWindow(NDoorWindow).y2 = (ElementLocation.Curve.GetEndPoint(1).Y * factor_Foot2Meter)
-                    DoorWindow(NDoorWindow).z2 = (ElementLocation.Curve.GetEndPoint(1).Z * factor_Foot2Meter)
+                    'lower corners  
+                    DoorWindow(NDoorWindow).x1 = (dwEnd0.X * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).y1 = (dwEnd0.Y * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).z1 = (dwEnd0.Z * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).x2 = (dwEnd1.X * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).y2 = (dwEnd1.Y * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).z2 = (dwEnd1.Z * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).width = CSng(dwWidth * factor_Foot2Meter)
+                    DoorWindow(NDoorWindow).height = CSng(dwHeight * factor_Foot2Meter)
+                    ' Profile in metres: the two lower corners, then the two upper ones above them.
+                    DoorWindow(NDoorWindow).nPointProfile = 4
+                    ReDim DoorWindow(NDoorWindow).Profile(4)
+                    DoorWindow(NDoorWindow).Profile(1) = New XYZ(DoorWindow(NDoorWindow).x1, DoorWindow(NDoorWindow).y1, DoorWindow(NDoorWindow).z1)
+                    DoorWindow(NDoorWindow).Profile(2) = New XYZ(DoorWindow(NDoorWindow).x2, DoorWindow(NDoorWindow).y2, DoorWindow(NDoorWindow).z2)
+                    DoorWindow(NDoorWindow).Profile(3) = New XYZ(DoorWindow(NDoorWindow).x2, DoorWindow(NDoorWindow).y2, DoorWindow(NDoorWindow).z2 + DoorWindow(NDoorWindow).height)
+                    DoorWindow(NDoorWindow).Profile(4) = New XYZ(DoorWindow(NDoorWindow).x1, DoorWindow(NDoorWindow).y1, DoorWindow(NDoorWindow).z1 + DoorWindow(NDoorWindow).height)
 
                 End If
             End If
@@ -250,16 +266,15 @@ skeepOutlineADD:
                     Dim fi As FamilyInstance = TryCast(Command.rvtDoc.Document.GetElement(familyId), FamilyInstance)
                     If fi IsNot Nothing AndAlso fi.Category.Name = "Doors" Then
                         Dim point2 As XYZ = TryCast(fi.Location, LocationPoint).Point
-                        ' Doors use the full 3D distance to the wall start; windows use the
-                        ' horizontal distance only.
-                        Dim dis As Double = point2.DistanceTo(point1)
+                        ' Doors and windows use the horizontal distance to the wall start only.
+                        Dim dis As Double = Math.Sqrt(Math.Pow((point2.X - point1.X), 2) + Math.Pow((point2.Y - point1.Y), 2))
                         ' hasDoorWindow is set once, on the wall's first opening.
                         If WALLS(iw).nDoorWindows = 0 Then WALLS(iw).hasDoorWindow = 1
                         WALLS(iw).nDoorWindows += 1
                         ReDim Preserve WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows)
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).width = CSng(Math.Round(fi.Symbol.get_Parameter(BuiltInParameter.DOOR_WIDTH).AsDouble * factor_Foot2Meter, 3))
                         Dim Offset As Double = WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).width / 2
-                        WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).x0 = CSng(Math.Round((dis - Offset) * factor_Foot2Meter, 3))
+                        WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).x0 = CSng(Math.Round(dis * factor_Foot2Meter - Offset, 3))
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).height = CSng(Math.Round(fi.Symbol.get_Parameter(BuiltInParameter.DOOR_HEIGHT).AsDouble * factor_Foot2Meter, 3))
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).y0 = 0
                     End If
@@ -271,7 +286,7 @@ skeepOutlineADD:
                         ReDim Preserve WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows)
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).width = CSng(Math.Round(fi.Symbol.get_Parameter(BuiltInParameter.FAMILY_WIDTH_PARAM).AsDouble * factor_Foot2Meter, 3))
                         Dim Offset As Double = WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).width / 2
-                        WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).x0 = CSng(Math.Round((dis - Offset) * factor_Foot2Meter, 3))
+                        WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).x0 = CSng(Math.Round(dis * factor_Foot2Meter - Offset, 3))
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).height = CSng(Math.Round(fi.Symbol.get_Parameter(BuiltInParameter.FAMILY_HEIGHT_PARAM).AsDouble * factor_Foot2Meter, 3))
                         ' The sill height is the window's height above the wall start; a negative
                         ' difference leaves y0 at 0.

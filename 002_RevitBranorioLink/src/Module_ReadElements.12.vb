@@ -472,8 +472,9 @@ Partial Module Module_ReadElements
                 Dim icount As Integer = 0
 
                 For i = 1 To ncomponents
-                    ' Each component's factor is added into slot 0 of the combination's row, so
-                    ' that slot holds the sum. For example, factors 1.2 and 1.6 give 2.8.
+                    ' Each component's factor goes into its own slot of the combination's row,
+                    ' from slot 1. For example, factors 1.2 and 1.6 go to slots 1 and 2.
+                    icount += 1
                     Material.LoadCombFactors(nloadcomb, icount) += loadComb.GetComponents()(i - 1).Factor
                 Next
             End If

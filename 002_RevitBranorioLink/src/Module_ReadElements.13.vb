@@ -28,7 +28,7 @@ Partial Module Module_ReadElements
                     ' Concrete compression and yield stress are set only for their own asset
                     ' class, so the caller's defaults stay for other classes.
                     If strucuturalAssetClass = StructuralAssetClass.Concrete Then concCompress = StrucAsset.ConcreteCompression
-                    If strucuturalAssetClass = StructuralAssetClass.Metal Then yieldStress = StrucAsset.MinimumTensileStrength
+                    If strucuturalAssetClass = StructuralAssetClass.Metal Then yieldStress = StrucAsset.MinimumYieldStress
                 End If
             End If
         End If
@@ -84,7 +84,7 @@ Partial Module Module_ReadElements
                         End If
                         If i = 2 Then
                             xx0 = .x0 + .width
-                            yy0 = .y0 + .height
+                            yy0 = .y0
                             xx1 = .x0 + .width
                             yy1 = .y0 + .height
                         End If

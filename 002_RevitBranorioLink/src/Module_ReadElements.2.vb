@@ -16,6 +16,14 @@ Partial Module Module_ReadElements
             ' Coarse detail keeps the geometry to the basic outline used for the section.
             geoOptions.DetailLevel = ViewDetailLevel.Coarse
             Dim geometryElement As GeometryElement = elem.get_Geometry(geoOptions)
+            ' An unmodified instance wraps its geometry in a GeometryInstance, so its instance
+            ' geometry is read instead.
+            For Each geoObj As GeometryObject In geometryElement
+                If TypeOf geoObj Is GeometryInstance Then
+                    geometryElement = CType(geoObj, GeometryInstance).GetInstanceGeometry()
+                    Exit For
+                End If
+            Next
             Dim PointSet() As PointF = Nothing
             Dim Npoint As Integer = 0
             Dim Is_Rectangular = True
@@ -123,10 +131,10 @@ Partial Module Module_ReadElements
                 LevelTop = Nothing
             End Try
 
-            ' When the base level is missing both indices stay 0, so the column is recorded as a
-            ' single element.
+            ' When the base or top level is missing both indices stay 0, so the column is recorded
+            ' as a single element.
             Dim IDTop = 0, IDBase = 0
-            If Not LevelBase Is Nothing Then
+            If Not LevelBase Is Nothing And Not LevelTop Is Nothing Then
                 For ID_LEVEL As Integer = 1 To NLEVEL
                     ' Revit elevations are in feet and are converted before matching LEVELS within
                     ' ZERO. If several levels match, the last one wins. An index stays 0 when
@@ -192,7 +200,7 @@ Partial Module Module_ReadElements
                 End If
 
                 Dim LevelStart As Level = elem.Document.GetElement(elem.LevelId)
-                COLUMNS(NCOL).Height = Math.Abs(LevelStart.Elevation) * factor_Foot2Meter
+                COLUMNS(NCOL).Height = (geometryElement.GetBoundingBox().Max.Z - geometryElement.GetBoundingBox().Min.Z) * factor_Foot2Meter
                 ' The level id is looked up by the element's own level elevation, converted to
                 ' metres.
                 COLUMNS(NCOL).levelID = GetLevelID_fromRLEVELS(LevelStart.Elevation * factor_Foot2Meter)
@@ -234,21 +242,21 @@ Partial Module Module_ReadElements
                 For i As Int16 = 1 To 4
                     FloorList.Add(PRESSURE.y(i))
                 Next
-                ' From here icount counts the corners at the lowest y. This replaces the running
-                ' count the caller passed in.
+                ' From here nLowest counts the corners at the lowest y. The caller's running
+                ' count in icount is left as it is.
                 Dim minY As Single = MinValue(FloorList)
-                icount = 0
+                Dim nLowest As Integer = 0
                 Dim ID_Str As String = ""
                 For i As Int16 = 1 To 4
                     If PRESSURE.y(i) = minY Then
-                        icount = icount + 1
+                        nLowest = nLowest + 1
                         ID_Str += i.ToString + ","
                     End If
                 Next
                 ID_Str = ID_Str.Remove(ID_Str.Length - 1)
                 ' Exactly one lowest corner means a rotated outline. Two lowest corners mean an
                 ' edge lies along x, and the sides come from consecutive corners 1-2 and 2-3.
-                If Not icount = 1 Then GoTo GET_LENGTH
+                If Not nLowest = 1 Then GoTo GET_LENGTH
                 Dim AL(3) As Single
                 Dim Lo(3) As Single
                 Dim hash As New Hashtable()
@@ -401,10 +409,10 @@ CHECK_CROSS_SECTION_RECT:
                     COLUMNS(NCOL).Material.Poisson = CSng(Poissons_ratio)
                     COLUMNS(NCOL).Material.UnitWeight = CSng(density * factor_UnitWeight)
                     ' The storage type of the structural asset parameter decides the class.
-                    ' Integer is read as concrete with a compressive strength. Double is logged as
-                    ' a material error, but the record is kept. Any other storage type leaves Type
-                    ' unchanged.
-                    If Material_Class_param.StorageType = StorageType.Integer Then
+                    ' Integer or ElementId is read as concrete with a compressive strength. Double
+                    ' is logged as a material error, but the record is kept. Any other storage type
+                    ' leaves Type unchanged.
+                    If Material_Class_param.StorageType = StorageType.Integer OrElse Material_Class_param.StorageType = StorageType.ElementId Then
                         COLUMNS(NCOL).Material.Type = MaterialType.Concrete
                         ' Strength is scaled the same way as the modulus above.
                         COLUMNS(NCOL).Material.Strength =
@@ -493,16 +501,16 @@ CHECK_CROSS_SECTION_RECT:
                     FloorList.Add(PRESSURE.y(i))
                 Next
                 Dim minY As Single = MinValue(FloorList)
-                icount = 0
+                Dim nLowest As Integer = 0
                 Dim ID_Str As String = ""
                 For i As Int16 = 1 To 4
                     If PRESSURE.y(i) = minY Then
-                        icount = icount + 1
+                        nLowest = nLowest + 1
                         ID_Str += i.ToString + ","
                     End If
                 Next
                 ID_Str = ID_Str.Remove(ID_Str.Length - 1)
-                If Not icount = 1 Then GoTo GET_LENGTH2
+                If Not nLowest = 1 Then GoTo GET_LENGTH2
                 Dim AL(3) As Single
                 Dim Lo(3) As Single
                 Dim hash As New Hashtable()
@@ -620,7 +628,7 @@ CHECK_CROSS_SECTION_RECT2:
                         CSng(Youngs_modulus / (10 ^ 6 * factor_Foot2Meter))
                     COLUMNS(NCOL).Material.Poisson = CSng(Poissons_ratio)
                     COLUMNS(NCOL).Material.UnitWeight = CSng(density * factor_UnitWeight)
-                    If Material_Class_param.StorageType = StorageType.Integer Then
+                    If Material_Class_param.StorageType = StorageType.Integer OrElse Material_Class_param.StorageType = StorageType.ElementId Then
                         COLUMNS(NCOL).Material.Type = MaterialType.Concrete
                         COLUMNS(NCOL).Material.Strength =
                             CSng(concrete_compressive_strength / (10 ^ 6 * factor_Foot2Meter))

@@ -222,9 +222,9 @@ Partial Module Module_ReadElements
                                 SLABS(NSLAB).Material.type = MaterialType.NotKnown
                             End If
                             ' This relies on the order of the StorageType values: None is 0, so
-                            ' any other storage type counts as concrete here. Only an Integer
-                            ' storage sets a strength, and a Double storage is logged and marked
-                            ' unknown.
+                            ' any other storage type counts as concrete here. An Integer or
+                            ' ElementId storage sets a strength, and a Double storage is logged
+                            ' and marked unknown.
                             If matid.StorageType >= StorageType.Integer Then
 
                                 SLABS(NSLAB).Material.type = MaterialType.Concrete
@@ -237,7 +237,7 @@ Partial Module Module_ReadElements
                                 SLABS(NSLAB).Material.Poisson = Poisson 'Poisson = Poisson coef
                                 SLABS(NSLAB).Material.UnitWeight = UnitWeightKN * factor_UnitWeight 'UnitWeight = Specific Weight
 
-                                If matid.StorageType = StorageType.Integer Then
+                                If matid.StorageType = StorageType.Integer OrElse matid.StorageType = StorageType.ElementId Then
                                     SLABS(NSLAB).Material.Strength = FCM / (10 ^ 6 * factor_Foot2Meter) 'FCM = mean compressive strength of concrete
                                 ElseIf matid.StorageType = StorageType.Double Then
                                     Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Element, CStr(elem.Id.Value), ErrorDescription.MaterialNotDefined, NSLAB))

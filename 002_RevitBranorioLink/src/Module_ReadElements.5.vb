@@ -240,7 +240,7 @@ Partial Module Module_ReadElements
                                     If WALLS(i).DoorWindows(j + 1).height > WALLS(i).DoorWindows(j).height Then
                                         WALLS(i).DoorWindows(j).height = WALLS(i).DoorWindows(j + 1).height
                                     End If
-                                    WALLS(i).DoorWindows(j).width = WALLS(i).DoorWindows(j).width + (WALLS(i).DoorWindows(j + 1).width + diffl)
+                                    WALLS(i).DoorWindows(j).width = WALLS(i).DoorWindows(j).width + (WALLS(i).DoorWindows(j + 1).width - diffl)
                                     ArrayDeleteElement(WALLS(i).DoorWindows, j + 1)
                                     WALLS(i).nDoorWindows = WALLS(i).nDoorWindows - 1
                                     If WALLS(i).nDoorWindows = 0 Then

@@ -399,7 +399,7 @@ Partial Module Module_ReadElements
 
                         If addPtIndex >= 0 Then
                             refInnerTangent1 = tess(ii) - tess(ii - 1)
-                            listPoints.Add(tess(ii))
+                            listPoints.Add(tess(addPtIndex))
                             pt_tally = 0
                         End If
                     End If

@@ -196,7 +196,7 @@ Partial Module Module_ReadElements
                         apOpening.y0 = 0
                     End If
                     ' Pieces whose start lies outside the panel range are dropped.
-                    If apOpening.x0 < -ZERO OrElse apOpening.x0 > wp_width - ZERO OrElse apOpening.y0 < -ZERO OrElse apOpening.y0 > wp_height - ZERO Then
+                    If apOpening.x0 < -ZERO OrElse apOpening.x0 > wp_width - wp_minX - ZERO OrElse apOpening.y0 < -ZERO OrElse apOpening.y0 > wp_height - wp_minY - ZERO Then
                         Continue For
                     End If
                     apOpening.width = CSng(Math.Round(Math.Abs(maxX - minX), 2))

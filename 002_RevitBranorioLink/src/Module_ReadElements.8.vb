@@ -479,9 +479,9 @@ Partial Module Module_ReadElements
                                     Dim vAB As XYZ = A - B
                                     Dim vBC As XYZ = C - B
 
-                                    ' The corner at B must be an exact right angle, because the
-                                    ' dot product is compared with zero without tolerance.
-                                    If (GeomUtil.DotMatrix(vAB, vBC) = 0) Then
+                                    ' The corner at B must be a right angle, within a tolerance
+                                    ' of 0.0001 on the cosine of the angle.
+                                    If (Math.Abs(GeomUtil.DotMatrix(vAB.Normalize(), vBC.Normalize())) < 0.0001) Then
                                         ' At least one side meeting at B must be horizontal within
                                         ' ZERO. That side becomes the width and the other the
                                         ' height.
@@ -520,7 +520,7 @@ Partial Module Module_ReadElements
                                             If (iMin = 3) Then zdoor = C.Z - startPoint.Z
                                             If (iMin = 4) Then zdoor = D.Z - startPoint.Z
 
-                                            If ((zdoor < 0) AndAlso (zdoor >= (WALLS(NWALL).Height / factor_Foot2Meter))) Then Continue For
+                                            If ((zdoor < 0) OrElse (zdoor >= (WALLS(NWALL).Height / factor_Foot2Meter))) Then Continue For
 
 
                                             ' Zero-size rectangles are skipped, and Continue For
@@ -691,7 +691,7 @@ Partial Module Module_ReadElements
 
                                 ' startPoint uses the wall's own base level for every storey, so
                                 ' zdoor is always measured from the wall base. LEVELS(i) is used
-                                ' only in the storey checks below.
+                                ' in the storey checks below and to make the sill storey-relative.
                                 Dim startPoint As New XYZ(p.Curve.GetEndPoint(0).X, p.Curve.GetEndPoint(0).Y,
                                      (WALLS(NWALL).z1 / factor_Foot2Meter))
                                 Dim lineDirection As XYZ = (New XYZ(p.Curve.GetEndPoint(1).X, p.Curve.GetEndPoint(1).Y, (WALLS(NWALL).z1 / factor_Foot2Meter))) - startPoint
@@ -899,7 +899,7 @@ Partial Module Module_ReadElements
                                             Dim vAB As XYZ = A - B
                                             Dim vBC As XYZ = C - B
 
-                                            If (GeomUtil.DotMatrix(vAB, vBC) = 0) Then
+                                            If (Math.Abs(GeomUtil.DotMatrix(vAB.Normalize(), vBC.Normalize())) < 0.0001) Then
                                                 If ((Math.Abs(A.Z - B.Z) < ZERO) OrElse (Math.Abs(C.Z - B.Z) < ZERO)) Then
 
                                                     Dim zdoorofs As Double
@@ -930,7 +930,7 @@ Partial Module Module_ReadElements
                                                     If (iMin = 3) Then zdoor = C.Z - startPoint.Z
                                                     If (iMin = 4) Then zdoor = D.Z - startPoint.Z
 
-                                                    If ((zdoor < 0) Or (zdoor >= (WALLS(NWALL).Height / factor_Foot2Meter))) Then Continue For
+                                                    If ((zdoor < 0) Or (zdoor >= ((LEVELS(IL2).Elevation - LEVELS(IL1).Elevation) / factor_Foot2Meter))) Then Continue For
 
                                                     'check that the door is inside the floor
                                                     If ((zdoor + startPoint.Z) * factor_Foot2Meter) < LEVELS(i).Elevation Then Continue For
@@ -956,7 +956,7 @@ Partial Module Module_ReadElements
                                                     WALLS(NWALL).DoorWindows(WALLS(NWALL).nDoorWindows).width = CSng(Math.Round(lenDoor2 * factor_Foot2Meter, 3))
                                                     WALLS(NWALL).DoorWindows(WALLS(NWALL).nDoorWindows).height = CSng(Math.Round(lenDoor1 * factor_Foot2Meter, 3))
                                                     WALLS(NWALL).DoorWindows(WALLS(NWALL).nDoorWindows).x0 = CSng(Math.Round(zdoorofs * factor_Foot2Meter, 3))
-                                                    WALLS(NWALL).DoorWindows(WALLS(NWALL).nDoorWindows).y0 = CSng(Math.Round(zdoor * factor_Foot2Meter, 3))
+                                                    WALLS(NWALL).DoorWindows(WALLS(NWALL).nDoorWindows).y0 = CSng(Math.Round(zdoor * factor_Foot2Meter - (LEVELS(i).Elevation - LEVELS(IL1).Elevation), 3))
 
                                                 End If
                                             End If

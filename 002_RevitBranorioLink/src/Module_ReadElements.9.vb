@@ -223,14 +223,13 @@ Partial Module Module_ReadElements
             For Each para As Parameter In FS.Parameters
                 paraName = para.Definition.Name
 
-                ' Matching is a case-sensitive substring test, so the one-letter keys catch any
-                ' parameter name containing that letter. A name can match both lists, and a later
-                ' parameter overwrites an earlier one. The w-list value ends up in width and the
-                ' h-list value in depth.
-                If ParaNames_w.Any(Function(s) paraName.Contains(s)) Then
+                ' Matching compares the whole name, ignoring case, so "Width" matches "width" but
+                ' "Model" does not match "d". A later matching parameter overwrites an earlier
+                ' one. The w-list value ends up in width and the h-list value in depth.
+                If ParaNames_w.Any(Function(s) paraName.Equals(s, StringComparison.CurrentCultureIgnoreCase)) Then
                     t_MasterBarHeight = para.AsDouble 'imp Revit 2025 (old: AsValueString())
                 End If
-                If ParaNames_h.Any(Function(s) paraName.Contains(s)) Then
+                If ParaNames_h.Any(Function(s) paraName.Equals(s, StringComparison.CurrentCultureIgnoreCase)) Then
                     t_MasterBarWidth = para.AsDouble 'imp Revit 2025 (old: AsValueString())
                 End If
             Next

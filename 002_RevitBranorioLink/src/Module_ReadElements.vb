@@ -145,11 +145,11 @@ Partial Module Module_ReadElements
         Dim secBreadth As Double = -1
         Dim secDepth As Double = -1
         'search FamilyInstance parameters named "b" and "d"
-        Dim parameter_breadth As New List(Of String)({"b", "column b", "d", "depth", "column depth", "w", "width"})
+        Dim parameter_breadth As New List(Of String)({"b", "column b", "w", "width"})
         If geometryShape <> Shape.Rectangular Then 'circular
             parameter_breadth.AddRange({"dia", "diameter", "column dia", "column diameter"})
         End If
-        Dim parameter_depth As New List(Of String)({"h", "column h"})
+        Dim parameter_depth As New List(Of String)({"h", "column h", "d", "depth", "column depth"})
 
         For Each eParam As Parameter In commonSection.Parameters
 
@@ -168,7 +168,7 @@ Partial Module Module_ReadElements
         'if no width or depth value
         'if cross-section is not shown as parameter
         'if it's circular column or rectangular with either breadth or depth is zero
-        If geometryShape = -1 OrElse (((secBreadth <= 0 AndAlso secDepth <= 0) OrElse (geometryShape = Shape.Circular AndAlso secDepth <= 0)) OrElse ((geometryShape = Shape.Rectangular AndAlso secBreadth <= 0) OrElse (geometryShape = Shape.Rectangular AndAlso secDepth <= 0))) Then
+        If geometryShape = -1 OrElse (((secBreadth <= 0 AndAlso secDepth <= 0) OrElse (geometryShape = Shape.Circular AndAlso Math.Max(secDepth, secBreadth) <= 0)) OrElse ((geometryShape = Shape.Rectangular AndAlso secBreadth <= 0) OrElse (geometryShape = Shape.Rectangular AndAlso secDepth <= 0))) Then
             'check secpointF value
             If Not secPointF Is Nothing AndAlso secPointF.Count > 0 Then
                 ' Fallback used when the family parameters did not give usable dimensions. For a
@@ -203,7 +203,7 @@ Partial Module Module_ReadElements
         End If
 
         'check secShape again
-        If geometryShape = -1 OrElse (((secBreadth <= 0 AndAlso secDepth <= 0) OrElse geometryShape = Shape.Circular AndAlso secDepth <= 0) OrElse ((geometryShape = Shape.Rectangular AndAlso secBreadth <= 0) OrElse (geometryShape = Shape.Rectangular AndAlso secDepth <= 0))) Then
+        If geometryShape = -1 OrElse (((secBreadth <= 0 AndAlso secDepth <= 0) OrElse geometryShape = Shape.Circular AndAlso Math.Max(secDepth, secBreadth) <= 0) OrElse ((geometryShape = Shape.Rectangular AndAlso secBreadth <= 0) OrElse (geometryShape = Shape.Rectangular AndAlso secDepth <= 0))) Then
             ' Second check after the vertex fallback. A shape still -1, or both dimensions
             ' non-positive, is rejected even for Complex, so Complex passes only with at least one
             ' positive dimension.
@@ -386,7 +386,7 @@ Partial Module Module_ReadElements
             If solidEdgeArrArr IsNot Nothing AndAlso geometryShape = Nothing Then Exit For
         Next
 
-        If geometryPlanarFace Is Nothing OrElse solidEdgeArrArr Is Nothing Then
+        If solidEdgeArrArr Is Nothing Then
             Return Nothing
         End If
 

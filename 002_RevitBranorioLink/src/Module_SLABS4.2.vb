@@ -24,6 +24,7 @@ Partial Module Module_SLABS4
 
             ' The first line is read on a separate reader only to test the file type.
             a = fpHeader.ReadLine
+            fpHeader.Close()
 
             ' Units, slabs, beams, walls, columns and loads are read only for an SLB file. Load
             ' case labels, natures, combinations and materials are read whatever the first line
@@ -220,7 +221,7 @@ Partial Module Module_SLABS4
                                 GEOMETRYLINEGROUPS(j).ncorner = CShort(CInt(astr(2)))
                                 GEOMETRYLINEGROUPS(j).closed_line_groupNo = CInt(astr(3))
 
-                                Dim lineCorners As Integer
+                                Dim lineCorners As Integer = 0
                                 If GEOMETRYLINEGROUPS(j).ncorner > 0 Then lineCorners = GEOMETRYLINEGROUPS(j).ncorner
 
                                 ReDim GEOMETRYLINEGROUPS(j).x(lineCorners)

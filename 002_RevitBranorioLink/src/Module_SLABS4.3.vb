@@ -21,11 +21,12 @@ Partial Module Module_SLABS4
         Try
             Dim rreader As New IO.StreamReader(fn)
             str = rreader.ReadLine()
+            rreader.Close()
 
             ' Mid is 1-based. Mid(str, 2, Len - 2) drops one character at each end, so a header
             ' wrapped in one character on each side matches. Mid(str, 2, 7) also accepts trailing
             ' text after SLABS95.
-            If Mid(str, 2, Len(str) - 2) = "SLABS95" Or Mid(str, 2, 7) = "SLABS95" Then
+            If Mid(str, 2, Math.Max(Len(str) - 2, 0)) = "SLABS95" Or Mid(str, 2, 7) = "SLABS95" Then
                 rreader.Close()
 
                 ' The first pass only finds UNITS & CODE. If the header is absent, UNITS falls
@@ -391,8 +392,8 @@ Partial Module Module_SLABS4
                     ' in fields 1..LCASE_MAX_SLABS4, and field 0 is ignored.
                     str = LTrim(fin.ReadLine)
                     ' LCASE_MAX_SLABS4 here holds whatever value it had on entry. This sub sets it
-                    ' only later, in the LOAD CASE LABEL and LOAD COMBINATION sections, so those
-                    ' sections do not size this array.
+                    ' only later, in the LOAD CASE LABEL section, so that section does not size
+                    ' this array.
                     For Ni As Integer = 1 To NSLAB
                         ReDim SLABS(Ni).pressure(LCASE_MAX_SLABS4)
 
@@ -815,12 +816,11 @@ Partial Module Module_SLABS4
                 If ITEM_READ = 1 Then
 
                     str = LTrim(fin.ReadLine)
-                    ' The combination count is written into LCASE_MAX_SLABS4, replacing the load
-                    ' case count read above. The factor rows are read as a square table, and the
-                    ' Revit pressure arrays below are sized by this value.
-                    LCASE_MAX_SLABS4 = Val(str)
+                    ' The combination count may differ from the load case count read above;
+                    ' each factor row holds one factor per load case.
+                    Dim nComb As Integer = Val(str)
 
-                    For Ni As Integer = 1 To LCASE_MAX_SLABS4
+                    For Ni As Integer = 1 To nComb
                         STMP = LTrim(fin.ReadLine).Split(",")
 
                         ' Field 1 is the combination label. The factors for cases 1..n follow in
@@ -1077,10 +1077,11 @@ Partial Module Module_SLABS4
             ' keep what was read before the error.
             MessageBox.Show(ex.Message)
             ierr = 1
+            Exit Sub
 
         End Try
 
-        ' This runs after success or a caught exception, but not after an early Return with ierr
+        ' This runs after success, but not after a caught exception or an early Return with ierr
         ' set. Only the last text assigned stays visible.
         Form1.RichTextBox1.Clear()
         Form1.RichTextBox1.Text = "Reading SLABS4 data successfully."

@@ -451,24 +451,24 @@ Module Module_SLABS4
 
                             Dim nameparts = sss.Split(" ")
 
-                            If nameparts.Length > 0 Then
+                            If nameparts.Length > 1 Then
                                 sss = LTrim(nameparts(1))
 
                                 If sss.EndsWith("mm") Then
                                     sss = sss.Substring(0, sss.Length - 2)
                                 End If
 
-                                Dim thisthick1 As Single = CSng(sss)
+                                Dim thisthick1 As Single = Val(sss)
 
                                 If thisthick1 = thisthick Then
                                     slabIndex(is1) = 1
 
                                     '--- found this slab
-                                    Exit Sub
+                                    Exit While
                                 End If
                             End If
 
-                            Exit For
+                            Continue While
 
                         End If
                     End If
@@ -514,8 +514,8 @@ Module Module_SLABS4
 
                         Dim nameparts = wallclass.Name.Split("-")
 
-                        If nameparts.Length > 0 Then
-                            Dim sss = CSng(nameparts(1))
+                        If nameparts.Length > 1 Then
+                            Dim sss As Single = Val(nameparts(1))
 
                             If sss = wthick Then
                                 wallIndex(iset) = 1
@@ -524,7 +524,7 @@ Module Module_SLABS4
                             End If
                         End If
 
-                        Exit For
+                        Continue For
 
                     End If
                 End If
@@ -556,7 +556,7 @@ Module Module_SLABS4
         Dim filter4 = New StructuralInstanceUsageFilter(StructuralInstanceUsage.Column)
 
         Dim collector4 As FilteredElementCollector = New FilteredElementCollector(project.Document)
-        collector4.WherePasses(filter4)
+        collector4.OfClass(GetType(Family))
 
         For idd As Integer = 1 To ncolumnsizes
             ' The first number of the size string goes into colB. GetModelColumnSize fills that

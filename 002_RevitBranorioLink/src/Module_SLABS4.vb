@@ -441,7 +441,7 @@ Partial Module Module_SLABS4
             PrintLine(fileNo, Material.PunchingShearTopCover.ToString)
             PrintLine(fileNo, "PunchingShearBtmCover")
             PrintLine(fileNo, Material.PunchingShearBtmCover.ToString)
-            PrintLine(fileNo, "PunchingShearBtmCover")
+            PrintLine(fileNo, "PunchingShearIncludeMinMoment")
             PrintLine(fileNo, Material.PunchingShearIncludeMinMoment.ToString)
             PrintLine(fileNo, "SoilContact")
             PrintLine(fileNo, Material.SoilContact.ToString)
@@ -800,6 +800,7 @@ Partial Module Module_SLABS4
 
         ' Runs after the Try whether or not an exception occurred, so the file number is released.
         FileClose(fileNo)
+        If ierr <> 0 Then Exit Sub
         Form1.RichTextBox1.Clear()
         Form1.RichTextBox1.Text = "Export successfully."
     End Sub

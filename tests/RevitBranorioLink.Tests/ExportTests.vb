@@ -59,10 +59,25 @@ Public Class ExportTests
     <Fact>
     Public Sub Export2RCBuilding2009_writes_the_sectioned_file()
         Dim file = TempFile(), ierr As Integer
-        AfterReading(Sub(f) ImportRCBDatafile_2016(f, ierr), "building.rcbx", Sub() Export2RCBuilding2009(file, ierr))
+        Dim commaFile = TempFile()
+        AfterReading(Sub(f) ImportRCBDatafile_2016(f, ierr), "building.rcbx",
+                     Sub()
+                         Export2RCBuilding2009(file, ierr)
+                         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                         Export2RCBuilding2009(commaFile, ierr)
+                         Threading.Thread.CurrentThread.CurrentCulture = culture
+                         Assert.Equal(0, ierr)
+                         ' A file that cannot be opened sets ierr and shows why.
+                         Form1.RichTextBox1.Text = ""
+                         Export2RCBuilding2009(Path.Combine(file, "none.rcb"), ierr)
+                         Assert.Equal(1, ierr)
+                         Assert.Equal("", Form1.RichTextBox1.Text)
+                     End Sub)
+        Assert.Single(Messages)
         Dim text = IO.File.ReadAllLines(file)
         Assert.Equal("BUILDING 2009", text(0))
-        Assert.Equal({"Level Info", " 3, 2", "Ground Floor", "0", " 3.5 "}, text.SkipWhile(Function(l) l <> "Level Info").Take(5))
+        Assert.Equal({"Level Info", " 3, 2", "Ground Floor", "0", "3.5"}, text.SkipWhile(Function(l) l <> "Level Info").Take(5))
         Assert.Equal({"BEAMS 2009", " 2", " 1,B1, 0, 0, 6, 0, .3, .5, 0, 2, 0, 1", " 2,B2, 0, 5, 6, 5, .3, .6, 0, 2, 0, 1"}, text.SkipWhile(Function(l) l <> "BEAMS 2009").Take(4))
         Assert.Contains(" 2,W2, 6, 0, 6, 5, .25, 0, 2, 3.5, 0, 100%, 1, 0, 0, 3", text)
         Assert.Equal({"Door/Windows", "1,1", "1,0,0.9,2.1", "#"}, text.SkipWhile(Function(l) l <> "Door/Windows").Take(4))
@@ -72,6 +87,10 @@ Public Class ExportTests
         Assert.Equal({"POINT LOAD 2009", "2", " 1,P1,4.5,2.5,20, 1, 0, 1", " 2,P2,1.5,3.5,15, 12, 0, 1"}, text.SkipWhile(Function(l) l <> "POINT LOAD 2009").Take(4))
         Assert.Equal({"LOAD CASE LABEL 2009", "1", "Dead Load", "Live Load", "Wind Load"}, text.SkipWhile(Function(l) l <> "LOAD CASE LABEL 2009").Take(5))
         Assert.StartsWith(" 1,Strength 1.2G+1.5Q,1.2", text.SkipWhile(Function(l) l <> "LOAD COMBINATION LABEL AND FACTORS 2009").ElementAt(2))
+        ' Written where the decimal separator is a comma, the records hold the same values.
+        For Each section In {"Level Info", "POINT LOAD 2009"}
+            Assert.Equal(text.SkipWhile(Function(l) l <> section).Take(5), IO.File.ReadAllLines(commaFile).SkipWhile(Function(l) l <> section).Take(5))
+        Next
     End Sub
 
     <Fact>

@@ -41,4 +41,27 @@ Public Class RcbImportTests
         Assert.Equal(before, Snapshot(doc))
     End Sub
 
+    <Fact>
+    Public Sub A_short_material_row_is_read_and_a_file_cut_short_is_rolled_back_with_its_error()
+        Dim shortRow = Path.GetTempFileName()
+        File.WriteAllText(shortRow, File.ReadAllText(DataFile("building.rcb")).Replace("""C32"",""30000"",""0.2"",""24""", """C32"",""30000"""))
+        Dim cut = Path.GetTempFileName()
+        File.WriteAllLines(cut, File.ReadAllLines(DataFile("building.rcb")).TakeWhile(Function(l) l <> "UNITS [m, KN, T]"))
+        Dim doc = NewDocument()
+        Dim before = Snapshot(doc)
+        AddInHost.Run(doc, Sub()
+                               StartImport(cut, legacy:=True)
+                               Assert.True(Form1.ImportRCBButton.Enabled)
+                           End Sub)
+        Assert.Single(Messages)
+        Assert.Equal(before, Snapshot(doc))
+
+        AddInHost.Run(doc, Sub()
+                               StartImport(shortRow, legacy:=True)
+                               Assert.Equal("Import successful.", Form1.RichTextBox1.Text)
+                           End Sub)
+        Assert.Empty(Messages)
+        Assert.Equal("C32 30000", BuildingMaterialTypes(1).label & " " & BuildingMaterialTypes(1).E)
+    End Sub
+
 End Class

@@ -73,7 +73,8 @@ Public Class RcbxImportTests
         Assert.All(lineLoads.Cast(Of LoadBase).Concat(pointLoads).Concat(pressures), Sub(l) Assert.Equal(panel.Id, l.HostElementId))
 
         Assert.Equal(20, Elements(Of LoadCase)(doc).Count)
-        Assert.Contains("Strength 1.2G+1.5Q", Elements(Of LoadCombination)(doc).Select(Function(c) c.Name))
+        ' Combinations that the file leaves out keep their default labels.
+        Assert.Equal({"Strength 1.2G+1.5Q", "Service 1.0G+0.7Q", "Service Load: 1.0G+0.7Q"}, Elements(Of LoadCombination)(doc).Take(3).Select(Function(c) c.Name))
     End Sub
 
     Private Const Refused As String = "There is a model opened. Please manually close it first."
@@ -115,20 +116,61 @@ Public Class RcbxImportTests
         Assert.Equal(before, Snapshot(doc))
     End Sub
 
-    <Fact>
-    Public Sub An_error_while_creating_elements_rolls_the_whole_import_back()
-        ' A wall on the top level has no level above it, so creating it throws.
+    ''' <summary>A copy of building.rcbx with one row replaced.</summary>
+    Private Shared Function Changed(row As String, newRow As String) As String
         Dim file = Path.GetTempFileName()
-        IO.File.WriteAllText(file, IO.File.ReadAllText(DataFile("building.rcbx")).Replace("2,W2,6,0,6,5,0.25,0,2,3.5,0,100%,1", "2,W2,6,0,6,5,0.25,0,2,3.5,0,100%,0"))
+        IO.File.WriteAllText(file, IO.File.ReadAllText(DataFile("building.rcbx")).Replace(row, newRow))
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub A_wall_on_the_top_level_is_reported_and_the_rest_is_built()
+        Dim doc = NewDocument()
+        AddInHost.Run(doc, Sub()
+                               StartImport(Changed("2,W2,6,0,6,5,0.25,0,2,3.5,0,100%,1", "2,W2,6,0,6,5,0.25,0,2,3.5,0,100%,0"), legacy:=False)
+                               Assert.Equal("Import successful.", Form1.RichTextBox1.Text)
+                           End Sub)
+        Assert.Equal({"Creating wall failed: wall no. 2"}, Messages)
+        Assert.Equal("MC_WALL_200", Elements(Of Wall)(doc).Single().WallType.Name)
+        Assert.Single(Elements(Of Floor)(doc))
+    End Sub
+
+    <Fact>
+    Public Sub A_read_error_rolls_the_whole_import_back()
         Dim doc = NewDocument()
         Dim before = Snapshot(doc)
         AddInHost.Run(doc, Sub()
-                               StartImport(file, legacy:=False)
-                               Assert.NotEqual("Import successful.", Form1.RichTextBox1.Text)
+                               StartImport(Changed("2,W2,6,0,6,5,", "2,W2,6,0,x,5,"), legacy:=False)
                                Assert.True(Form1.ImportRCBButton.Enabled)
                            End Sub)
-        Assert.Empty(Messages)
+        Assert.Single(Messages)
         Assert.Equal(before, Snapshot(doc))
+    End Sub
+
+    <Fact>
+    Public Sub A_slab_without_profile_leaves_the_pressure_loads_of_the_next_slab()
+        Dim zeros = String.Join(",", Enumerable.Repeat("0", 20))
+        Dim file = Changed("SLAB Mesh Group" & vbLf & "1" & vbLf, String.Join(vbLf, "SLAB PANELS 2009", "1", "1,4,S0,0,0,6,0,6,5,0,5,0.2,0,2,0,0,1,1", "#",
+                                                                        "SLAB Mesh Group", "2", "1,S0,0.2,0,2,0,0,1,3,2.5,1", ""))
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("SLAB Mesh Group Profile" & vbLf, "SLAB Mesh Group Profile" & vbLf & "1,0" & vbLf).Replace("1,S1,", "2,S1,").Replace("1,2" & vbLf & "4,2,2", "2,2" & vbLf & "4,2,2") _
+                             .Replace("MESH GROUP PRESSURE" & vbLf & "1" & vbLf, "MESH GROUP PRESSURE" & vbLf & "1" & vbLf & "1," & zeros & vbLf))
+        Dim doc = NewDocument()
+        AddInHost.Run(doc, Sub() StartImport(file, legacy:=False))
+        Assert.Equal(2, Elements(Of Floor)(doc).Count)
+        Assert.Equal(2, Elements(Of AreaLoad)(doc).Count)
+    End Sub
+
+    <Fact>
+    Public Sub Walls_columns_and_slabs_of_material_type_0_are_built_with_their_panels()
+        Dim file = Changed("1,W1,0,0,0,5,0.2,0,2,", "1,W1,0,0,0,5,0.2,0,0,")
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("1,C1,3,0,0,0.4,0.6,30,0,2,", "1,C1,3,0,0,0.4,0.6,30,0,0,").Replace("1,S1,0.2,0,2,", "1,S1,0.2,0,0,"))
+        Dim doc = NewDocument()
+        AddInHost.Run(doc, Sub() StartImport(file, legacy:=False))
+        Assert.Empty(Messages)
+        Dim assoc = AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(doc)
+        Dim made = Elements(Of Wall)(doc).Cast(Of Element).Concat(Elements(Of Floor)(doc)).Concat(Elements(Of FamilyInstance)(doc).Where(Function(i) i.StructuralType = StructuralType.Column)).ToList()
+        Assert.Equal(5, made.Count)
+        Assert.All(made, Sub(e) Assert.NotEqual(ElementId.InvalidElementId, assoc.GetAssociatedElementId(e.Id)))
     End Sub
 
 End Class

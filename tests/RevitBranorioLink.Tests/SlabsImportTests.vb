@@ -56,10 +56,15 @@ Public Class SlabsImportTests
         Dim ierr = -1
         Dim noPressure = Path.GetTempFileName()
         File.WriteAllText(noPressure, File.ReadAllText(DataFile("building.slabs4")).Replace("SLAB PRESSURE", "#"))
+        Dim twoCombinations = Path.GetTempFileName()
+        File.WriteAllText(twoCombinations, File.ReadAllText(DataFile("building.slabs4")).Replace("LOAD COMBINATION LABEL AND FACTORS" & vbLf & "10", "LOAD COMBINATION LABEL AND FACTORS" & vbLf & "2"))
         AddInHost.Run(NewDocument(), Sub()
                                          ImportSlab4Datafile(noPressure, ierr)
                                          Assert.Equal(1, ierr)
                                          Assert.Single(Messages)
+                                         ' Fewer combinations than load cases leave the case count as it is.
+                                         ImportSlab4Datafile(twoCombinations, ierr)
+                                         Assert.Equal(10, LCASE_MAX_SLABS4)
                                          ImportSlab4Datafile(DataFile("building.slabs4"), ierr)
                                          Assert.Equal("Showing in REVIT...", Form1.RichTextBox1.Text)
                                      End Sub)
