@@ -48,11 +48,9 @@ Partial Public Class MainForm
             Else
                 ImportRCBDatafile_2016(selectedFileName, nError)
             End If
-            ' A nonzero reader error skips element creation and rolls back what the reader made.
-            If Not nError = 0 Then
-                curTransaction_1.RollBack()
-                GoTo DONE
-            End If
+            ' A nonzero reader error skips element creation, and what the reader made is rolled
+            ' back below.
+            If Not nError = 0 Then GoTo DONE
             '--------------------------------------------------------------------------------------------
             '   Create elements
             '--------------------------------------------------------------------------------------------
@@ -62,7 +60,7 @@ DONE:
             '  End transaction
             '--------------------------------------------------------------------------------------------
             ' End the transaction
-            If Not curTransaction_1.GetStatus() = TransactionStatus.RolledBack Then curTransaction_1.Commit()
+            If nError = 0 Then curTransaction_1.Commit() Else curTransaction_1.RollBack()
         Catch ex As Exception
             ' Any exception rolls back the whole import and re-enables the form before the final
             ' cleanup below.
