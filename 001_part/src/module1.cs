@@ -689,7 +689,7 @@ internal partial class Module1
             {
                 if (!constructed)
                 {
-                    delete((void*)allocated, (void*)tree);
+                    cxf((void*)allocated, 1u);
                 }
             }
             *(int*)self = (int)tree;
