@@ -187,6 +187,14 @@ Module Module_DrawElements
         Return True
     End Function
 
+    ''' <summary>
+    ''' True when the slab has been drawn and its panel lies at iLevel's elevation, i.e. the slab
+    ''' was drawn on that level.
+    ''' </summary>
+    Private Function IsSlabOnLevel(ByVal item As Slabs_Structure, ByVal iLevel As Level) As Boolean
+        Return item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation
+    End Function
+
     Function CreateLineload(ByVal iLevel As Level, ByVal iLineload As Integer, ByVal project As UIDocument) As Boolean
         Dim loadLine As New XYZ(LINELOADS(iLineload).x1 / factor_Foot2Meter, LINELOADS(iLineload).y1 / factor_Foot2Meter, iLevel.Elevation)
         Dim loadLine2 As New XYZ(LINELOADS(iLineload).x2 / factor_Foot2Meter, LINELOADS(iLineload).y2 / factor_Foot2Meter, iLevel.Elevation)
@@ -225,9 +233,7 @@ Module Module_DrawElements
             Dim refPanel As AnalyticalPanel = Nothing
 
             For Each item As Slabs_Structure In SLABS
-                ' Only slabs whose panel lies at iLevel's elevation, i.e. slabs drawn on that
-                ' level, are tried.
-                If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
+                If IsSlabOnLevel(item, iLevel) Then
 
                     ' Only slabs already drawn by CreateSlab or CreateSlab_SLABMeshGroups have a
                     ' panel here, so slabs must be created before the loads on their level.
@@ -301,7 +307,7 @@ Module Module_DrawElements
         Dim refPanel As AnalyticalPanel = Nothing
 
         For Each item As Slabs_Structure In SLABS
-            If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
+            If IsSlabOnLevel(item, iLevel) Then
 
                 If Not item.CreatedRevitElement Is Nothing Then
                     Dim lo As CurveLoop = CType(item.CreatedRevitElement, AnalyticalSurfaceBase).GetOuterContour()
@@ -397,7 +403,7 @@ Module Module_DrawElements
 
                 For Each item As Slabs_Structure In SLABS
 
-                    If item.CreatedRevitElement IsNot Nothing AndAlso item.CreatedRevitElement.GetOuterContour().First().GetEndPoint(0).Z = iLevel.Elevation Then
+                    If IsSlabOnLevel(item, iLevel) Then
 
                         If Not item.CreatedRevitElement Is Nothing Then
                             ncount = 0
