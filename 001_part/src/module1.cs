@@ -219,7 +219,7 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe fl* FieldLocationPtrAssign(fl* self, fl* rp)
+    internal static unsafe FieldLocationPtr* FieldLocationPtrAssign(FieldLocationPtr* self, FieldLocationPtr* rp)
     {
         // Copies the raw pointer and adds a reference; the old target of self is not released
         // here, so the caller must release it first.
@@ -233,12 +233,12 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe FieldLocation* FieldLocationPtrGet(fl* self)
+    internal static unsafe FieldLocation* FieldLocationPtrGet(FieldLocationPtr* self)
     {
         return (FieldLocation*)(*(int*)self);
     }
 
-    internal static unsafe void* ProxyAllocatorAllocate(fm* self)
+    internal static unsafe void* ProxyAllocatorAllocate(ProxyAllocator* self)
     {
         // An empty slot at offset 8 is reported through cvs before it is returned, so callers
         // never silently receive a null slot.
@@ -249,17 +249,17 @@ internal partial class Module1
         return (void*)(*(int*)((byte*)self + 8));
     }
 
-    internal static unsafe uint ProxyAllocatorGetAllocationSize(fm* self)
+    internal static unsafe uint ProxyAllocatorGetAllocationSize(ProxyAllocator* self)
     {
         return 4u;
     }
 
-    internal static unsafe void ProxyAllocatorAdvance(fm* self)
+    internal static unsafe void ProxyAllocatorAdvance(ProxyAllocator* self)
     {
         *(int*)((byte*)self + 8) = *(int*)((byte*)self + 8) + 4;
     }
 
-    internal static unsafe uint ProxyAllocatorGetProxyLinkAllocationSize(fm* self)
+    internal static unsafe uint ProxyAllocatorGetProxyLinkAllocationSize(ProxyAllocator* self)
     {
         return 12u;
     }
@@ -310,24 +310,24 @@ internal partial class Module1
         }
     }
 
-    internal static unsafe oa* TransactionManagerPtrInit(oa* self)
+    internal static unsafe TransactionManagerPtr* TransactionManagerPtrInit(TransactionManagerPtr* self)
     {
         *(int*)self = 0;
         return self;
     }
 
-    internal static unsafe void TransactionManagerPtrDestroy(oa* self)
+    internal static unsafe void TransactionManagerPtrDestroy(TransactionManagerPtr* self)
     {
         EventTransactionManager* manager = (EventTransactionManager*)(*(int*)self);
         if (manager != null)
         {
             // The pointer is not cleared afterwards, so this must be the last use of self.
-            cwc(manager);
+            EventTransactionManagerDestroy(manager);
             delete((void*)manager);
         }
     }
 
-    internal static unsafe void TransactionManagerPtrReset(oa* self, EventTransactionManager* p)
+    internal static unsafe void TransactionManagerPtrReset(TransactionManagerPtr* self, EventTransactionManager* p)
     {
         // Resetting to the pointer already held does nothing, so an object is never destroyed
         // while still being installed.
@@ -339,45 +339,45 @@ internal partial class Module1
             {
                 // The old manager is cleaned up and freed before the new pointer is stored; a
                 // failure in that cleanup leaves self still pointing at the old manager.
-                cwc(manager);
+                EventTransactionManagerDestroy(manager);
                 delete((void*)manager);
             }
             *(int*)self = (int)p;
         }
     }
 
-    internal static unsafe EventTransactionManager* TransactionManagerPtrGet(oa* self)
+    internal static unsafe EventTransactionManager* TransactionManagerPtrGet(TransactionManagerPtr* self)
     {
         return (EventTransactionManager*)(*(int*)self);
     }
 
-    internal static unsafe bool TransactionManagerPtrIsSet(oa* self)
+    internal static unsafe bool TransactionManagerPtrIsSet(TransactionManagerPtr* self)
     {
         return *(int*)self != 0;
     }
 
-    internal static unsafe ob* TransactionPhasePtrInit(ob* self)
+    internal static unsafe TransactionPhasePtr* TransactionPhasePtrInit(TransactionPhasePtr* self)
     {
         *(int*)self = 0;
         return self;
     }
 
-    internal static unsafe TransactionPhase* TransactionPhasePtrArrow(ob* self)
+    internal static unsafe TransactionPhase* TransactionPhasePtrArrow(TransactionPhasePtr* self)
     {
         return (TransactionPhase*)(*(int*)self);
     }
 
-    internal static unsafe TransactionPhase* TransactionPhasePtrDeref(ob* self)
+    internal static unsafe TransactionPhase* TransactionPhasePtrDeref(TransactionPhasePtr* self)
     {
         return (TransactionPhase*)(*(int*)self);
     }
 
-    internal static unsafe bool TransactionPhasePtrIsSet(ob* self)
+    internal static unsafe bool TransactionPhasePtrIsSet(TransactionPhasePtr* self)
     {
         return *(int*)self != 0;
     }
 
-    internal static unsafe ne* GcRootInit(ne* self, object target)
+    internal static unsafe GcRoot* GcRootInit(GcRoot* self, object target)
     {
         // A normal (strong) handle keeps the target from being collected until GcRootFree; the
         // handle is truncated to 32 bits, so this layout assumes a 32-bit process.
@@ -386,7 +386,7 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe ne* GcRootAssign(ne* self, ne* other)
+    internal static unsafe GcRoot* GcRootAssign(GcRoot* self, GcRoot* other)
     {
         // Assignment makes a second independent handle to the same target rather than sharing one,
         // so each root must be freed on its own. The old handle in self is not freed here.
@@ -396,7 +396,7 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe void GcRootFree(ne* self)
+    internal static unsafe void GcRootFree(GcRoot* self)
     {
         GCHandle handle = (GCHandle)new IntPtr(*(int*)self);
         // Freeing twice, or freeing a zero handle, throws; the slot is zeroed afterwards so the
@@ -407,7 +407,7 @@ internal partial class Module1
 
     internal static unsafe void* EventTransactionManagerDeletingDestructor(EventTransactionManager* self, uint flags)
     {
-        cwc(self);
+        EventTransactionManagerDestroy(self);
         // Bit 0 of flags asks for the memory to be freed after cleanup; without it only the
         // cleanup runs, as for objects not owned by the heap.
         if ((flags & 1u) != 0u)
@@ -425,14 +425,14 @@ internal partial class Module1
         }
     }
 
-    internal static unsafe EventTransactionManager* TransactionManagerPtrArrow(oa* self)
+    internal static unsafe EventTransactionManager* TransactionManagerPtrArrow(TransactionManagerPtr* self)
     {
         return (EventTransactionManager*)(*(int*)self);
     }
 
     internal static unsafe void* ProxyLinkMzDeletingDestructor(mz* self, uint flags)
     {
-        cwg((ProxyLink*)self);
+        ProxyLinkDestroy((ProxyLink*)self);
         if ((flags & 1u) != 0u)
         {
             delete((void*)self);
@@ -442,7 +442,7 @@ internal partial class Module1
 
     internal static unsafe void* ProxyLinkNbDeletingDestructor(nb* self, uint flags)
     {
-        cwg((ProxyLink*)self);
+        ProxyLinkDestroy((ProxyLink*)self);
         if ((flags & 1u) != 0u)
         {
             delete((void*)self);
@@ -452,15 +452,15 @@ internal partial class Module1
 
     internal static unsafe void ProxyLinkMzDestroy(mz* self)
     {
-        cwg((ProxyLink*)self);
+        ProxyLinkDestroy((ProxyLink*)self);
     }
 
     internal static unsafe void ProxyLinkNbDestroy(nb* self)
     {
-        cwg((ProxyLink*)self);
+        ProxyLinkDestroy((ProxyLink*)self);
     }
 
-    internal static unsafe nd* FailureResolutionPtrAssign(nd* self, nd* rp)
+    internal static unsafe FailureResolutionPtr* FailureResolutionPtrAssign(FailureResolutionPtr* self, FailureResolutionPtr* rp)
     {
         // Same sharing pattern as FieldLocationPtrAssign, but the count at offset 12 is raised
         // atomically.
@@ -474,7 +474,7 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe of* WeakProxyAssign(of* self, of* wp)
+    internal static unsafe WeakProxy* WeakProxyAssign(WeakProxy* self, WeakProxy* wp)
     {
         ReferenceableClass* target;
         ReferenceableClass* locked = cwd((ProxyLink*)wp);
@@ -507,12 +507,12 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe FailureResolution* FailureResolutionPtrGet(nd* self)
+    internal static unsafe FailureResolution* FailureResolutionPtrGet(FailureResolutionPtr* self)
     {
         return (FailureResolution*)(*(int*)self);
     }
 
-    internal static unsafe ExceptionHandler* WeakProxyGetExceptionHandler(of* self)
+    internal static unsafe ExceptionHandler* WeakProxyGetExceptionHandler(WeakProxy* self)
     {
         ReferenceableClass* locked = cwd((ProxyLink*)self);
         nint address;
@@ -529,13 +529,13 @@ internal partial class Module1
         return (ExceptionHandler*)address;
     }
 
-    internal static unsafe bool WeakProxyIsAlive(of* self)
+    internal static unsafe bool WeakProxyIsAlive(WeakProxy* self)
     {
         ReferenceableClass* locked = cwd((ProxyLink*)self);
         return locked != null && (nint)locked - 4 != 0;
     }
 
-    internal static unsafe bool WeakProxyIsValid(of* self)
+    internal static unsafe bool WeakProxyIsValid(WeakProxy* self)
     {
         ReferenceableClass* locked = cwd((ProxyLink*)self);
         return locked != null && (nint)locked - 4 != 0;
@@ -631,7 +631,7 @@ internal partial class Module1
 
     internal static unsafe crs.pb* CrsPbAssign(crs.pb* self, crs.pb* other)
     {
-        SetTreePtrAssign((std.qa*)self, (std.qa*)other);
+        SetTreePtrAssign((std.SetTreePtr*)self, (std.SetTreePtr*)other);
         return self;
     }
 
@@ -642,14 +642,14 @@ internal partial class Module1
         // this must be the last use of self.
         if (tree != 0u)
         {
-            byt((std.pl*)tree);
+            SetTreeDestroy((std.SetTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
 
     internal static unsafe crs.pq* CrsPqAssign(crs.pq* self, crs.pq* other)
     {
-        SetTreePtrAssign((std.qa*)self, (std.qa*)other);
+        SetTreePtrAssign((std.SetTreePtr*)self, (std.SetTreePtr*)other);
         return self;
     }
 
@@ -664,15 +664,15 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe std.qa* SetTreePtrAssign(std.qa* self, std.qa* _X)
+    internal static unsafe std.SetTreePtr* SetTreePtrAssign(std.SetTreePtr* self, std.SetTreePtr* _X)
     {
         *(int*)self = 0;
         // A null source leaves self null. Otherwise a new 20-byte tree is allocated and filled
         // from the source, giving a deep copy with no sharing.
         if (*(int*)_X != 0)
         {
-            std.pl* tree = (std.pl*)cxg(1u, 20u, 0);
-            std.pl* allocated = tree;
+            std.SetTree* tree = (std.SetTree*)cxg(1u, 20u, 0);
+            std.SetTree* allocated = tree;
             bool constructed = false;
             // If building the copy throws, the finally block frees the half-built tree so nothing
             // leaks, and self stays null because it was cleared first.
@@ -680,7 +680,7 @@ internal partial class Module1
             {
                 if (tree != null)
                 {
-                    std.pl* source = (std.pl*)(*(int*)_X);
+                    std.SetTree* source = (std.SetTree*)(*(int*)_X);
                     bwv(tree, source);
                 }
                 constructed = true;
@@ -697,32 +697,32 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe void SetTreePtrReset(std.qa* self)
+    internal static unsafe void SetTreePtrReset(std.SetTreePtr* self)
     {
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            byt((std.pl*)tree);
+            SetTreeDestroy((std.SetTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
 
-    internal static unsafe std.pl* SetTreePtrGet(std.qa* self)
+    internal static unsafe std.SetTree* SetTreePtrGet(std.SetTreePtr* self)
     {
-        return (std.pl*)(*(int*)self);
+        return (std.SetTree*)(*(int*)self);
     }
 
-    internal static unsafe bool SetTreePtrIsSet(std.qa* self)
+    internal static unsafe bool SetTreePtrIsSet(std.SetTreePtr* self)
     {
         return *(int*)self != 0;
     }
 
-    internal static unsafe void SetTreePtrFree(std.qa* self)
+    internal static unsafe void SetTreePtrFree(std.SetTreePtr* self)
     {
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            byt((std.pl*)tree);
+            SetTreeDestroy((std.SetTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
@@ -748,26 +748,26 @@ internal partial class Module1
         cxf(p, nObjects);
     }
 
-    internal static unsafe sbyte* SetNodeIsNil(std.pl._Node* _P)
+    internal static unsafe sbyte* SetNodeIsNil(std.SetTree._Node* _P)
     {
         return (sbyte*)((byte*)_P + 13);
     }
 
-    internal static unsafe std.pl._Node** SetNodeLeft(std.pl._Node* _P)
+    internal static unsafe std.SetTree._Node** SetNodeLeft(std.SetTree._Node* _P)
     {
-        return (std.pl._Node**)_P;
+        return (std.SetTree._Node**)_P;
     }
 
-    internal static unsafe std.pl._Node** SetNodeRight(std.pl._Node* _P)
+    internal static unsafe std.SetTree._Node** SetNodeRight(std.SetTree._Node* _P)
     {
-        return (std.pl._Node**)((byte*)_P + 8);
+        return (std.SetTree._Node**)((byte*)_P + 8);
     }
 
-    internal static unsafe std.pl.iterator* SetTreeEnd(std.pl* self, std.pl.iterator* result)
+    internal static unsafe std.SetTree.iterator* SetTreeEnd(std.SetTree* self, std.SetTree.iterator* result)
     {
         // The end iterator points at the head node; for an empty tree the head is also the only
         // node.
-        std.pl._Node* head = (std.pl._Node*)(*(int*)((byte*)self + 4));
+        std.SetTree._Node* head = (std.SetTree._Node*)(*(int*)((byte*)self + 4));
         *(int*)result = 0;
         *(int*)((byte*)result + 4) = 0;
         *(int*)((byte*)result + 4 + 4) = 0;
@@ -775,32 +775,32 @@ internal partial class Module1
         return result;
     }
 
-    internal static unsafe uint SetTreeSize(std.pl* self)
+    internal static unsafe uint SetTreeSize(std.SetTree* self)
     {
         return *(uint*)((byte*)self + 12);
     }
 
-    internal static unsafe std.pl._Node** SetTreeHead(std.pl* self)
+    internal static unsafe std.SetTree._Node** SetTreeHead(std.SetTree* self)
     {
-        return (std.pl._Node**)(*(int*)((byte*)self + 4));
+        return (std.SetTree._Node**)(*(int*)((byte*)self + 4));
     }
 
-    internal static unsafe std.pl._Node** SetTreeRightmost(std.pl* self)
+    internal static unsafe std.SetTree._Node** SetTreeRightmost(std.SetTree* self)
     {
-        return (std.pl._Node**)(*(int*)((byte*)self + 4) + 8);
+        return (std.SetTree._Node**)(*(int*)((byte*)self + 4) + 8);
     }
 
-    internal static unsafe std.pl._Node** SetTreeRoot(std.pl* self)
+    internal static unsafe std.SetTree._Node** SetTreeRoot(std.SetTree* self)
     {
-        return (std.pl._Node**)(*(int*)((byte*)self + 4) + 4);
+        return (std.SetTree._Node**)(*(int*)((byte*)self + 4) + 4);
     }
 
-    internal static unsafe std.pl._Node** SetTreeRootNode(std.pl* self)
+    internal static unsafe std.SetTree._Node** SetTreeRootNode(std.SetTree* self)
     {
-        return (std.pl._Node**)(*(int*)((byte*)self + 4) + 4);
+        return (std.SetTree._Node**)(*(int*)((byte*)self + 4) + 4);
     }
 
-    internal static unsafe std.pl.iterator* SetIteratorInit(std.pl.iterator* self, std.pl._Node* _P, std.pl** _ppT)
+    internal static unsafe std.SetTree.iterator* SetIteratorInit(std.SetTree.iterator* self, std.SetTree._Node* _P, std.SetTree** _ppT)
     {
         *(int*)self = 0;
         *(int*)((byte*)self + 4) = 0;
@@ -809,14 +809,14 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe bool SetIteratorEquals(std.pl.iterator* self, std.pl.const_iterator* _X)
+    internal static unsafe bool SetIteratorEquals(std.SetTree.iterator* self, std.SetTree.const_iterator* _X)
     {
-        return byg((std.pl.const_iterator*)((byte*)self + 4), _X);
+        return SetConstIteratorEquals((std.SetTree.const_iterator*)((byte*)self + 4), _X);
     }
 
-    internal static unsafe std.pl._Node* SetIteratorDeref(std.pl.iterator* self)
+    internal static unsafe std.SetTree._Node* SetIteratorDeref(std.SetTree.iterator* self)
     {
-        return (std.pl._Node*)(*(int*)((byte*)self + 12));
+        return (std.SetTree._Node*)(*(int*)((byte*)self + 12));
     }
 
     internal static unsafe std.rq* RqInit(std.rq* self)
@@ -831,27 +831,27 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe sbyte* SetNodeColor(std.pl._Node* _P)
+    internal static unsafe sbyte* SetNodeColor(std.SetTree._Node* _P)
     {
         return (sbyte*)((byte*)_P + 12);
     }
 
-    internal static unsafe std.pl._Node** SetNodeParent(std.pl._Node* _P)
+    internal static unsafe std.SetTree._Node** SetNodeParent(std.SetTree._Node* _P)
     {
-        return (std.pl._Node**)((byte*)_P + 4);
+        return (std.SetTree._Node**)((byte*)_P + 4);
     }
 
-    internal static unsafe ElementId* SetNodeValue(std.pl._Node* _P)
+    internal static unsafe ElementId* SetNodeValue(std.SetTree._Node* _P)
     {
         return (ElementId*)((byte*)_P + 16);
     }
 
-    internal static unsafe bool SetIteratorNotEquals(std.pl.iterator* self, std.pl.const_iterator* _X)
+    internal static unsafe bool SetIteratorNotEquals(std.SetTree.iterator* self, std.SetTree.const_iterator* _X)
     {
-        return !byg((std.pl.const_iterator*)((byte*)self + 4), _X);
+        return !SetConstIteratorEquals((std.SetTree.const_iterator*)((byte*)self + 4), _X);
     }
 
-    internal static unsafe std.pl.const_iterator* SetConstIteratorInit(std.pl.const_iterator* self, std.pl._Node* _P, std.pl** _ppT)
+    internal static unsafe std.SetTree.const_iterator* SetConstIteratorInit(std.SetTree.const_iterator* self, std.SetTree._Node* _P, std.SetTree** _ppT)
     {
         *(int*)self = 0;
         *(int*)((byte*)self + 4) = (int)_ppT;
@@ -859,9 +859,9 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe std.pl._Node* SetConstIteratorDeref(std.pl.const_iterator* self)
+    internal static unsafe std.SetTree._Node* SetConstIteratorDeref(std.SetTree.const_iterator* self)
     {
-        return (std.pl._Node*)(*(int*)((byte*)self + 8));
+        return (std.SetTree._Node*)(*(int*)((byte*)self + 8));
     }
 
     internal static unsafe std.rs* RsInit(std.rs* self)
@@ -876,19 +876,19 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe void SetTreeDestroyValue(std.pl* self, ElementId* _P)
+    internal static unsafe void SetTreeDestroyValue(std.SetTree* self, ElementId* _P)
     {
     }
 
-    internal static unsafe std.pl.iterator* SetIteratorIncrement(std.pl.iterator* self)
+    internal static unsafe std.SetTree.iterator* SetIteratorIncrement(std.SetTree.iterator* self)
     {
-        byn((std.pl.const_iterator*)((byte*)self + 4));
+        SetConstIteratorIncrement((std.SetTree.const_iterator*)((byte*)self + 4));
         return self;
     }
 
-    internal static unsafe void SetTreeTidy(std.pl* _Ptr)
+    internal static unsafe void SetTreeTidy(std.SetTree* _Ptr)
     {
-        byt(_Ptr);
+        SetTreeDestroy(_Ptr);
     }
 
     internal static unsafe void SwapBytes(sbyte* _Left, sbyte* _Right)
@@ -907,9 +907,9 @@ internal partial class Module1
     {
     }
 
-    internal static unsafe void* SetTreeDeletingDestructor(std.pl* self, uint flags)
+    internal static unsafe void* SetTreeDeletingDestructor(std.SetTree* self, uint flags)
     {
-        byt(self);
+        SetTreeDestroy(self);
         if ((flags & 1u) != 0u)
         {
             delete((void*)self);
@@ -917,7 +917,7 @@ internal partial class Module1
         return (void*)self;
     }
 
-    internal static unsafe ql* GNodePtrAssign(ql* self, ql* rhs)
+    internal static unsafe GNodePtr* GNodePtrAssign(GNodePtr* self, GNodePtr* rhs)
     {
         // Moves ownership: the source is cleared, so only self holds the node and it is never
         // freed twice. Any node self held before is overwritten without being freed.
@@ -927,7 +927,7 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe GNode* GNodePtrRelease(ql* self)
+    internal static unsafe GNode* GNodePtrRelease(GNodePtr* self)
     {
         int node = *(int*)self;
         *(int*)self = 0;
@@ -945,7 +945,7 @@ internal partial class Module1
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            cbi((std.sx*)tree);
+            MapTreeDestroy((std.MapTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
@@ -955,37 +955,37 @@ internal partial class Module1
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            cbi((std.sx*)tree);
+            MapTreeDestroy((std.MapTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
 
-    internal static unsafe void MapTreePtrReset(std.tb* self)
+    internal static unsafe void MapTreePtrReset(std.MapTreePtr* self)
     {
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            cbi((std.sx*)tree);
+            MapTreeDestroy((std.MapTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
 
-    internal static unsafe void MapTreePtrFree(std.tb* self)
+    internal static unsafe void MapTreePtrFree(std.MapTreePtr* self)
     {
         uint tree = *(uint*)self;
         if (tree != 0u)
         {
-            cbi((std.sx*)tree);
+            MapTreeDestroy((std.MapTree*)tree);
             cxf((void*)(*(int*)self), 1u);
         }
     }
 
-    internal static unsafe std.sx* MapTreePtrGet(std.tb* self)
+    internal static unsafe std.MapTree* MapTreePtrGet(std.MapTreePtr* self)
     {
-        return (std.sx*)(*(int*)self);
+        return (std.MapTree*)(*(int*)self);
     }
 
-    internal static unsafe bool MapTreePtrIsSet(std.tb* self)
+    internal static unsafe bool MapTreePtrIsSet(std.MapTreePtr* self)
     {
         return *(int*)self != 0;
     }
@@ -1000,9 +1000,9 @@ internal partial class Module1
         cxb((TreeNodeAllocator.info*)self);
     }
 
-    internal static unsafe std.sx.iterator* MapTreeEnd(std.sx* self, std.sx.iterator* result)
+    internal static unsafe std.MapTree.iterator* MapTreeEnd(std.MapTree* self, std.MapTree.iterator* result)
     {
-        std.sx._Node* head = (std.sx._Node*)(*(int*)((byte*)self + 4));
+        std.MapTree._Node* head = (std.MapTree._Node*)(*(int*)((byte*)self + 4));
         *(int*)result = 0;
         *(int*)((byte*)result + 4) = 0;
         *(int*)((byte*)result + 4 + 4) = 0;
@@ -1021,57 +1021,57 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe uint MapTreeSize(std.sx* self)
+    internal static unsafe uint MapTreeSize(std.MapTree* self)
     {
         return *(uint*)((byte*)self + 12);
     }
 
-    internal static unsafe std.sx._Node* MapTreeCopy(std.sx* self, std.sx._Node* _X, std.sx._Node* _P)
+    internal static unsafe std.MapTree._Node* MapTreeCopy(std.MapTree* self, std.MapTree._Node* _X, std.MapTree._Node* _P)
     {
-        std.sx._Node* result = (std.sx._Node*)(*(int*)((byte*)self + 8));
+        std.MapTree._Node* result = (std.MapTree._Node*)(*(int*)((byte*)self + 8));
         // The flag at offset 13 marks the sentinel node; copying stops there, and empty subtrees
         // in the copy point at this tree's own sentinel at offset 8.
         if (*(sbyte*)((byte*)_X + 13) == 0)
         {
             // The colour byte at offset 12 is carried over so the copy keeps the source's balance
             // without recolouring.
-            std.sx._Node* node = cak(self, _P, *(sbyte*)((byte*)_X + 12));
+            std.MapTree._Node* node = cak(self, _P, *(sbyte*)((byte*)_X + 12));
             cal(self, (std.tx*)((byte*)node + 16), (std.tx*)((byte*)_X + 16));
             *(int*)node = *(int*)((byte*)self + 8);
             *(int*)((byte*)node + 8) = *(int*)((byte*)self + 8);
             // The first real node created is returned as the root of the copied subtree; if the
             // source subtree is empty, the sentinel is returned.
-            if (result == (std.sx._Node*)(*(int*)((byte*)self + 8)))
+            if (result == (std.MapTree._Node*)(*(int*)((byte*)self + 8)))
             {
                 result = node;
             }
-            *(int*)node = (int)MapTreeCopy(self, (std.sx._Node*)(*(int*)_X), node);
-            *(int*)((byte*)node + 8) = (int)MapTreeCopy(self, (std.sx._Node*)(*(int*)((byte*)_X + 8)), node);
+            *(int*)node = (int)MapTreeCopy(self, (std.MapTree._Node*)(*(int*)_X), node);
+            *(int*)((byte*)node + 8) = (int)MapTreeCopy(self, (std.MapTree._Node*)(*(int*)((byte*)_X + 8)), node);
         }
         return result;
     }
 
-    internal static unsafe std.sx._Node** MapTreeHead(std.sx* self)
+    internal static unsafe std.MapTree._Node** MapTreeHead(std.MapTree* self)
     {
-        return (std.sx._Node**)(*(int*)((byte*)self + 4));
+        return (std.MapTree._Node**)(*(int*)((byte*)self + 4));
     }
 
-    internal static unsafe std.sx._Node** MapTreeRightmost(std.sx* self)
+    internal static unsafe std.MapTree._Node** MapTreeRightmost(std.MapTree* self)
     {
-        return (std.sx._Node**)(*(int*)((byte*)self + 4) + 8);
+        return (std.MapTree._Node**)(*(int*)((byte*)self + 4) + 8);
     }
 
-    internal static unsafe std.sx._Node** MapTreeRoot(std.sx* self)
+    internal static unsafe std.MapTree._Node** MapTreeRoot(std.MapTree* self)
     {
-        return (std.sx._Node**)(*(int*)((byte*)self + 4) + 4);
+        return (std.MapTree._Node**)(*(int*)((byte*)self + 4) + 4);
     }
 
-    internal static unsafe std.sx._Node** MapTreeRootNode(std.sx* self)
+    internal static unsafe std.MapTree._Node** MapTreeRootNode(std.MapTree* self)
     {
-        return (std.sx._Node**)(*(int*)((byte*)self + 4) + 4);
+        return (std.MapTree._Node**)(*(int*)((byte*)self + 4) + 4);
     }
 
-    internal static unsafe std.sx.iterator* MapIteratorInit(std.sx.iterator* self, std.sx._Node* _P, std.sx** _ppT)
+    internal static unsafe std.MapTree.iterator* MapIteratorInit(std.MapTree.iterator* self, std.MapTree._Node* _P, std.MapTree** _ppT)
     {
         *(int*)self = 0;
         *(int*)((byte*)self + 4) = 0;
@@ -1080,9 +1080,9 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe bool MapIteratorNotEquals(std.sx.iterator* self, std.sx.const_iterator* _X)
+    internal static unsafe bool MapIteratorNotEquals(std.MapTree.iterator* self, std.MapTree.const_iterator* _X)
     {
-        return !cav((std.sx.const_iterator*)((byte*)self + 4), _X);
+        return !MapConstIteratorEquals((std.MapTree.const_iterator*)((byte*)self + 4), _X);
     }
 
     internal static unsafe std.tv* TvInit(std.tv* self)
@@ -1097,53 +1097,53 @@ internal partial class Module1
         return self;
     }
 
-    internal static unsafe sbyte* MapNodeColor(std.sx._Node* _P)
+    internal static unsafe sbyte* MapNodeColor(std.MapTree._Node* _P)
     {
         return (sbyte*)((byte*)_P + 12);
     }
 
-    internal static unsafe sbyte* MapNodeIsNil(std.sx._Node* _P)
+    internal static unsafe sbyte* MapNodeIsNil(std.MapTree._Node* _P)
     {
         return (sbyte*)((byte*)_P + 13);
     }
 
-    internal static unsafe std.sx._Node** MapNodeLeft(std.sx._Node* _P)
+    internal static unsafe std.MapTree._Node** MapNodeLeft(std.MapTree._Node* _P)
     {
-        return (std.sx._Node**)_P;
+        return (std.MapTree._Node**)_P;
     }
 
-    internal static unsafe std.sx._Node** MapNodeParent(std.sx._Node* _P)
+    internal static unsafe std.MapTree._Node** MapNodeParent(std.MapTree._Node* _P)
     {
-        return (std.sx._Node**)((byte*)_P + 4);
+        return (std.MapTree._Node**)((byte*)_P + 4);
     }
 
-    internal static unsafe std.sx._Node** MapNodeRight(std.sx._Node* _P)
+    internal static unsafe std.MapTree._Node** MapNodeRight(std.MapTree._Node* _P)
     {
-        return (std.sx._Node**)((byte*)_P + 8);
+        return (std.MapTree._Node**)((byte*)_P + 8);
     }
 
-    internal static unsafe std.tx* MapNodeValue(std.sx._Node* _P)
+    internal static unsafe std.tx* MapNodeValue(std.MapTree._Node* _P)
     {
         return (std.tx*)((byte*)_P + 16);
     }
 
-    internal static unsafe std.sx.iterator* MapIteratorIncrement(std.sx.iterator* self)
+    internal static unsafe std.MapTree.iterator* MapIteratorIncrement(std.MapTree.iterator* self)
     {
-        caw((std.sx.const_iterator*)((byte*)self + 4));
+        MapConstIteratorIncrement((std.MapTree.const_iterator*)((byte*)self + 4));
         return self;
     }
 
-    internal static unsafe bool MapIteratorEquals(std.sx.iterator* self, std.sx.const_iterator* _X)
+    internal static unsafe bool MapIteratorEquals(std.MapTree.iterator* self, std.MapTree.const_iterator* _X)
     {
-        return cav((std.sx.const_iterator*)((byte*)self + 4), _X);
+        return MapConstIteratorEquals((std.MapTree.const_iterator*)((byte*)self + 4), _X);
     }
 
-    internal static unsafe std.sx._Node* MapIteratorDeref(std.sx.iterator* self)
+    internal static unsafe std.MapTree._Node* MapIteratorDeref(std.MapTree.iterator* self)
     {
-        return (std.sx._Node*)(*(int*)((byte*)self + 12));
+        return (std.MapTree._Node*)(*(int*)((byte*)self + 12));
     }
 
-    internal static unsafe std.sx.const_iterator* MapConstIteratorInit(std.sx.const_iterator* self, std.sx._Node* _P, std.sx** _ppT)
+    internal static unsafe std.MapTree.const_iterator* MapConstIteratorInit(std.MapTree.const_iterator* self, std.MapTree._Node* _P, std.MapTree** _ppT)
     {
         *(int*)self = 0;
         *(int*)((byte*)self + 4) = (int)_ppT;
