@@ -323,7 +323,7 @@ internal partial class Module1
         {
             // The pointer is not cleared afterwards, so this must be the last use of self.
             EventTransactionManagerDestroy(manager);
-            delete((void*)manager);
+            delete(manager);
         }
     }
 
@@ -340,7 +340,7 @@ internal partial class Module1
                 // The old manager is cleaned up and freed before the new pointer is stored; a
                 // failure in that cleanup leaves self still pointing at the old manager.
                 EventTransactionManagerDestroy(manager);
-                delete((void*)manager);
+                delete(manager);
             }
             *(int*)self = (int)p;
         }
@@ -412,9 +412,9 @@ internal partial class Module1
         // cleanup runs, as for objects not owned by the heap.
         if ((flags & 1u) != 0u)
         {
-            delete((void*)self);
+            delete(self);
         }
-        return (void*)self;
+        return self;
     }
 
     internal static unsafe void FailureResolutionAddRef(FailureResolution* p)
@@ -435,9 +435,9 @@ internal partial class Module1
         ProxyLinkDestroy((ProxyLink*)self);
         if ((flags & 1u) != 0u)
         {
-            delete((void*)self);
+            delete(self);
         }
-        return (void*)self;
+        return self;
     }
 
     internal static unsafe void* ProxyLinkNbDeletingDestructor(nb* self, uint flags)
@@ -445,9 +445,9 @@ internal partial class Module1
         ProxyLinkDestroy((ProxyLink*)self);
         if ((flags & 1u) != 0u)
         {
-            delete((void*)self);
+            delete(self);
         }
-        return (void*)self;
+        return self;
     }
 
     internal static unsafe void ProxyLinkMzDestroy(mz* self)
@@ -672,7 +672,6 @@ internal partial class Module1
         if (*(int*)_X != 0)
         {
             std.SetTree* tree = (std.SetTree*)cxg(1u, 20u, 0);
-            std.SetTree* allocated = tree;
             bool constructed = false;
             // If building the copy throws, the finally block frees the half-built tree so nothing
             // leaks, and self stays null because it was cleared first.
@@ -689,7 +688,7 @@ internal partial class Module1
             {
                 if (!constructed)
                 {
-                    cxf((void*)allocated, 1u);
+                    cxf(tree, 1u);
                 }
             }
             *(int*)self = (int)tree;
@@ -912,9 +911,9 @@ internal partial class Module1
         SetTreeDestroy(self);
         if ((flags & 1u) != 0u)
         {
-            delete((void*)self);
+            delete(self);
         }
-        return (void*)self;
+        return self;
     }
 
     internal static unsafe GNodePtr* GNodePtrAssign(GNodePtr* self, GNodePtr* rhs)
