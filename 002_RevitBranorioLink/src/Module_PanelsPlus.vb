@@ -19,7 +19,7 @@ Module Module_PanelsPlus
     ''' Same bound as the first dimension of DIMENSIONS below. Keep the two equal.
     ''' </summary>
     Public Const NDIMENSION_MAX As Integer = 13000
-    Public DIMENSIONS(13000, 8) As String
+    Public DIMENSIONS(NDIMENSION_MAX, 8) As String
     Public NDIMENSION As Integer = 0
     Public LIFT_TYPE As Integer = 0
 
@@ -210,10 +210,10 @@ Module Module_PanelsPlus
     Public Unit_Loaded As Integer
 
     ''' <summary>
-    ''' Metric defaults: millimetres, MPa for strength, t/m^3 for density. Unlike opt2, it always
+    ''' Metric defaults: millimetres, MPa for strength, t/m^3 for density. Unlike SetImperialDefaults, it always
     ''' overwrites the values.
     ''' </summary>
-    Sub opt1()
+    Sub SetMetricDefaults()
 
         UNITS_1a = 1
         UNITS_2a = 1
@@ -307,7 +307,7 @@ Module Module_PanelsPlus
     ''' Imperial defaults. The numeric defaults are set only when Unit_Loaded is 0, so loaded values
     ''' are kept. Fct and the ferrule symbols are always rebuilt.
     ''' </summary>
-    Sub opt2()
+    Sub SetImperialDefaults()
 
         UNITS_1b = 1
         UNITS_2b = 1
@@ -360,7 +360,7 @@ Module Module_PanelsPlus
         End If
 
         ' Imperial coefficients apply to psi. With formula 6 and Fc 4000: 4.5 × 63.25 ≈ 284.6. The
-        ' user value is index 14 here, not 11 as in opt1.
+        ' user value is index 14 here, not 11 as in SetMetricDefaults.
         If ConcreteTensile_formula = 0 Then Fct = 1.5 * System.Math.Sqrt(Fc_concrete)
         If ConcreteTensile_formula = 1 Then Fct = 2 * System.Math.Sqrt(Fc_concrete)
         If ConcreteTensile_formula = 2 Then Fct = 2.5 * System.Math.Sqrt(Fc_concrete)
@@ -408,7 +408,7 @@ On Error GoTo 0
 
     ''' <summary>
     ''' UNITS 1 is metric and UNITS 2 is imperial. Any other value leaves every unit setting
-    ''' unchanged. All unit flags are cleared except 4 and 5, and opt1/opt2 set them again later.
+    ''' unchanged. All unit flags are cleared except 4 and 5, and SetMetricDefaults/SetImperialDefaults set them again later.
     ''' </summary>
     Public Sub get_units()
 
@@ -517,7 +517,7 @@ On Error GoTo 0
         DeltaY_DXF = 0
 
 
-        ' These unit-based values are the ones that remain when opt2 skips its defaults because
+        ' These unit-based values are the ones that remain when SetImperialDefaults skips its defaults because
         ' Unit_Loaded is not 0.
         If UNITS = 1 Then
             Total_Wind_Pressure = 0.7
@@ -587,9 +587,9 @@ On Error GoTo 0
         ' Runs last, so its unit flags and defaults override those set by get_units and by the
         ' lines above.
         If UNITS = 1 Then
-            Call opt1()
+            Call SetMetricDefaults()
         Else
-            Call opt2()
+            Call SetImperialDefaults()
         End If
 
     End Sub
@@ -681,11 +681,11 @@ On Error GoTo 0
             outfile.WriteLine("PANELS")
             outfile.WriteLine(NWALL.ToString)
 
-            ' Despite its name, this is an X offset. It lays the walls side by side along X with a
+            ' This is an X offset. It lays the walls side by side along X with a
             ' 50 mm gap. For walls 3 m and 4 m long, wall 1 starts at 0, wall 2 at 3050 and wall 3
             ' at 7100.
-            Dim DeltaY_WALLS As Single
-            DeltaY_WALLS = 0
+            Dim DeltaX_WALLS As Single
+            DeltaX_WALLS = 0
 
             Dim N_BoundCorner As Integer
             Dim N_PointProfile As Integer
@@ -700,12 +700,12 @@ On Error GoTo 0
                     outfile.WriteLine(1)
                     For j = 1 To N_BoundCorner
                         ' Corners are written in millimetres; WALLS keeps its metres.
-                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * 1000 + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * 1000)
+                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * 1000 + DeltaX_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * 1000)
                     Next j
 
                     ' The offset grows after the wall is written, so each wall uses the sum of the
                     ' lengths before it.
-                    DeltaY_WALLS = DeltaY_WALLS + WALLS(i).length * 1000 + 50
+                    DeltaX_WALLS = DeltaX_WALLS + WALLS(i).length * 1000 + 50
                 Next i
 
 
@@ -731,7 +731,7 @@ On Error GoTo 0
                 n_opening = 0
                 ' Reset so the openings use the same per-wall offsets as the corners above.
                 ' Otherwise an opening would not land on its own wall.
-                DeltaY_WALLS = 0
+                DeltaX_WALLS = 0
 
                 For i = 1 To NWALL
                     For j = 1 To WALLS(i).nDoorWindows
@@ -756,19 +756,19 @@ On Error GoTo 0
                             ' lower left. For x0 = 1000, y0 = 0, width 900 and height 2100 on the
                             ' second wall, offset 3050: 4050,0 then 4950,0 then 4950,2100 then
                             ' 4050,2100.
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) & "," & opening.y0)
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS) & "," & opening.y0)
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS + opening.width).ToString &
                                                 "," & opening.y0 _
                                                 )
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS + opening.width).ToString &
                                                 "," & (opening.y0 + opening.height).ToString _
                                                 )
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS) &
                                                 "," & (opening.y0 + opening.height).ToString _
                                                 )
                         End If
                     Next j
-                    DeltaY_WALLS = DeltaY_WALLS + WALLS(i).length * 1000 + 50
+                    DeltaX_WALLS = DeltaX_WALLS + WALLS(i).length * 1000 + 50
                 Next i
                 outfile.WriteLine("#")
 
@@ -789,12 +789,12 @@ On Error GoTo 0
                     outfile.WriteLine("P" & WALLS(i).label)  'We should saveit became the UID of the RevitPanel
                     outfile.WriteLine(1)
                     For j = 1 To N_BoundCorner
-                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * (1000 * m) + DeltaY_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * (1000 * m))
+                        outfile.WriteLine((WALLS(i).BoundaryCorners(j).X * (1000 * m) + DeltaX_WALLS).ToString & "," & WALLS(i).BoundaryCorners(j).Y * (1000 * m))
                     Next j
 
                     ' The 50 mm gap becomes about 1.9685 in. A 3 m wall moves the next one by
                     ' about 118.11 + 1.97 = 120.08 in.
-                    DeltaY_WALLS = DeltaY_WALLS + WALLS(i).length * 1000 * m + 50 * m
+                    DeltaX_WALLS = DeltaX_WALLS + WALLS(i).length * 1000 * m + 50 * m
                 Next i
 
 
@@ -815,7 +815,7 @@ On Error GoTo 0
                 outfile.WriteLine(n_opening.ToString)
 
                 n_opening = 0
-                DeltaY_WALLS = 0
+                DeltaX_WALLS = 0
 
                 For i = 1 To NWALL
                     For j = 1 To WALLS(i).nDoorWindows
@@ -833,19 +833,19 @@ On Error GoTo 0
                             outfile.WriteLine(i.ToString)
                             N_PointProfile = opening.nPointProfile
                             outfile.WriteLine(N_PointProfile.ToString)
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) & "," & opening.y0)
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS) & "," & opening.y0)
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS + opening.width).ToString &
                                                 "," & opening.y0 _
                                                 )
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS + opening.width).ToString &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS + opening.width).ToString &
                                                 "," & (opening.y0 + opening.height).ToString _
                                                 )
-                            outfile.WriteLine((opening.x0 + DeltaY_WALLS) &
+                            outfile.WriteLine((opening.x0 + DeltaX_WALLS) &
                                                 "," & (opening.y0 + opening.height).ToString _
                                                 )
                         End If
                     Next j
-                    DeltaY_WALLS = DeltaY_WALLS + WALLS(i).length * 1000 * m + 50 * m
+                    DeltaX_WALLS = DeltaX_WALLS + WALLS(i).length * 1000 * m + 50 * m
                 Next i
                 outfile.WriteLine("#")
             End If
@@ -897,8 +897,8 @@ On Error GoTo 0
             outfile.WriteLine("#")
             outfile.WriteLine("Lifting Point Parameter")
 
-            ' Edge and spacing limits are in the current length unit: millimetres in opt1, inches
-            ' in opt2.
+            ' Edge and spacing limits are in the current length unit: millimetres in SetMetricDefaults, inches
+            ' in SetImperialDefaults.
             outfile.WriteLine(Lifting_Pnt_EdgeLimitMin & "," & Lifting_Pnt_EdgeLimitMax & "," & Lifting_Pnt_SpacingLimitMin & "," & Lifting_Pnt_SpacingLimitMax & "," & Blockout_Pnt_EdgeLimit)
 
             outfile.WriteLine(LiftPnt_Ini_Value_TwoPnts_01 & "," & LiftPnt_Ini_Value_FourPnts_01 & "," & LiftPnt_Ini_Value_FourPnts_02 & "," & LiftPnt_Ini_Value_FourPnts_03)
@@ -1108,7 +1108,7 @@ On Error GoTo 0
             outfile.WriteLine("#")
             outfile.WriteLine("Ferrule Icon")
 
-            ' FERRULE_ICON has only its third column set in opt1/opt2. Columns 1 and 2 are written
+            ' FERRULE_ICON has only its third column set in SetMetricDefaults/SetImperialDefaults. Columns 1 and 2 are written
             ' as they stand.
             For i = 1 To 6
                 outfile.WriteLine(i)
