@@ -57,12 +57,12 @@ Module Module_DrawElements
         'Load case nature
         Dim LoadCasenature As String
         LoadCasenature = Module_Declaration.Material.LoadCaseNature(iloadcase)
-        Dim llnatureDead As LoadCaseCategory
+        Dim caseCategory As LoadCaseCategory
 
         ' Enum.TryParse is case-sensitive here and also accepts numeric strings. Any nature it
         ' cannot parse falls back to the Dead category and a nature named "Dead".
-        If Not System.Enum.TryParse(LoadCasenature, llnatureDead) Then
-            llnatureDead = LoadCaseCategory.Dead
+        If Not System.Enum.TryParse(LoadCasenature, caseCategory) Then
+            caseCategory = LoadCaseCategory.Dead
             LoadCasenature = "Dead"
         End If
 
@@ -88,7 +88,7 @@ Module Module_DrawElements
         ' If creation throws, for example because the name is already used, the error is discarded
         ' and the slot keeps its previous value.
         Try
-            Dim loadcaseEntity As LoadCase = LoadCase.Create(doc, loadcaselabel, loadNatureEntity.Id, llnatureDead)
+            Dim loadcaseEntity As LoadCase = LoadCase.Create(doc, loadcaselabel, loadNatureEntity.Id, caseCategory)
             AvailableLoadCases(iloadcase) = loadcaseEntity
         Catch ex As Exception
             Dim error1 = ex
@@ -116,7 +116,7 @@ Module Module_DrawElements
         LoadCombEnvelope = Module_Declaration.Material.LoadCombEnvelope(iloadcombination)
 
         Try
-            Dim loadcomb As LoadCombination = LoadCombination.Create(doc, loadcombinationlabel, LoadCombinationType.Envelope, LoadCombinationState.Ultimate)
+            LoadCombination.Create(doc, loadcombinationlabel, LoadCombinationType.Envelope, LoadCombinationState.Ultimate)
         Catch ex As Exception
             Dim error1 = ex
         End Try
@@ -141,7 +141,7 @@ Module Module_DrawElements
         LoadCombEnvelope = Module_Declaration.Material.LoadCombEnvelope(iloadcombination)
 
         Try
-            Dim loadcomb As LoadCombination = LoadCombination.Create(doc, loadcombinationlabel, LoadCombinationType.Envelope, LoadCombinationState.Ultimate)
+            LoadCombination.Create(doc, loadcombinationlabel, LoadCombinationType.Envelope, LoadCombinationState.Ultimate)
         Catch ex As Exception
             Dim error1 = ex
         End Try
@@ -487,7 +487,7 @@ Module Module_DrawElements
                 If Not SLABS(islab).CreatedRevitElement Is Nothing Then
                     ' Uses the panel stored by CreateSlab or CreateSlab_SLABMeshGroups. Without it
                     ' nothing is created and True is returned.
-                    Dim refPanel As AnalyticalPanel = CType(SLABS(islab).CreatedRevitElement, AnalyticalPanel)
+                    Dim refPanel As AnalyticalPanel = SLABS(islab).CreatedRevitElement
                     ' No boundary is passed, so the load covers the whole panel.
                     Dim eAreaload As AreaLoad = AreaLoad.Create(project.Document, refPanel.Id, loadvalue, arealoadType)
 
@@ -1027,7 +1027,7 @@ Module Module_DrawElements
                             project.Document.Regenerate()
                             project.Document.Create.NewOpening(newFloor, oArray, False)
                             ' The same outline becomes an opening in the analytical panel.
-                            Dim loop3 As AnalyticalOpening = AnalyticalOpening.Create(project.Document, Loop2, revPanel.Id)
+                            AnalyticalOpening.Create(project.Document, Loop2, revPanel.Id)
                         Next
                     End If
                 Catch ex As Exception
@@ -1233,7 +1233,7 @@ Module Module_DrawElements
         Dim familyInstance1 As FamilyInstance = project.Document.Create.NewFamilyInstance(beamPT1, beamType, topLevel, StructuralType.Beam)
         ' The analytical member runs between the same two level-height points and is associated
         ' with the beam only when the beam exists.
-        Dim pLoadWall As AnalyticalMember = AnalyticalMember.Create(project.Document, Line.CreateBound(beamPT1, beamPT2))
+        Dim revMember As AnalyticalMember = AnalyticalMember.Create(project.Document, Line.CreateBound(beamPT1, beamPT2))
 
         If Not familyInstance1 Is Nothing Then
             SetLocationLine(familyInstance1, beamPT1, beamPT2)
@@ -1268,9 +1268,9 @@ Module Module_DrawElements
                 End If
             Next
 
-            pLoadWall.StructuralRole = AnalyticalStructuralRole.StructuralRoleBeam
-            pLoadWall.SectionTypeId = beamType.Id
-            AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(project.Document).AddAssociation(pLoadWall.Id, familyInstance1.Id)
+            revMember.StructuralRole = AnalyticalStructuralRole.StructuralRoleBeam
+            revMember.SectionTypeId = beamType.Id
+            AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(project.Document).AddAssociation(revMember.Id, familyInstance1.Id)
         End If
 
         Return familyInstance1
@@ -1360,7 +1360,7 @@ Module Module_DrawElements
         Dim familyInstance1 As FamilyInstance = project.Document.Create.NewFamilyInstance(belowRef, columnType, baseLevel, StructuralType.Column)
         ' The analytical member runs from the base level elevation to the top level elevation at
         ' the column's plan point.
-        Dim pLoadWall As AnalyticalMember = AnalyticalMember.Create(project.Document, Line.CreateBound(topBF, topEF))
+        Dim revMember As AnalyticalMember = AnalyticalMember.Create(project.Document, Line.CreateBound(topBF, topEF))
 
         If Not familyInstance1 Is Nothing Then
             ' Ties the column top to topLevel. If the parameter is missing or read-only, this
@@ -1417,12 +1417,12 @@ Module Module_DrawElements
                 End If
             Next
 
-            pLoadWall.StructuralRole = AnalyticalStructuralRole.StructuralRoleColumn
-            pLoadWall.SectionTypeId = columnType.Id
+            revMember.StructuralRole = AnalyticalStructuralRole.StructuralRoleColumn
+            revMember.SectionTypeId = columnType.Id
 
             ' Type 0 leaves the member's material unchanged, as in the check made above.
-            If COLUMNS(icol).type > 0 Then pLoadWall.MaterialId = AvailableMaterialConcreteType(COLUMNS(icol).type).Id
-            AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(project.Document).AddAssociation(pLoadWall.Id, familyInstance1.Id)
+            If COLUMNS(icol).type > 0 Then revMember.MaterialId = AvailableMaterialConcreteType(COLUMNS(icol).type).Id
+            AnalyticalToPhysicalAssociationManager.GetAnalyticalToPhysicalAssociationManager(project.Document).AddAssociation(revMember.Id, familyInstance1.Id)
 
             ' Angle is in degrees, so 90 gives π/2 rad. The physical column is turned about the
             ' vertical through its plan point, and the analytical member gets the same value as
@@ -1430,7 +1430,7 @@ Module Module_DrawElements
             If angle <> 0 Then
                 Dim vertLine As Line = Line.CreateUnbound(belowRef, XYZ.BasisZ)
                 Dim angleVal As Double = angle * Math.PI / 180
-                pLoadWall.CrossSectionRotation = angleVal
+                revMember.CrossSectionRotation = angleVal
                 ElementTransformUtils.RotateElement(project.Document, familyInstance1.Id, vertLine, angleVal)
             End If
         End If
@@ -1609,20 +1609,20 @@ Module Module_DrawElements
         allColumnSymbol.WherePasses(cl).GetElementIterator()
         Dim allCol As IList(Of Element) = allColumnSymbol.OfCategory(BuiltInCategory.OST_StructuralColumns).ToElements()
 
-        For Each FABEcolumn As Element In allCol
-            Dim familySymbol As DB.FamilySymbol = CType(FABEcolumn, DB.FamilySymbol)
+        For Each columnElement As Element In allCol
+            Dim familySymbol As DB.FamilySymbol = CType(columnElement, DB.FamilySymbol)
 
             ' An error on one symbol is discarded so the scan continues with the rest.
             Try
 
-                If FABEcolumn.Category Is Nothing OrElse Not FABEcolumn.Category.Name.Contains("Structural Columns") Then
+                If columnElement.Category Is Nothing OrElse Not columnElement.Category.Name.Contains("Structural Columns") Then
                     Continue For
                 End If
 
                 Dim unique = 0
 
                 For i = 1 To nAvailableColumnType
-                    If AvailableColumnType(i).Name = FABEcolumn.Name Then
+                    If AvailableColumnType(i).Name = columnElement.Name Then
                         unique = 1
                         Exit For
                     End If
@@ -1630,14 +1630,14 @@ Module Module_DrawElements
 
                 If unique = 0 Then
 
-                    If familySymbol.FamilyName.Contains("Concrete-Rectangular-Column") OrElse FABEcolumn.Name.Contains("MC_RECT_COL_") Then
+                    If familySymbol.FamilyName.Contains("Concrete-Rectangular-Column") OrElse columnElement.Name.Contains("MC_RECT_COL_") Then
                         nAvailableColumnType += 1
                         ReDim Preserve AvailableColumnType(nAvailableColumnType)
                         AvailableColumnType(nAvailableColumnType) = familySymbol
                         If iColumnSymbolType_RectangularShape Is Nothing Then iColumnSymbolType_RectangularShape = familySymbol
                     End If
 
-                    If familySymbol.FamilyName.Contains("Concrete-Round-Column") OrElse FABEcolumn.Name.Contains("MC_ROUND_COL_") Then
+                    If familySymbol.FamilyName.Contains("Concrete-Round-Column") OrElse columnElement.Name.Contains("MC_ROUND_COL_") Then
                         nAvailableColumnType += 1
                         ReDim Preserve AvailableColumnType(nAvailableColumnType)
                         AvailableColumnType(nAvailableColumnType) = familySymbol
@@ -1745,15 +1745,15 @@ Module Module_DrawElements
 
         For Each thisEl As Element In allLoadsType.OfClass(GetType(AreaLoadType)).ToElements
 
-            Dim plottersSettings0 As AreaLoadType = TryCast(thisEl, AreaLoadType)
+            Dim loadTypeItem As AreaLoadType = TryCast(thisEl, AreaLoadType)
 
-            If Not plottersSettings0 Is Nothing AndAlso Not plottersSettings0.Category Is Nothing Then
+            If Not loadTypeItem Is Nothing AndAlso Not loadTypeItem.Category Is Nothing Then
 
-                If plottersSettings0.Name = "Area Load 1" OrElse plottersSettings0.Name = "Areaload_A" OrElse plottersSettings0.Name = "Pressure Load 1" OrElse plottersSettings0.Name = "Pressureload_A" Then
+                If loadTypeItem.Name = "Area Load 1" OrElse loadTypeItem.Name = "Areaload_A" OrElse loadTypeItem.Name = "Pressure Load 1" OrElse loadTypeItem.Name = "Pressureload_A" Then
                     Dim unique = 0
 
                     For i = 1 To nAvailableArealoadType
-                        If AvailableArealoadType(i).Category.Name = plottersSettings0.Name Then
+                        If AvailableArealoadType(i).Category.Name = loadTypeItem.Name Then
                             unique = 1
                             Exit For
                         End If
@@ -1762,7 +1762,7 @@ Module Module_DrawElements
                     If unique = 0 Then
                         nAvailableArealoadType += 1
                         ReDim Preserve AvailableArealoadType(nAvailableArealoadType)
-                        AvailableArealoadType(nAvailableArealoadType) = plottersSettings0
+                        AvailableArealoadType(nAvailableArealoadType) = loadTypeItem
                     End If
                 End If
             End If
@@ -1783,22 +1783,22 @@ Module Module_DrawElements
 
         For Each thisEl As Element In allLoadsType.OfClass(GetType(LineLoadType)).ToElements
 
-            Dim plottersSettings0 As LineLoadType = TryCast(thisEl, LineLoadType)
+            Dim loadTypeItem As LineLoadType = TryCast(thisEl, LineLoadType)
 
-            If Not plottersSettings0 Is Nothing AndAlso Not plottersSettings0.Category Is Nothing Then
+            If Not loadTypeItem Is Nothing AndAlso Not loadTypeItem.Category Is Nothing Then
                 Dim unique = 0
 
                 For i = 1 To nAvailableLineloadType
-                    If AvailableLineloadType(i).Name = plottersSettings0.Name Then
+                    If AvailableLineloadType(i).Name = loadTypeItem.Name Then
                         unique = 1
                         Exit For
                     End If
                 Next
 
-                If unique = 0 AndAlso (plottersSettings0.Name = "Line Load 1" Or plottersSettings0.Name = "Lineload_A") Then
+                If unique = 0 AndAlso (loadTypeItem.Name = "Line Load 1" Or loadTypeItem.Name = "Lineload_A") Then
                     nAvailableLineloadType += 1
                     ReDim Preserve AvailableLineloadType(nAvailableLineloadType)
-                    AvailableLineloadType(nAvailableLineloadType) = plottersSettings0
+                    AvailableLineloadType(nAvailableLineloadType) = loadTypeItem
                 End If
             End If
         Next
@@ -1818,22 +1818,22 @@ Module Module_DrawElements
 
         For Each thisEl As Element In allLoadsType.OfClass(GetType(PointLoadType)).ToElements
 
-            Dim plottersSettings0 As PointLoadType = TryCast(thisEl, PointLoadType)
+            Dim loadTypeItem As PointLoadType = TryCast(thisEl, PointLoadType)
 
-            If Not plottersSettings0 Is Nothing AndAlso Not plottersSettings0.Category Is Nothing Then
+            If Not loadTypeItem Is Nothing AndAlso Not loadTypeItem.Category Is Nothing Then
                 Dim unique = 0
 
                 For i = 1 To nAvailablePointloadType
-                    If AvailablePointloadType(i).Name = plottersSettings0.Name Then
+                    If AvailablePointloadType(i).Name = loadTypeItem.Name Then
                         unique = 1
                         Exit For
                     End If
                 Next
 
-                If unique = 0 AndAlso (plottersSettings0.Name = "Point Load 1" Or plottersSettings0.Name = "Pointload_A") Then
+                If unique = 0 AndAlso (loadTypeItem.Name = "Point Load 1" Or loadTypeItem.Name = "Pointload_A") Then
                     nAvailablePointloadType += 1
                     ReDim Preserve AvailablePointloadType(nAvailablePointloadType)
-                    AvailablePointloadType(nAvailablePointloadType) = plottersSettings0
+                    AvailablePointloadType(nAvailablePointloadType) = loadTypeItem
                 End If
             End If
         Next
