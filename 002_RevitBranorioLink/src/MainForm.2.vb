@@ -82,9 +82,7 @@ Partial Public Class MainForm
                 ' A nonzero code skips element creation and rolls back what the reader made.
                 If BuildingError = 0 Then
                     'Create the Revit R/C Building (Buildings, Levels, StoryWalls, Floor, Columns, StructuralLocal, MEP groups)
-                    Dim MyTask As Task(Of Integer) = Module_RCBuilding.CreateElements_fromRCBuilding()
-
-                    Dim x = Await MyTask
+                    Await Module_RCBuilding.CreateElements_fromRCBuilding()
                 Else
                     t3.RollBack()
                 End If

@@ -11,7 +11,7 @@ Partial Public Class MainForm
         ' Import is refused while any model is already read or open, so two models never mix in
         ' one session.
         If isAnymodelSucceffulyRead() OrElse isAnyREVITModelsOpened() Then
-            Dim Result As DialogResult = MessageBox.Show("There is a model opened. Please manually close it first.", "Import Model", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            MessageBox.Show("There is a model opened. Please manually close it first.", "Import Model", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
         DisableMainForm()

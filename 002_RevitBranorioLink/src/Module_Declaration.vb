@@ -175,7 +175,7 @@ Module Module_Declaration
     ''' 21 slots, 0 to NBuildingMaterialTypes_Max, with NBuildingMaterialTypes counting those in
     ''' use.
     ''' </summary>
-    Public BuildingMaterialTypes(20) As ModelMaterialTypes_Structure
+    Public BuildingMaterialTypes(NBuildingMaterialTypes_Max) As ModelMaterialTypes_Structure
     Public NBuildingMaterialTypes As Integer = 0
     Public Const NBuildingMaterialTypes_Max As Integer = 20
     Public NBEAM_TYPE As Integer = 0

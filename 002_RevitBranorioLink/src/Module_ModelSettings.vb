@@ -405,7 +405,7 @@ Module Module_ModelSettings
         'there are three points from Revit, they are almost one line. Remove second from the nodes list!
         'February 26th 2013
         If ncorner > 4 Then
-            Dim _Q = New List(Of Single)
+            Dim areas = New List(Of Single)
             Dim nLast As Integer = ncorner - 1
             For i = 0 To nLast
                 Dim area = 0.0
@@ -414,19 +414,19 @@ Module Module_ModelSettings
                             Pnode(i).X * (Pnode(i + 1).Y - Pnode(nLast).Y) + _
                             Pnode(i + 1).X * (Pnode(nLast).Y - Pnode(i).Y)
                     area = Abs(area)
-                    _Q.Add(area)
+                    areas.Add(area)
                 ElseIf i = nLast Then
                     area = Pnode(i - 1).X * (Pnode(i).Y - Pnode(0).Y) + _
                             Pnode(i).X * (Pnode(0).Y - Pnode(i - 1).Y) + _
                             Pnode(0).X * (Pnode(i - 1).Y - Pnode(i).Y)
                     area = Abs(area)
-                    _Q.Add(area)
+                    areas.Add(area)
                 Else
                     area = Pnode(i - 1).X * (Pnode(i).Y - Pnode(i + 1).Y) + _
                             Pnode(i).X * (Pnode(i + 1).Y - Pnode(i - 1).Y) + _
                             Pnode(i + 1).X * (Pnode(i - 1).Y - Pnode(i).Y)
                     area = Abs(area)
-                    _Q.Add(area)
+                    areas.Add(area)
                 End If
             Next i
             ' All areas come from the original points before any removal, so two adjacent
@@ -437,7 +437,7 @@ Module Module_ModelSettings
             Pnode = Nothing
             ncorner = 0
             For i = 0 To nLast
-                If _Q(i) > ZERO / 10 Then
+                If areas(i) > ZERO / 10 Then
                     ncorner = ncorner + 1
                     ReDim Preserve Pnode(ncorner - 1)
                     Pnode(ncorner - 1) = _pnode2(i)
@@ -1267,8 +1267,6 @@ Module Module_ModelSettings
         Next
     End Sub
     Public Sub deleteExistingRevitElements()
-        Dim collector As FilteredElementCollector = New FilteredElementCollector(Command.rvtDoc.Document)
-
         ' remove existing elements
         _delete_filtered_elements_byType(GetType(Floor))
         _delete_filtered_elements_byType(GetType(Wall))
@@ -1410,8 +1408,7 @@ Module Module_ModelSettings
         iterator.Reset()
 
         While iterator.MoveNext()
-            Dim obj As Object = iterator.Current
-            Dim symbol As FamilySymbol = TryCast(obj, FamilyInstance)?.Symbol
+            Dim symbol As FamilySymbol = TryCast(iterator.Current, FamilyInstance)?.Symbol
 
             If symbol IsNot Nothing AndAlso Not (symbol.Category Is Nothing) Then
                 If symbol.Family.Name = "Concrete-Round-Column" Then
