@@ -280,7 +280,7 @@ Partial Module Module_RCBuilding
                 With COLUMNS(np)
                     ' For shape 0, a zero in either A or B sets both to 0.3, so A = 0.4 with B = 0
                     ' is written as 0.3 by 0.3. The defaults are stored back into COLUMNS.
-                    If .Shape = 0 Then
+                    If .Shape = Shape.Rectangular Then
                         If .A * .B = 0 Then
                             .A = 0.3
                             .B = 0.3

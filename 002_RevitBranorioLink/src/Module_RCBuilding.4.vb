@@ -626,7 +626,7 @@ Partial Module Module_RCBuilding
                 NBuildingMaterialTypes = Val(str)
 
                 ' Always reads 20 rows, whatever NBuildingMaterialTypes says.
-                For i = 1 To 20
+                For i = 1 To NBuildingMaterialTypes_Max
                     ' Each material row is split on double quotes rather than commas, so a comma
                     ' inside a quoted name does not split it. Pieces that are empty or a lone
                     ' comma are separators and are dropped. The kept pieces go into arr from index
@@ -678,7 +678,7 @@ Partial Module Module_RCBuilding
 
         ' Strengths are reset first, so if the STRENGTH MATERIALS section is missing, all 20
         ' materials end up with a strength of 0.
-        For i = 1 To 20
+        For i = 1 To NBuildingMaterialTypes_Max
 
             BuildingMaterialTypes(i).Strength = 0
         Next
@@ -701,7 +701,7 @@ Partial Module Module_RCBuilding
 
             If (i = 1) Then
 
-                For i = 1 To 20
+                For i = 1 To NBuildingMaterialTypes_Max
 
                     ' 20 MATERIALS
 

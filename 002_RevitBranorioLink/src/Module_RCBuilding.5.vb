@@ -15,8 +15,6 @@ Partial Module Module_RCBuilding
 
         Dim ti As Integer, tj As Integer
         Dim valueData() As String
-        Dim np As Integer
-        Dim rr As Double
 
         'update info for inverse process
         Call Update_LcaseMax_Building(fn, 0, LCASE_MAX_RCBuilding)
@@ -28,7 +26,6 @@ Partial Module Module_RCBuilding
 
         Dim kount As Integer
         Dim x0 As Single, y0 As Single
-        Dim x1 As Single, y1 As Single
 
         Try
             ierr = 0
@@ -892,9 +889,9 @@ Partial Module Module_RCBuilding
                     NPOINTLOAD = CInt(Val(lineData))
                     ' At most 4000 point loads are read. Rows after the first 4000 are left
                     ' unread.
-                    If NPOINTLOAD > 4000 Then
-                        NPOINTLOAD = 4000
-                        MsgBox("To many point loads:" & Str(4000), vbCritical, "Error")
+                    If NPOINTLOAD > NPOINTLOAD_MAX Then
+                        NPOINTLOAD = NPOINTLOAD_MAX
+                        MsgBox("To many point loads:" & Str(NPOINTLOAD_MAX), vbCritical, "Error")
                     End If
 
                     For i = 1 To NPOINTLOAD
@@ -926,7 +923,7 @@ Partial Module Module_RCBuilding
                     lineData = sr.ReadLine
                     ' The count is stored, but exactly 20 rows are always read below.
                     NBuildingMaterialTypes = CInt(Val(lineData)) 'number of materials
-                    For tj = 1 To 20
+                    For tj = 1 To NBuildingMaterialTypes_Max
                         Dim strArray() As String = LTrim(sr.ReadLine).Split(",")
                         For i = 1 To strArray.Length
                             strArray(i - 1) = strArray(i - 1).Replace(Chr(34), "")
@@ -954,7 +951,7 @@ Partial Module Module_RCBuilding
 
             ' Strength is reset first, so a file without STRENGTH MATERIALS gives 0 for every
             ' material.
-            For tj = 1 To 20
+            For tj = 1 To NBuildingMaterialTypes_Max
                 BuildingMaterialTypes(tj).Strength = 0
             Next tj
             Using sr As StreamReader = New StreamReader(fn)
@@ -969,7 +966,7 @@ Partial Module Module_RCBuilding
                 Loop
                 If kount = 1 Then
                     ' There must be 20 lines, one per material, in the same order as MATERIALS.
-                    For tj = 1 To 20
+                    For tj = 1 To NBuildingMaterialTypes_Max
                         lineData = sr.ReadLine
                         lineData = lineData.Replace(Chr(34), "")
                         BuildingMaterialTypes(tj).Strength = Val(lineData)

@@ -41,7 +41,7 @@ Partial Module Module_RCBuilding
             ' the limit is 0.1, so i = 100..110, 200..210 and so on report. For N <= 100 the limit
             ' is 1 or more, so every item reports.
             If Math.Abs(Int(i * 10 / NWALL) - (i * 10 / NWALL)) <= (100.0 / NWALL) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating wall #" & i)
                 ' Percent is truncated, e.g. i = 25 of N = 200 gives 12.
                 If Not progress Is Nothing Then percent = Int(100 * i / NWALL) : progress.Report(percent)
             End If
@@ -149,7 +149,7 @@ Partial Module Module_RCBuilding
 
         For i = 1 To NLINELOAD
             If Math.Abs(Int(i * 10 / NLINELOAD) - (i * 10 / NLINELOAD)) <= (100.0 / NLINELOAD) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating line load #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NLINELOAD) : progress.Report(percent)
             End If
             idx = 0
@@ -179,7 +179,7 @@ Partial Module Module_RCBuilding
 
         For i = 1 To NPOINTLOAD
             If Math.Abs(Int(i * 10 / NPOINTLOAD) - (i * 10 / NPOINTLOAD)) <= (100.0 / NPOINTLOAD) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating point load #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NPOINTLOAD) : progress.Report(percent)
             End If
             idx = 0
@@ -209,7 +209,7 @@ Partial Module Module_RCBuilding
 
         For i = 1 To NAREALOAD
             If Math.Abs(Int(i * 10 / NAREALOAD) - (i * 10 / NAREALOAD)) <= (100.0 / NAREALOAD) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating area load #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NAREALOAD) : progress.Report(percent)
             End If
             idx = 0
@@ -241,7 +241,7 @@ Partial Module Module_RCBuilding
             ' A slab with no profile gets no pressure loads; the pass goes on to the next slab.
             If SLABS(i).nProfile = 0 Then Continue For
             If Math.Abs(Int(i * 10 / NSLAB) - (i * 10 / NSLAB)) <= (100.0 / NSLAB) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating pressure load #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NSLAB) : progress.Report(percent)
             End If
             idx = 0
@@ -280,7 +280,7 @@ Partial Module Module_RCBuilding
 
         For i = 1 To NCOL
             If Math.Abs(Int(i * 10 / NCOL) - (i * 10 / NCOL)) <= (100.0 / NCOL) Then
-                Debug.Print("Creating beam #" & i)
+                Debug.Print("Creating column #" & i)
                 If Not progress Is Nothing Then percent = Int(100 * i / NCOL) : progress.Report(percent)
             End If
 
@@ -443,7 +443,6 @@ Partial Module Module_RCBuilding
         ' Create Beam, Wall, Column, Slab by levels
         Dim ilevel As Autodesk.Revit.DB.Level = Nothing
         Dim ilevel2 As Autodesk.Revit.DB.Level = Nothing
-        Dim ncount As Integer = NWALL + NBEAM + NCOL + NSLAB + NPOINTLOAD + NLINELOAD + NSLAB
 
         If Form1.WallCheckbox.Checked = True Then
             Form1.Label4.Text = " Importing structural elements: wall..."

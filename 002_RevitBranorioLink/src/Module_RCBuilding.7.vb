@@ -39,13 +39,10 @@ Partial Module Module_RCBuilding
         ' Both lists are Nothing when passed to the create routines below.
         Dim listMaterial As List(Of Element) = Nothing
         Dim listOpening As List(Of Element) = Nothing
-        Dim nTotal As Integer = nWALL + nBEAM + nCOL + nSLAB + nPOINTLOAD + nLINELOAD + nSLAB
 
         '-----------------------------------------------------------------------------------
         ' Create Walls
         '-----------------------------------------------------------------------------------
-        Dim index As Integer = 0
-        Dim percentageProgress As Integer = 8
         Dim runPreviousProgress As Integer = 0
         ' Each element kind is created only when its checkbox is checked and at least one matching
         ' type is available. Otherwise it is skipped without a message.
@@ -117,7 +114,6 @@ Partial Module Module_RCBuilding
 
         '------------------------------------------------------------------------------------------
         '  Rotate columns
-        Dim index3 As Integer = 0
         ' Rotation runs after creation, so only columns whose Entity was set are turned.
         If Form1.ColumnCheckbox.Checked Then
             For ix = 1 To nCOL Step 1

@@ -54,8 +54,6 @@ Partial Module Module_RCBuilding
         Dim elementIds_Column As IDictionary(Of Integer, ElementId) = Nothing
 
 
-        Dim totalcheck As Integer = Module_Declaration.NWALL + Module_Declaration.NBEAM + Module_Declaration.NCOL + Module_Declaration.NSLAB + Module_Declaration.NPOINTLOAD + Module_Declaration.NLINELOAD + Module_Declaration.NSLAB
-        Dim nProgress As Integer = 0
         Dim nEachProgress As Integer = 8 ' theres are 8 type of element
         Dim charWidth As Integer = 0
 
@@ -133,7 +131,6 @@ Partial Module Module_RCBuilding
         '--------------------------------------
         'rotating extrusion direction of a element (eg. column)
         If Form1.ColumnCheckbox.Checked Then
-            Dim pWorkingProgress As Integer = 0
 
             ' COLUMNS is indexed from 1 to NCOL; entries without an Entity were not created and
             ' are skipped.
