@@ -592,7 +592,7 @@ Partial Module Module_SLABS4
                             ' file value of 3 becomes 2.
                             LINELOADS(i).loadcase = CShort(CInt(astr(7)) - 1)
                             LINELOADS(i).z1 = CSng(0)
-                            LINELOADS(i).z2 = CSng(LINELOADS(i).z1)
+                            LINELOADS(i).z2 = LINELOADS(i).z1
                             ' Here the level is in field 0, not field 10 as for slabs. The same
                             ' reversal applies: NLEVEL = 3 and field 0 = 1 give levelID 2.
                             LINELOADS(i).levelID = NLEVEL - CInt(astr(0))
@@ -750,10 +750,7 @@ Partial Module Module_SLABS4
                     For jpress = 1 To LCASE_MAX_SLABS4
 
                         a = fp.ReadLine
-                        Dim astring As String = ""
-
-                        astring = getLoadNatureString(a)
-                        Material.LoadCaseNature(jpress) = astring
+                        Material.LoadCaseNature(jpress) = getLoadNatureString(a)
 
                     Next
 

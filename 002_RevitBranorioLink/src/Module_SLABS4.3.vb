@@ -784,11 +784,7 @@ Partial Module Module_SLABS4
                     For Nc As Integer = 1 To LCASE_MAX_SLABS4
                         str = fin.ReadLine
 
-                        Dim sss As String = ""
-
-                        sss = Module_Declaration.getLoadNatureString(CInt(str))
-
-                        Material.LoadCaseNature(Nc) = sss
+                        Material.LoadCaseNature(Nc) = Module_Declaration.getLoadNatureString(CInt(str))
 
                     Next
 

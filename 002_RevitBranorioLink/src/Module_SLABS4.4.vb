@@ -157,7 +157,6 @@ Module Module_SLABS4
 
         ' create elements
         Dim number_steps = 9
-        Dim nelements As Integer = NWALL + NBEAM + NCOL + NSLAB + NLINELOAD + NPOINTLOAD + NAREALOAD
 
 
         '=======================
@@ -515,9 +514,9 @@ Module Module_SLABS4
                         Dim nameparts = wallclass.Name.Split("-")
 
                         If nameparts.Length > 1 Then
-                            Dim sss As Single = Val(nameparts(1))
+                            Dim typeThick As Single = Val(nameparts(1))
 
-                            If sss = wthick Then
+                            If typeThick = wthick Then
                                 wallIndex(iset) = 1
 
                                 Exit For
@@ -553,16 +552,14 @@ Module Module_SLABS4
         Dim fname As String = "MC_RectCol_"
         Dim fname2 As String = "MC_RoundCol_"
 
-        Dim filter4 = New StructuralInstanceUsageFilter(StructuralInstanceUsage.Column)
-
         Dim collector4 As FilteredElementCollector = New FilteredElementCollector(project.Document)
         collector4.OfClass(GetType(Family))
 
         For idd As Integer = 1 To ncolumnsizes
-            ' The first number of the size string goes into colB. GetModelColumnSize fills that
+            ' The first number of the size string goes into colA. GetModelColumnSize fills that
             ' number from COLUMNS().A.
-            Dim colB As Single = columnsize(idd).Split("x")(0)
-            Dim colA As Single = columnsize(idd).Split("x")(1)
+            Dim colA As Single = columnsize(idd).Split("x")(0)
+            Dim colB As Single = columnsize(idd).Split("x")(1)
 
             Dim iter As FilteredElementIterator = collector4.GetElementIterator()
             iter.Reset()
@@ -577,8 +574,6 @@ Module Module_SLABS4
                         Dim columnType0 As FamilySymbol = project.Document.GetElement(symbId0)
                         If Not columnType0.Category Is Nothing Then
 
-                            Dim catname = columnType0.Category.Name
-
                             If (columnType0.Family.Name.StartsWith(fname) Or columnType0.Family.Name.StartsWith(fname2)) Then
 
                                 Dim fullname As String = columnType0.Family.Name
@@ -590,7 +585,7 @@ Module Module_SLABS4
                                     Dim nameparts = fullname.Split("x")
 
                                     If nameparts.Length > 0 Then
-                                        If CSng(nameparts(0)) = colB And CSng(nameparts(1)) = colA Then
+                                        If CSng(nameparts(0)) = colA And CSng(nameparts(1)) = colB Then
                                             colIndex(idd) = 1
 
                                             ' Once a size is matched, the jump moves on to the
@@ -604,7 +599,7 @@ Module Module_SLABS4
 
                                     fullname = fullname.Substring(fname2.Length)
 
-                                    If CSng(fullname) = colB Then
+                                    If CSng(fullname) = colA Then
                                         colIndex(idd) = 1
 
                                         GoTo NextColumn
