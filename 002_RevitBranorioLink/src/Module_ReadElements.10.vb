@@ -10,7 +10,7 @@ Partial Module Module_ReadElements
     Private Sub readElements_Beam_inner(ByRef fam As FamilyInstance, Optional ByRef model As AnalyticalElement = Nothing)
 
         Dim Beam_OffsetStrart As Single, Beam_OffsetEnd As Single
-        Dim tmp0 As Integer, tmp1 As Integer, tmp2 As Integer, tmp3 As Integer
+        Dim verticalProjection As Integer, startRelease As Integer, endRelease As Integer, lateralJustification As Integer
         Dim Beam_BeamSystemZPoint As Single
 
         Dim iLevel As Short = 0
@@ -22,7 +22,7 @@ Partial Module Module_ReadElements
                 Case "End Level Offset"
                     Beam_OffsetEnd = (CSng(param.AsDouble) * factor_Foot2Meter)
                 Case "Vertical Projection"
-                    tmp0 = param.AsElementId.Value
+                    verticalProjection = param.AsElementId.Value
                 Case "Reference Level"
                     'This shiud be always the uper level
 
@@ -37,11 +37,11 @@ Partial Module Module_ReadElements
                         End If
                     Next
                 Case "Start Release"
-                    tmp1 = param.AsInteger
+                    startRelease = param.AsInteger
                 Case "End Release"
-                    tmp2 = param.AsInteger
+                    endRelease = param.AsInteger
                 Case "Lateral Justification"
-                    tmp3 = param.AsInteger
+                    lateralJustification = param.AsInteger
             End Select
         Next
 
@@ -54,19 +54,19 @@ Partial Module Module_ReadElements
 
         ' The offsets are shifted by half of the "h" value read above. For example, with h = 0.6 a
         ' value of -2 lowers both offsets by 0.3, and -4 raises them by 0.3.
-        If tmp0 = -2 Then
+        If verticalProjection = -2 Then
             Beam_OffsetStrart = Beam_OffsetStrart - (Beam_BeamSystemZPoint) / 2.0F
             Beam_OffsetEnd = Beam_OffsetEnd - (Beam_BeamSystemZPoint) / 2.0F
         End If
 
-        If tmp0 = -3 Then
+        If verticalProjection = -3 Then
             'bottom of beam  
             Beam_OffsetStrart = Beam_OffsetStrart
             Beam_OffsetEnd = Beam_OffsetEnd
         End If
 
 
-        If tmp0 = -4 Then
+        If verticalProjection = -4 Then
             Beam_OffsetStrart = Beam_OffsetStrart + (Beam_BeamSystemZPoint) / 2.0F
             Beam_OffsetEnd = Beam_OffsetEnd + (Beam_BeamSystemZPoint) / 2.0F
         End If
@@ -79,7 +79,6 @@ Partial Module Module_ReadElements
             BEAMS(NBEAM).depth = 0.4
             BEAMS(NBEAM).width = 0.2
 
-            Dim AlreadyProcessParams(0 To 100) As String '' this array stores the name of parameter which has been processed
             Dim beamDimensionExist As Boolean = False
             ' Loop over each parameter in this beam instance
             With fam
@@ -88,7 +87,6 @@ Partial Module Module_ReadElements
 
                     ' this is for checking if the parameter has already been processed or not
                     Dim myParaName As String = myPara.Definition.Name
-                    Dim myParaType As StorageType = myPara.StorageType
 
                     ' Every instance parameter whose name contains "Width" or "Depth" overwrites
                     ' the value, so the last match in iteration order wins.
@@ -115,7 +113,6 @@ Partial Module Module_ReadElements
                         Dim bDepthExist As Boolean = False
                         For Each myPara2 As Parameter In myParams2
                             Dim myParaName2 As String = myPara2.Definition.Name
-                            Dim myParaType2 As StorageType = myPara2.StorageType
 
 
                             ' Unlike the instance pass, the first matching symbol parameter wins,
@@ -146,10 +143,10 @@ Partial Module Module_ReadElements
             ' The analytical curve is preferred. Without it, the location curve is used, and if
             ' neither exists the endpoints stay 0.
             If model IsNot Nothing Then
-                xx1 = (CType(CType(model.GetCurve(), Curve), Curve).GetEndPoint(0).X) * factor_Foot2Meter
-                xy1 = (CType(CType(model.GetCurve(), Curve), Curve).GetEndPoint(0).Y) * factor_Foot2Meter
-                xx2 = (CType(CType(model.GetCurve(), Curve), Curve).GetEndPoint(1).X) * factor_Foot2Meter
-                xy2 = (CType(CType(model.GetCurve(), Curve), Curve).GetEndPoint(1).Y) * factor_Foot2Meter
+                xx1 = (CType(model.GetCurve(), Curve).GetEndPoint(0).X) * factor_Foot2Meter
+                xy1 = (CType(model.GetCurve(), Curve).GetEndPoint(0).Y) * factor_Foot2Meter
+                xx2 = (CType(model.GetCurve(), Curve).GetEndPoint(1).X) * factor_Foot2Meter
+                xy2 = (CType(model.GetCurve(), Curve).GetEndPoint(1).Y) * factor_Foot2Meter
             Else
                 Dim locCurve As LocationCurve = CType(fam.Location, LocationCurve)
                 If locCurve IsNot Nothing Then
@@ -165,7 +162,7 @@ Partial Module Module_ReadElements
             ' Both endpoints are moved sideways by half the width at stations 0 and bLength, so
             ' the stored line keeps its length. With width 0.3 the shift is 0.15, and its sign
             ' differs between values 1 and 2.
-            If tmp3 = 2 Then
+            If lateralJustification = 2 Then
                 Dim bLength As Single
                 Dim xTX1 As Single, xTY1 As Single, xTX2 As Single, xTY2 As Single
                 bLength = get_distance_two_points(xx1, xy1, xx2, xy2)
@@ -178,7 +175,7 @@ Partial Module Module_ReadElements
 
             End If
 
-            If tmp3 = 1 Then
+            If lateralJustification = 1 Then
                 Dim bLength As Single
                 Dim xTX1 As Single, xTY1 As Single, xTX2 As Single, xTY2 As Single
                 bLength = get_distance_two_points(xx1, xy1, xx2, xy2)
@@ -199,19 +196,19 @@ Partial Module Module_ReadElements
 
             ' Only release values 0 and 1 are mapped. Any other combination leaves EndFixity as it
             ' was.
-            If tmp1 = 0 And tmp2 = 0 Then
+            If startRelease = 0 And endRelease = 0 Then
                 BEAMS(NBEAM).EndFixity = BeamEndFixity.Fix_Fix
             End If
 
-            If tmp1 = 1 And tmp2 = 1 Then
+            If startRelease = 1 And endRelease = 1 Then
                 BEAMS(NBEAM).EndFixity = BeamEndFixity.Pin_Pin
             End If
 
-            If tmp1 = 1 And tmp2 = 0 Then
+            If startRelease = 1 And endRelease = 0 Then
                 BEAMS(NBEAM).EndFixity = BeamEndFixity.Pin_Fix
             End If
 
-            If tmp1 = 0 And tmp2 = 1 Then
+            If startRelease = 0 And endRelease = 1 Then
                 BEAMS(NBEAM).EndFixity = BeamEndFixity.Fix_Pin
             End If
 
@@ -229,8 +226,8 @@ Partial Module Module_ReadElements
                 ' An instance material parameter takes precedence. The type's structural material
                 ' is the fallback.
                 If nm = "Beam Material" OrElse nm = "Structural Material" Then
-                    Dim categoryId As ElementId = pm.AsElementId
-                    beamMat = TryCast(rvtDoc.Document.GetElement(categoryId), Material)
+                    Dim materialId As ElementId = pm.AsElementId
+                    beamMat = TryCast(rvtDoc.Document.GetElement(materialId), Material)
                     Exit For
                 End If
             Next
@@ -239,8 +236,8 @@ Partial Module Module_ReadElements
                 Dim paramType As Parameter = CType(rvtDoc.Document.GetElement(fam.GetTypeId()), ElementType) _
                                              .get_Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM)
                 If paramType IsNot Nothing Then
-                    Dim categoryId As ElementId = paramType.AsElementId
-                    beamMat = TryCast(rvtDoc.Document.GetElement(categoryId), Material)
+                    Dim materialId As ElementId = paramType.AsElementId
+                    beamMat = TryCast(rvtDoc.Document.GetElement(materialId), Material)
                 End If
             End If
 
@@ -374,8 +371,8 @@ Partial Module Module_ReadElements
     End Sub
 
     Public Sub readElements_Pointload()
-        Dim lineloadCtgFilter As New ElementCategoryFilter(BuiltInCategory.OST_PointLoads)
-        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(lineloadCtgFilter).WhereElementIsNotElementType.ToElements
+        Dim pointloadCtgFilter As New ElementCategoryFilter(BuiltInCategory.OST_PointLoads)
+        Dim collector As IList(Of Element) = (New FilteredElementCollector(rvtDoc.Document)).WherePasses(pointloadCtgFilter).WhereElementIsNotElementType.ToElements
 
         Dim error_count As Integer = 0
         Dim error_list As String = ""

@@ -290,9 +290,9 @@ skeepOutlineADD:
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).height = CSng(Math.Round(fi.Symbol.get_Parameter(BuiltInParameter.FAMILY_HEIGHT_PARAM).AsDouble * factor_Foot2Meter, 3))
                         ' The sill height is the window's height above the wall start; a negative
                         ' difference leaves y0 at 0.
-                        Dim smal As Double = Math.Round((point2.Z - point1.Z) * factor_Foot2Meter, 3)
+                        Dim sillHeight As Double = Math.Round((point2.Z - point1.Z) * factor_Foot2Meter, 3)
                         WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).y0 = 0
-                        If smal > 0 Then WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).y0 = CSng(smal)
+                        If sillHeight > 0 Then WALLS(iw).DoorWindows(WALLS(iw).nDoorWindows).y0 = CSng(sillHeight)
                     End If
                 Next
             End If

@@ -349,9 +349,9 @@ Partial Module Module_ReadElements
         Next
 
         Dim CatFilter As New ElementCategoryFilter(BuiltInCategory.OST_LoadCases)
-        Dim ElementSet = New FilteredElementCollector(Command.rvtDoc.Document).WherePasses(CatFilter).WhereElementIsNotElementType.ToElements
+        Dim loadCaseElements = New FilteredElementCollector(Command.rvtDoc.Document).WherePasses(CatFilter).WhereElementIsNotElementType.ToElements
         Dim Nloadcase As Int32
-        For Each loadcase As Autodesk.Revit.DB.Structure.LoadCase In ElementSet
+        For Each loadcase As Autodesk.Revit.DB.Structure.LoadCase In loadCaseElements
             Nloadcase = Nloadcase + 1
             ' Labels are filled from index 1 in collector order. LoadCaseNature is left empty
             ' here.
@@ -437,11 +437,9 @@ Partial Module Module_ReadElements
 
     ' GetLoadCaseCombination_fromREVIT: get load cases and their combinations
     Public Sub GetLoadCaseCombination_fromREVIT(ByVal LCASE_MAX_VALUE As Single)
-        Dim CatFilter As New ElementCategoryFilter(BuiltInCategory.OST_LoadCases)
         Dim collector As IList(Of Autodesk.Revit.DB.Element) = New FilteredElementCollector(Command.rvtDoc.Document) _
             .OfClass(GetType(Autodesk.Revit.DB.Structure.LoadCase)) _
             .ToElements()
-        Dim total As Integer = collector.Count()
 
         Dim curent As Autodesk.Revit.DB.Element
         Dim nloadcase As Integer = 0

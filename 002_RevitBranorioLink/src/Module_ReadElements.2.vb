@@ -48,7 +48,6 @@ Partial Module Module_ReadElements
                     For Each point As XYZ In CType(geoObj, Curve).Tessellate()
                         'store points
                         Call InsertPoint2PointSet(Npoint, PointSet, point.X, point.Y)
-                        Dim Elevation As Single = point.Z
                     Next
                 End If
                 If TypeOf geoObj Is Arc Then
@@ -83,7 +82,6 @@ Partial Module Module_ReadElements
                             Npoint = 0
                             For Each vertice As XYZ In mesh.Vertices
                                 Call InsertPoint2PointSet(Npoint, PointSet, vertice.X, vertice.Y)
-                                Dim Elevation As Single = vertice.Z
                             Next
                         Next
                         ' The first solid with faces and edges decides. More than five vertices
@@ -148,9 +146,8 @@ Partial Module Module_ReadElements
                 Next
             End If
             ' Releases are read by parameter name and stay 0 (fixed) when the parameter is absent.
-            Dim BeamParam As ParameterSet = elem.Parameters
             Dim BeamStart_Release = 0, BeamEnd_Release = 0
-            For Each param As Parameter In BeamParam
+            For Each param As Parameter In elem.Parameters
                 Select Case param.Definition.Name
                     Case "Top Release"
                         BeamEnd_Release = param.AsInteger
@@ -284,11 +281,8 @@ Partial Module Module_ReadElements
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 
-                Dim cosphi = (PRESSURE.x(SortedArray(2)) - PRESSURE.x(Val(ID_Str))) / Length1
-                Dim alpha As Single = Int(CSng(Math.Atan((PRESSURE.y(SortedArray(2)) - PRESSURE.y(Val(ID_Str))) / Length1 / cosphi))) * 180 / Math.PI
                 GoTo SAVE_COLUMN
 GET_LENGTH:
-                Dim IDlist = ID_Str.Split(",")
                 Length1 = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(2), PRESSURE.y(2))
                 Length2 = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(3), PRESSURE.y(3))
                 Length1 = Math.Round(Length1 * 1000) / 1000
@@ -530,11 +524,8 @@ CHECK_CROSS_SECTION_RECT:
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 
-                Dim cosphi = (PRESSURE.x(SortedArray(2)) - PRESSURE.x(Val(ID_Str))) / Length1
-                Dim alpha As Single = Int(CSng(Math.Atan((PRESSURE.y(SortedArray(2)) - PRESSURE.y(Val(ID_Str))) / Length1 / cosphi))) * 180 / Math.PI
                 GoTo SAVE_COLUMN2
 GET_LENGTH2:
-                Dim IDlist = ID_Str.Split(",")
                 Length1 = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(2), PRESSURE.y(2))
                 Length2 = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(3), PRESSURE.y(3))
                 Length1 = Math.Round(Length1 * 1000) / 1000

@@ -68,7 +68,7 @@ Partial Module Module_ReadElements
         ' The type's structural material is used only when the instance gave no material.
         If material Is Nothing Then
             ' Then try to find material from Type-parameter:
-            Dim param = document.GetElement(familyInstance.GetTypeId()).Parameter(DirectCast(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM, BuiltInParameter))
+            Dim param = document.GetElement(familyInstance.GetTypeId()).Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM)
             If param IsNot Nothing Then
                 Dim matId = param.AsElementId()
                 material = TryCast(document.GetElement(matId), Material)
@@ -151,7 +151,7 @@ Partial Module Module_ReadElements
                     End If
                 End If
             Catch ex As Exception
-                Errorlist.Add(New ErrorList_Structure(Enum_StructureType._SLAB, CStr(fSlabs.Id.ToString), ErrorDescription.Failed_to_read_slab, 0))
+                Errorlist.Add(New ErrorList_Structure(Enum_StructureType._SLAB, fSlabs.Id.ToString, ErrorDescription.Failed_to_read_slab, 0))
                 Nerror_Slab += 1
             End Try
         Next fSlabs
@@ -204,7 +204,7 @@ Partial Module Module_ReadElements
                     readElements_Floor_inner_2023(fElement, Nothing)
                 End If
             Catch ex As Exception
-                Errorlist.Add(New ErrorList_Structure(Enum_StructureType._SLAB, CStr(fElement.Id.ToString), ErrorDescription.Failed_to_read_slab, 0))
+                Errorlist.Add(New ErrorList_Structure(Enum_StructureType._SLAB, fElement.Id.ToString, ErrorDescription.Failed_to_read_slab, 0))
                 Nerror_Slab += 1
             End Try
         Next fElement

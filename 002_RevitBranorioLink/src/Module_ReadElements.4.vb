@@ -19,7 +19,7 @@ Partial Module Module_ReadElements
 
         Dim elemId As Integer
         Dim reader As New ReadGeometry
-        Dim objectobject As Object
+        Dim floorObj As Object
         Dim faceRef As Reference
         Dim vecArr As CurveArray
 
@@ -29,9 +29,9 @@ Partial Module Module_ReadElements
 
         ' retrieve floor object
         If Not model Is Nothing Then
-            objectobject = CType(elem, [Structure].AnalyticalPanel)
+            floorObj = CType(elem, [Structure].AnalyticalPanel)
         Else
-            objectobject = CType(elem, Floor)
+            floorObj = CType(elem, Floor)
         End If
 
 
@@ -39,7 +39,7 @@ Partial Module Module_ReadElements
         faceRef = Nothing
         vecArr = Nothing
         ' When no geometry can be read, no slab record is written.
-        If Not reader.GetFloorGeom(objectobject, faceRef, vecArr) Then
+        If Not reader.GetFloorGeom(floorObj, faceRef, vecArr) Then
             Return
         End If
 
@@ -152,13 +152,13 @@ Partial Module Module_ReadElements
                         If Not model Is Nothing Then
                             ' The analytical panel thickness is in feet, like all internal
                             ' lengths.
-                            SLABS(NSLAB).thickness = objectobject.thickness * factor_Foot2Meter
+                            SLABS(NSLAB).thickness = floorObj.thickness * factor_Foot2Meter
                         Else
                             compoundLayer = Nothing
                             thickness = 0
                             ' A floor's thickness is the sum of all its compound layers, not only
                             ' the structural one.
-                            For Each compoundLayer In objectobject.FloorType.GetCompoundStructure.GetLayers
+                            For Each compoundLayer In floorObj.FloorType.GetCompoundStructure.GetLayers
                                 thickness = thickness + compoundLayer.Width
                             Next
                             SLABS(NSLAB).thickness = thickness * factor_Foot2Meter
@@ -171,8 +171,7 @@ Partial Module Module_ReadElements
                         If Not model Is Nothing Then
                             SLABS(NSLAB).objectType = elem.Category.Name
                         Else
-                            Dim Familyinst = Command.rvtDoc.Document.GetElement(elem.GetTypeId)
-                            SLABS(NSLAB).objectType = Familyinst.Name
+                            SLABS(NSLAB).objectType = Command.rvtDoc.Document.GetElement(elem.GetTypeId).Name
                         End If
 
 
@@ -187,23 +186,23 @@ Partial Module Module_ReadElements
                         mat = Nothing
                         If Not model Is Nothing Then
                             mat = Command.rvtDoc.Document.GetElement(
-                                    objectobject.MaterialId)
+                                    floorObj.MaterialId)
                         Else
                             ' Uses the first layer whose function is Structure. If there is none,
                             ' layer 0 is used.
-                            Dim GA_bestThickness As Integer = 0
-                            For GA = 1 To objectobject.FloorType.GetCompoundStructure.LayerCount
-                                If objectobject.FloorType.GetCompoundStructure.GetLayers(GA - 1).Function =
+                            Dim iStructuralLayer As Integer = 0
+                            For GA = 1 To floorObj.FloorType.GetCompoundStructure.LayerCount
+                                If floorObj.FloorType.GetCompoundStructure.GetLayers(GA - 1).Function =
                            MaterialFunctionAssignment.Structure Then
-                                    GA_bestThickness = GA - 1
+                                    iStructuralLayer = GA - 1
                                     Exit For
                                 End If
                             Next
                             mat = Command.rvtDoc.Document.GetElement(
-                                    objectobject.
+                                    floorObj.
                                            FloorType.
                                            GetCompoundStructure.
-                                           GetLayers(GA_bestThickness).MaterialId)
+                                           GetLayers(iStructuralLayer).MaterialId)
                         End If
 
                         If mat Is Nothing Then
@@ -213,7 +212,6 @@ Partial Module Module_ReadElements
                         Else
                             matid = mat.get_Parameter( _
                                BuiltInParameter.PHY_MATERIAL_PARAM_STRUCTURAL_ASSET)
-                            Dim val = mat.Name
                             ' This is a lookup failure only. Execution still reaches the check
                             ' below.
                             If matid.StorageType = StorageType.None Then ' error
@@ -254,7 +252,7 @@ Partial Module Module_ReadElements
                 If Not model Is Nothing Then
                     ' Openings are added after all of the panel's loops, so they take material and
                     ' level from the last record written for it.
-                    readElements_FloorOpening_inner_AnalyticalModel(objectobject)
+                    readElements_FloorOpening_inner_AnalyticalModel(floorObj)
                 End If
             End If
         End If

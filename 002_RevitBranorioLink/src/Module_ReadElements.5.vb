@@ -128,8 +128,7 @@ Partial Module Module_ReadElements
                         ' The level's elevation is converted to meters before the level ID is
                         ' looked up.
                         Dim ps As Level = elem.Document.GetElement(elem.LevelId)
-                        Dim zst As Double = ps.Elevation
-                        SLABS(NSLAB).levelID = GetLevelID_fromRLEVELS((zst * factor_Foot2Meter))
+                        SLABS(NSLAB).levelID = GetLevelID_fromRLEVELS((ps.Elevation * factor_Foot2Meter))
 
                         Dim typeElem As Element = rvtDoc.Document.GetElement(elem.GetTypeId())
                         SLABS(NSLAB).objectType = typeElem.Name
@@ -159,7 +158,6 @@ Partial Module Module_ReadElements
 
                         If Not mat Is Nothing Then
                             Dim matype0 As Parameter = mat.get_Parameter(BuiltInParameter.MATERIAL_ID_PARAM)
-                            Dim matName0 As String = mat.Name
                             If matype0.StorageType = StorageType.None Then
                                 Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Slab, elem.Id.Value.ToString, ErrorDescription.MaterialNotKnown, NSLAB))
                                 Nerror_Slab = Nerror_Slab + 1
@@ -325,7 +323,7 @@ Partial Module Module_ReadElements
                 If pan IsNot Nothing AndAlso pan.StructuralRole = AnalyticalStructuralRole.StructuralRoleWall Then
 
                     If Not IsMaterialConcrete(rvtDoc.Document.GetElement(pan.MaterialId)) Then
-                        Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Wall, pan.Id.Value.ToString, 1, 0))
+                        Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Wall, pan.Id.Value.ToString, ErrorDescription.NotImported_MaterialIsNotConcrete, 0))
                         Nerror_Wall = Nerror_Wall + 1
                         Continue For
                     End If
@@ -362,7 +360,7 @@ Partial Module Module_ReadElements
         Dim WallPanelLevels As List(Of WallPanel_Level) = SplitWallProfileByLevels(analytical_elem.GetOuterContour)
         If WallPanelLevels Is Nothing OrElse WallPanelLevels.Count = 0 Then
             Nerror_Wall = Nerror_Wall + 1
-            Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Wall, analytical_elem.Id.ToString, 2, 0))
+            Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Wall, analytical_elem.Id.ToString, ErrorDescription.NotImported_NotDefinedOnLevel, 0))
             Exit Sub
         End If
 

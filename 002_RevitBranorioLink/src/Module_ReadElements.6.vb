@@ -145,8 +145,7 @@ Partial Module Module_ReadElements
         If pointMin_O.GetLength > pointMax_O.GetLength Then pointMinY = pointMaxY
 
         'create the wall panel
-        Dim NewWallPanel = CreateWallPanel(bottom, top, Clipped_profile, pointMinY, Wall_Axis)
-        Return NewWallPanel
+        Return CreateWallPanel(bottom, top, Clipped_profile, pointMinY, Wall_Axis)
 
 
     End Function

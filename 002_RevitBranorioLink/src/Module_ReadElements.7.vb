@@ -112,7 +112,7 @@ Partial Module Module_ReadElements
             rectPathD.Add(New PointD(maxX, minY))
             RectPathsD.Add(rectPathD)
             ' Stored as Single in the order minX, minY, maxX, maxY. Later code reads items 2 and 3
-            ' as wp_width and wp_height.
+            ' as wp_maxX and wp_maxY.
             SimpleRectanglesList.Add({CSng(minX), CSng(minY), CSng(maxX), CSng(maxY)})
         Next
 
@@ -182,8 +182,8 @@ Partial Module Module_ReadElements
                     ' convert back into each openings
                     Dim wp_minX As Single = SimpleRectanglesList(index)(0)
                     Dim wp_minY As Single = SimpleRectanglesList(index)(1)
-                    Dim wp_width As Single = SimpleRectanglesList(index)(2)
-                    Dim wp_height As Single = SimpleRectanglesList(index)(3)
+                    Dim wp_maxX As Single = SimpleRectanglesList(index)(2)
+                    Dim wp_maxY As Single = SimpleRectanglesList(index)(3)
                     ' Offsets are measured from the panel rectangle's lower-left corner and
                     ' rounded to centimetres. For example, minX 3.456 with wp_minX 1.2 gives 2.26.
                     apOpening.x0 = CSng(Math.Round(minX - wp_minX, 2))
@@ -196,7 +196,7 @@ Partial Module Module_ReadElements
                         apOpening.y0 = 0
                     End If
                     ' Pieces whose start lies outside the panel range are dropped.
-                    If apOpening.x0 < -ZERO OrElse apOpening.x0 > wp_width - wp_minX - ZERO OrElse apOpening.y0 < -ZERO OrElse apOpening.y0 > wp_height - wp_minY - ZERO Then
+                    If apOpening.x0 < -ZERO OrElse apOpening.x0 > wp_maxX - wp_minX - ZERO OrElse apOpening.y0 < -ZERO OrElse apOpening.y0 > wp_maxY - wp_minY - ZERO Then
                         Continue For
                     End If
                     apOpening.width = CSng(Math.Round(Math.Abs(maxX - minX), 2))
@@ -211,8 +211,8 @@ Partial Module Module_ReadElements
 
                     ' These are maxX - minX and maxY - minY of the panel rectangle, i.e. its
                     ' extent.
-                    Dim maxOpeningWidth As Double = wp_width - wp_minX
-                    Dim maxOpeningheight As Double = wp_height - wp_minY
+                    Dim maxOpeningWidth As Double = wp_maxX - wp_minX
+                    Dim maxOpeningheight As Double = wp_maxY - wp_minY
                     ' Clamps the piece so it ends at the panel edge. With an extent of 4, x0 3 and
                     ' width 1.5, the width becomes 1.
                     If apOpening.x0 + apOpening.width > maxOpeningWidth - ZERO Then
@@ -234,16 +234,12 @@ Partial Module Module_ReadElements
     ''' clipped to the rectangle. ClipperD(2) works to two decimal places.
     ''' </summary>
     Public Function GetCutouts(wall As PathD, profile As PathD, openings As PathsD) As PathsD
-        Dim simpleWallPaths = New PathsD()
-        simpleWallPaths.Add(wall)
-        Dim simpleProfilePaths = New PathsD()
-        simpleProfilePaths.Add(profile)
         Dim readyPaths = New PathsD()
 
-        Dim splitReinforcedConcrete As ClipperD = New ClipperD(2)
-        splitReinforcedConcrete.AddSubject(wall)
-        splitReinforcedConcrete.AddClip(profile)
-        splitReinforcedConcrete.Execute(ClipType.Difference, FillRule.NonZero, readyPaths)
+        Dim wallCropper As ClipperD = New ClipperD(2)
+        wallCropper.AddSubject(wall)
+        wallCropper.AddClip(profile)
+        wallCropper.Execute(ClipType.Difference, FillRule.NonZero, readyPaths)
         Dim openingPaths = New PathsD()
         Dim openingCroppers = New ClipperD(2)
         openingCroppers.AddSubject(wall)

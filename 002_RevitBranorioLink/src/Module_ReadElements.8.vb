@@ -70,7 +70,6 @@ Partial Module Module_ReadElements
                     wallExternalDirection = -wallExternalDirection
                 End If
 
-                Dim startPointTemp As XYZ = Nothing
                 Dim wallThickness As Single
                 wallThickness = 0
                 ' The total width is the sum of all layer widths in feet. For example, layers of
@@ -81,7 +80,6 @@ Partial Module Module_ReadElements
                 Next k
 
                 Dim baseOffset As XYZ = 0.5 * wallThickness * wallExternalDirection
-                startPointTemp = XYZ.Zero
                 Dim i As Integer = 1
                 Dim j As Integer
                 Dim nPoints As Integer
@@ -109,8 +107,7 @@ Partial Module Module_ReadElements
                             End If
                         End If
 
-                        nPoints = CInt(arrTessel.Count)
-                        startPointTemp = CType(arrTessel(nPoints - 1), XYZ)
+                        nPoints = arrTessel.Count
 
                         ' The last tessellated point of every edge is dropped because it is also
                         ' the first point of the next edge in the loop. A straight edge
@@ -118,7 +115,7 @@ Partial Module Module_ReadElements
                         ' yields exactly four points. The Count = 4 tests below rely on this.
                         For l As Integer = 0 To nPoints - 2 Step +1
 
-                            Dim offsetShift As XYZ = CType(arrTessel(l), XYZ)
+                            Dim offsetShift As XYZ = arrTessel(l)
                             offsetShift += baseOffset
                             points.Add(offsetShift)
 
@@ -128,7 +125,6 @@ Partial Module Module_ReadElements
 
                     Next e
 
-                    startPointTemp = startPointTemp + baseOffset
                     GeometryListPoints.Add(points)
 
                     i += 1
@@ -283,9 +279,9 @@ Partial Module Module_ReadElements
 
                                     'POSSIBLE ERROR FOR NON RECTANGULAR CURVES
                                     edge = 0
-                                    For j2 As Integer = 1 To CInt(GeometryListPoints(o - 1).Count - 1) Step +1
+                                    For j2 As Integer = 1 To GeometryListPoints(o - 1).Count - 1 Step +1
 
-                                        P0 = CType(GeometryListPoints(o - 1)(j2 - 1), XYZ)
+                                        P0 = GeometryListPoints(o - 1)(j2 - 1)
                                         P1 = (GeometryListPoints(o - 1))(j2)
 
                                         edge = 0
@@ -310,7 +306,7 @@ Partial Module Module_ReadElements
                                         ' antiparallel edges both pass the angle test, so the swap
                                         ' only decides which end supplies the height P0.Z.
                                         If edge = 1 Then
-                                            P1 = CType(GeometryListPoints(o - 1)(j2 - 1), XYZ)
+                                            P1 = GeometryListPoints(o - 1)(j2 - 1)
                                             P0 = (GeometryListPoints(o - 1))(j2)
                                         End If
 
@@ -725,9 +721,9 @@ Partial Module Module_ReadElements
 
                                             'POSSIBLE ERROR FOR NON RECTANGULAR CURVES
                                             edge = 0
-                                            For j2 As Integer = 1 To CInt(GeometryListPoints(j - 1).Count - 1) Step +1
+                                            For j2 As Integer = 1 To GeometryListPoints(j - 1).Count - 1 Step +1
 
-                                                P0 = CType(GeometryListPoints(j - 1)(j2 - 1), XYZ)
+                                                P0 = GeometryListPoints(j - 1)(j2 - 1)
                                                 P1 = (GeometryListPoints(j - 1))(j2)
 
                                                 edge = 0
@@ -743,7 +739,7 @@ Partial Module Module_ReadElements
                                                 pxy = stDistance
 
                                                 If edge = 1 Then
-                                                    P1 = CType(GeometryListPoints(j - 1)(j2 - 1), XYZ)
+                                                    P1 = GeometryListPoints(j - 1)(j2 - 1)
                                                     P0 = (GeometryListPoints(j - 1))(j2)
                                                 End If
 

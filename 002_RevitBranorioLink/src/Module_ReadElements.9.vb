@@ -184,18 +184,18 @@ Partial Module Module_ReadElements
 
         ' The level elevation is matched in metres, as a Single, against the level table. A member
         ' without a level throws here, and the caller logs a general error.
-        Dim Id As Integer = GetLevelID_fromRLEVELS(CSng(UnitUtils.ConvertFromInternalUnits(CType(elem.Document.GetElement(elem.LevelId), Level).Elevation, UnitTypeId.Meters)))
+        Dim levelID As Integer = GetLevelID_fromRLEVELS(CSng(UnitUtils.ConvertFromInternalUnits(CType(elem.Document.GetElement(elem.LevelId), Level).Elevation, UnitTypeId.Meters)))
 
         'For Revit 2024 and newer: instead of the structural section in beams, the 'lowest and highest associated level(s)' are used
-        Dim Level_lowest As Autodesk.Revit.DB.Level = CType(elem.Document.GetElement(CType(elem.LookupParameter("Lowest Associated Level").AsElementId, ElementId)), Autodesk.Revit.DB.Level)
+        Dim Level_lowest As Autodesk.Revit.DB.Level = CType(elem.Document.GetElement(elem.LookupParameter("Lowest Associated Level").AsElementId), Autodesk.Revit.DB.Level)
         ' Both parameters are looked up by name. If either is absent, AsElementId is called on
         ' Nothing and the caller logs a general error.
-        Dim Level_highest As Autodesk.Revit.DB.Level = CType(elem.Document.GetElement(CType(elem.LookupParameter("Highest Associated Level").AsElementId, ElementId)), Autodesk.Revit.DB.Level)
+        Dim Level_highest As Autodesk.Revit.DB.Level = CType(elem.Document.GetElement(elem.LookupParameter("Highest Associated Level").AsElementId), Autodesk.Revit.DB.Level)
 
-        ' Id 0 means no entry in the level table matched this elevation. A member whose lowest and
+        ' levelID 0 means no entry in the level table matched this elevation. A member whose lowest and
         ' highest associated levels differ spans storeys and is rejected. If either level cannot
         ' be resolved, that part of the test passes.
-        If Id = 0 OrElse (Level_lowest IsNot Nothing AndAlso Level_highest IsNot Nothing AndAlso Level_lowest.Id <> Level_highest.Id) Then
+        If levelID = 0 OrElse (Level_lowest IsNot Nothing AndAlso Level_highest IsNot Nothing AndAlso Level_lowest.Id <> Level_highest.Id) Then
             Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Beam, elem.Id.Value.ToString, ErrorDescription.Level, 0))
             Nerror_Beam += 1
             Exit Sub
@@ -206,8 +206,8 @@ Partial Module Module_ReadElements
         ' -1 marks a size that was not found. Real section sizes are positive, so the test below
         ' cannot mistake one for the sentinel. A family whose name lacks "Beam" leaves both at -1
         ' and is reported as a dimension error.
-        Dim t_MasterBarHeight As Double = -1.0
-        Dim t_MasterBarWidth As Double = -1.0
+        Dim sectionWidth As Double = -1.0
+        Dim sectionDepth As Double = -1.0
 
         Dim SecId As ElementId = elem.SectionTypeId
         ' A section type that is not a FamilySymbol makes CType throw, and a missing one leaves FS
@@ -227,16 +227,16 @@ Partial Module Module_ReadElements
                 ' "Model" does not match "d". A later matching parameter overwrites an earlier
                 ' one. The w-list value ends up in width and the h-list value in depth.
                 If ParaNames_w.Any(Function(s) paraName.Equals(s, StringComparison.CurrentCultureIgnoreCase)) Then
-                    t_MasterBarHeight = para.AsDouble 'imp Revit 2025 (old: AsValueString())
+                    sectionWidth = para.AsDouble 'imp Revit 2025 (old: AsValueString())
                 End If
                 If ParaNames_h.Any(Function(s) paraName.Equals(s, StringComparison.CurrentCultureIgnoreCase)) Then
-                    t_MasterBarWidth = para.AsDouble 'imp Revit 2025 (old: AsValueString())
+                    sectionDepth = para.AsDouble 'imp Revit 2025 (old: AsValueString())
                 End If
             Next
 
         End If
 
-        If t_MasterBarWidth = -1 OrElse t_MasterBarHeight = -1 Then
+        If sectionDepth = -1 OrElse sectionWidth = -1 Then
             Errorlist.Add(New ErrorList_Structure(Enum_StructureType.Beam, elem.Id.Value.ToString, ErrorDescription.Dimensions, 0))
             Nerror_Beam += 1
             Exit Sub
@@ -264,8 +264,8 @@ Partial Module Module_ReadElements
 
         ' NBEAM is incremented before these writes, so the first beam lands at index 1. All
         ' explicit rejections above exit before the increment.
-        BEAMS(NBEAM).levelID = Id
-        BEAMS(NBEAM).elevation = LEVELS(Id).Elevation
+        BEAMS(NBEAM).levelID = levelID
+        BEAMS(NBEAM).elevation = LEVELS(levelID).Elevation
 
         ' Coordinates go from internal feet to metres rounded to 2 places, e.g. X = 10 ft gives
         ' 3.048 m, stored as 3.05.
@@ -276,8 +276,8 @@ Partial Module Module_ReadElements
 
         ' The section sizes are AsDouble values in internal feet, converted the same way, e.g. 1.5
         ' ft gives 0.4572 m, stored as 0.46.
-        BEAMS(NBEAM).depth = CSng(Math.Round(UnitUtils.ConvertFromInternalUnits(t_MasterBarWidth, UnitTypeId.Meters), 2))
-        BEAMS(NBEAM).width = CSng(Math.Round(UnitUtils.ConvertFromInternalUnits(t_MasterBarHeight, UnitTypeId.Meters), 2))
+        BEAMS(NBEAM).depth = CSng(Math.Round(UnitUtils.ConvertFromInternalUnits(sectionDepth, UnitTypeId.Meters), 2))
+        BEAMS(NBEAM).width = CSng(Math.Round(UnitUtils.ConvertFromInternalUnits(sectionWidth, UnitTypeId.Meters), 2))
 
 
         'REVIT ASSUMPTION: NO RELEASE TYPE = Fixed

@@ -97,17 +97,17 @@ Partial Module Module_ReadElements
             Exit Sub
         End If
 
-        Dim topLevel As Level = elem.Document.GetElement(elem.LookupParameter("Lowest Associated Level").AsElementId)
-        Dim bottomLevel As Level = elem.Document.GetElement(elem.LookupParameter("Highest Associated Level").AsElementId)
+        Dim lowestLevel As Level = elem.Document.GetElement(elem.LookupParameter("Lowest Associated Level").AsElementId)
+        Dim highestLevel As Level = elem.Document.GetElement(elem.LookupParameter("Highest Associated Level").AsElementId)
 
         ' Elevations are converted to metres and mapped to storey indices. noFloor is the absolute
         ' index difference, and one COLUMNS entry is written per storey spanned. For example,
         ' indices 2 and 5 give noFloor 3 and entries at levels 2, 3 and 4.
-        Dim iFloor1 As Integer = GetLevelID_fromRLEVELS(UnitUtils.ConvertFromInternalUnits(topLevel.Elevation, UnitTypeId.Meters))
-        Dim noFloor As Integer = Math.Abs(GetLevelID_fromRLEVELS(UnitUtils.ConvertFromInternalUnits(bottomLevel.Elevation, UnitTypeId.Meters)) - iFloor1)
+        Dim iFloor1 As Integer = GetLevelID_fromRLEVELS(UnitUtils.ConvertFromInternalUnits(lowestLevel.Elevation, UnitTypeId.Meters))
+        Dim noFloor As Integer = Math.Abs(GetLevelID_fromRLEVELS(UnitUtils.ConvertFromInternalUnits(highestLevel.Elevation, UnitTypeId.Meters)) - iFloor1)
 
         'if both level is the same
-        If iFloor1 = 0 OrElse ((Not topLevel Is Nothing AndAlso Not bottomLevel Is Nothing) AndAlso topLevel.Id = bottomLevel.Id) Then
+        If iFloor1 = 0 OrElse ((Not lowestLevel Is Nothing AndAlso Not highestLevel Is Nothing) AndAlso lowestLevel.Id = highestLevel.Id) Then
             ' Reached when the first level maps to index 0 or both parameters name the same level.
             ' No storey span can be formed, so the member is logged and skipped.
             Errorlist.Add(New ErrorList_Structure(Enum_StructureType.StructureColumn, elem.Id.Value.ToString, ErrorDescription.not_proper_level, 0))
@@ -177,7 +177,7 @@ Partial Module Module_ReadElements
                 If geometryShape = Shape.Circular Then
                     '!!! diameter from secPointF has an issue when it is a circular column
                     'the secDepth might not be the right value
-                    secDepth = Math.Round(CSng(Math.Max(Math.Abs(secPointF(0).X - secPointF(1).X), Math.Abs(secPointF(0).Y - secPointF(1).Y))), 2)
+                    secDepth = Math.Round(Math.Max(Math.Abs(secPointF(0).X - secPointF(1).X), Math.Abs(secPointF(0).Y - secPointF(1).Y)), 2)
                 ElseIf geometryShape = Nothing Then 'rectangular
                     'if rectangular of both breadth and depth are zero
                     Dim eLength As Double = Module_Numeric.get_distance_two_points_DP(secPointF(0).X, secPointF(0).Y, secPointF(1).X, secPointF(1).Y)
@@ -399,7 +399,6 @@ Partial Module Module_ReadElements
             For Each curEdge As Edge In edgeArr
                 Dim geometryCurve As Curve = curEdge.AsCurve
                 Dim curveStPt As XYZ = geometryCurve.GetEndPoint(0)
-                Dim curveEndPt As XYZ = geometryCurve.GetEndPoint(1)
                 Dim ptx As Double = UnitUtils.ConvertFromInternalUnits(curveStPt.X, UnitTypeId.Meters)
                 Dim pty As Double = UnitUtils.ConvertFromInternalUnits(curveStPt.Y, UnitTypeId.Meters)
                 Dim newPt As New PointF(ptx, pty)
