@@ -1,4 +1,4 @@
-''' <summary>J4, J5, J6 and J10: the writers, called after a reader has filled the model data.</summary>
+''' <summary>The writers, called after a reader has filled the model data.</summary>
 Public Class ExportTests
 
     ''' <summary>Runs a reader on a data file inside a transaction, as the import does, then steps.</summary>

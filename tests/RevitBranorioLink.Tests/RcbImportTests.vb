@@ -1,6 +1,6 @@
 Imports Autodesk.Revit.DB.Structure
 
-''' <summary>J2: "Start Import" with the Legacy box checked reads a "BUILDING 2000" .rcb file.</summary>
+''' <summary>"Start Import" with the Legacy box checked reads a "BUILDING 2000" .rcb file.</summary>
 Public Class RcbImportTests
 
     <Fact>

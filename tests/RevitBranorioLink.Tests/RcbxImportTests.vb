@@ -1,6 +1,6 @@
 Imports Autodesk.Revit.DB.Structure
 
-''' <summary>J1 and J3: "Start Import" with an .rcbx file, and the checks on the way.</summary>
+''' <summary>"Start Import" with an .rcbx file, and the checks on the way.</summary>
 Public Class RcbxImportTests
 
     Private Shared Function Material(e As Element) As String

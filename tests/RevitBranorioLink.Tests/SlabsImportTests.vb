@@ -1,8 +1,8 @@
 Imports Autodesk.Revit.DB.Structure
 
 ''' <summary>
-''' J7, J8 and J9: the SLB and SLABS4/SLABS95 readers, called as the program would, and the creation
-''' of the SLABS4 model in a document.
+''' The SLB and SLABS4/SLABS95 readers, called as the program would, and the creation of the SLABS4
+''' model in a document.
 ''' </summary>
 Public Class SlabsImportTests
 
