@@ -548,19 +548,19 @@ Module Module_DrawElements
 
         ' Panel outline: bottom edge at iLevel, then up, back along the top at iTopLevel, and
         ' down, forming a vertical rectangle.
-        Dim topPoint1 As XYZ = New XYZ(WALLS(iwall).x1 / factor_Foot2Meter, WALLS(iwall).y1 / factor_Foot2Meter, iLevel.Elevation)
-        Dim topPoint2 As XYZ = New XYZ(WALLS(iwall).x2 / factor_Foot2Meter, WALLS(iwall).y2 / factor_Foot2Meter, iLevel.Elevation)
-        Dim topPoint3 As XYZ = New XYZ(WALLS(iwall).x2 / factor_Foot2Meter, WALLS(iwall).y2 / factor_Foot2Meter, iTopLevel.Elevation)
-        Dim topPoint4 As XYZ = New XYZ(WALLS(iwall).x1 / factor_Foot2Meter, WALLS(iwall).y1 / factor_Foot2Meter, iTopLevel.Elevation)
-        Dim topLine As Line = Nothing
-        topLine = Line.CreateBound(topPoint1, topPoint2)
-        loop1.Append(topLine)
-        topLine = Line.CreateBound(topPoint2, topPoint3)
-        loop1.Append(topLine)
-        topLine = Line.CreateBound(topPoint3, topPoint4)
-        loop1.Append(topLine)
-        topLine = Line.CreateBound(topPoint4, topPoint1)
-        loop1.Append(topLine)
+        Dim panelPoint1 As XYZ = New XYZ(WALLS(iwall).x1 / factor_Foot2Meter, WALLS(iwall).y1 / factor_Foot2Meter, iLevel.Elevation)
+        Dim panelPoint2 As XYZ = New XYZ(WALLS(iwall).x2 / factor_Foot2Meter, WALLS(iwall).y2 / factor_Foot2Meter, iLevel.Elevation)
+        Dim panelPoint3 As XYZ = New XYZ(WALLS(iwall).x2 / factor_Foot2Meter, WALLS(iwall).y2 / factor_Foot2Meter, iTopLevel.Elevation)
+        Dim panelPoint4 As XYZ = New XYZ(WALLS(iwall).x1 / factor_Foot2Meter, WALLS(iwall).y1 / factor_Foot2Meter, iTopLevel.Elevation)
+        Dim panelEdge As Line = Nothing
+        panelEdge = Line.CreateBound(panelPoint1, panelPoint2)
+        loop1.Append(panelEdge)
+        panelEdge = Line.CreateBound(panelPoint2, panelPoint3)
+        loop1.Append(panelEdge)
+        panelEdge = Line.CreateBound(panelPoint3, panelPoint4)
+        loop1.Append(panelEdge)
+        panelEdge = Line.CreateBound(panelPoint4, panelPoint1)
+        loop1.Append(panelEdge)
         ' Thickness is rounded to thousandths of the source unit, so 0.25 gives "MC_WALL_250".
         ' Walls with equal rounded thickness share the type.
         Dim wallLabel As String = "MC_WALL_" & System.Math.Round(thickness * 1000.0F * factor_Foot2Meter).ToString
