@@ -17,7 +17,7 @@ Partial Module Module_RCBuilding
         Form1.ImportRCBFileButton.Refresh()
         Form1.Refresh()
 
-        Dim progressText As New Progress(Of Integer)(AddressOf ImportRCDesignProgress)
+        Dim progress As New Progress(Of Integer)(AddressOf ImportRCDesignProgress)
 
         CreatedFromBuilding = True
         ' Preparation 
@@ -52,7 +52,7 @@ Partial Module Module_RCBuilding
             Form1.Label4.Refresh()
             getWallType(Command.rvtDoc)
             If nAvailableWallType > 0 Then
-                CreateWall_All(listMaterial, listOpening, progressText)
+                CreateWall_All(listMaterial, listOpening, progress)
 
             End If
         End If
@@ -63,7 +63,7 @@ Partial Module Module_RCBuilding
             getBeamType(Command.rvtDoc)
             If nAvailableBeamType > 0 Then
                 If nAvailableBeamType > 0 Then
-                    CreateBeam_All(listMaterial, progressText)
+                    CreateBeam_All(listMaterial, progress)
                 End If
 
             End If
@@ -74,7 +74,7 @@ Partial Module Module_RCBuilding
             runPreviousProgress = 0
             getColumnType(Command.rvtDoc)
             If nAvailableColumnType > 0 Then
-                CreateColumn_All(listMaterial, listOpening, progressText)
+                CreateColumn_All(listMaterial, listOpening, progress)
             End If
         End If
         If Form1.FloorCheckbox.Checked Then
@@ -83,7 +83,7 @@ Partial Module Module_RCBuilding
             runPreviousProgress = 0
             getFloorType(Command.rvtDoc)
             If nAvailableFloorType > 0 Then
-                CreateSlab_All(listMaterial, progressText)
+                CreateSlab_All(listMaterial, progress)
             End If
         End If
         If Form1.LineloadCheckbox.Checked Then
@@ -92,7 +92,7 @@ Partial Module Module_RCBuilding
             runPreviousProgress = 0
             getLineloadType(Command.rvtDoc)
             If nAvailableLineloadType > 0 Then
-                CreateLiveload_All(listMaterial, progressText)
+                CreateLiveload_All(listMaterial, progress)
             End If
         End If
 
@@ -102,7 +102,7 @@ Partial Module Module_RCBuilding
             runPreviousProgress = 0
             getPointloadType(Command.rvtDoc)
             If nAvailablePointloadType > 0 Then
-                CreatePointload_All(listMaterial, progressText)
+                CreatePointload_All(listMaterial, progress)
             End If
         End If
 

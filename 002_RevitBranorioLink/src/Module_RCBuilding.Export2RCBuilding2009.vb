@@ -137,20 +137,20 @@ Partial Module Module_RCBuilding
             PrintLine(nFile, "Geometry Line Groups")
             PrintLine(nFile, NGEOMETRYLINEGROUP.ToString)
             Dim iGeometryLineGroups As Integer
-            Dim icase As Integer
+            Dim iclosed As Integer
 
             For iGeometryLineGroups = 1 To NGEOMETRYLINEGROUP
-                icase = 0
+                iclosed = 0
                 ' The closed flag is 1 for any nonzero closed_line_groupNo and 0 otherwise.
                 If GEOMETRYLINEGROUPS(iGeometryLineGroups).closed_line_groupNo = 0 Then
-                    icase = 0
+                    iclosed = 0
                 Else
-                    icase = 1
+                    iclosed = 1
                 End If
                 ' Commas are the field separator, so labels pass through removeCommas. Each record
                 ' has the index, label, corner count, closed flag, then ncorner x,y pairs and the
                 ' level, ending with a trailing comma.
-                SRS = Str(iGeometryLineGroups) + "," + removeCommas(GEOMETRYLINEGROUPS(iGeometryLineGroups).label) + "," + GEOMETRYLINEGROUPS(iGeometryLineGroups).ncorner.ToString + "," + icase.ToString + ","
+                SRS = Str(iGeometryLineGroups) + "," + removeCommas(GEOMETRYLINEGROUPS(iGeometryLineGroups).label) + "," + GEOMETRYLINEGROUPS(iGeometryLineGroups).ncorner.ToString + "," + iclosed.ToString + ","
                 For j = 1 To GEOMETRYLINEGROUPS(iGeometryLineGroups).ncorner
                     SRS = SRS + Str(GEOMETRYLINEGROUPS(iGeometryLineGroups).x(j)) + "," + Str(GEOMETRYLINEGROUPS(iGeometryLineGroups).y(j)) + ","
                 Next j

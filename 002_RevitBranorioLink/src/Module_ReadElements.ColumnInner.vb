@@ -160,18 +160,18 @@ Partial Module Module_ReadElements
                 ' record stays counted but only partly set.
                 NCOL = NCOL + 1
                 icount = icount + 1
-                Dim PRESSURE As ClosedLine_Structure
+                Dim sectionOutline As ClosedLine_Structure
                 ' ClosedLine arrays are used from index 1, while PointSet starts at 0. Hence the i
                 ' - 1.
-                ReDim PRESSURE.x(Npoint), PRESSURE.y(Npoint)
+                ReDim sectionOutline.x(Npoint), sectionOutline.y(Npoint)
 
                 For i = 1 To Npoint
-                    PRESSURE.x(i) = PointSet(i - 1).X * factor_Foot2Meter
-                    PRESSURE.y(i) = PointSet(i - 1).Y * factor_Foot2Meter
+                    sectionOutline.x(i) = PointSet(i - 1).X * factor_Foot2Meter
+                    sectionOutline.y(i) = PointSet(i - 1).Y * factor_Foot2Meter
                 Next
-                PRESSURE.ncorner = Npoint
+                sectionOutline.ncorner = Npoint
                 Dim xlocal As Single, ylocal As Single
-                Call PRESSURE.GetCentroid(xlocal, ylocal)
+                Call sectionOutline.GetCentroid(xlocal, ylocal)
                 COLUMNS(NCOL).x = xlocal
                 COLUMNS(NCOL).y = ylocal
                 COLUMNS(NCOL).label = INPUT.Name
@@ -232,12 +232,12 @@ Partial Module Module_ReadElements
                 ' geometry. That replaces the b/h values read from the type. Any other outline
                 ' keeps the type values.
                 If Not Npoint = 4 Then GoTo CHECK_CROSS_SECTION_RECT
-                Dim EdgeLength1 As Single = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(3), PRESSURE.y(3))
-                Dim EdgeLength2 As Single = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(4), PRESSURE.y(4))
+                Dim EdgeLength1 As Single = get_distance_two_points(sectionOutline.x(1), sectionOutline.y(1), sectionOutline.x(3), sectionOutline.y(3))
+                Dim EdgeLength2 As Single = get_distance_two_points(sectionOutline.x(2), sectionOutline.y(2), sectionOutline.x(4), sectionOutline.y(4))
                 If Math.Abs(EdgeLength1 - EdgeLength2) > ZERO Then GoTo CHECK_CROSS_SECTION_RECT
                 Dim FloorList As List(Of Single) = New List(Of Single)
                 For i As Int16 = 1 To 4
-                    FloorList.Add(PRESSURE.y(i))
+                    FloorList.Add(sectionOutline.y(i))
                 Next
                 ' From here nLowest counts the corners at the lowest y. The caller's running
                 ' count in icount is left as it is.
@@ -245,7 +245,7 @@ Partial Module Module_ReadElements
                 Dim nLowest As Integer = 0
                 Dim ID_Str As String = ""
                 For i As Int16 = 1 To 4
-                    If PRESSURE.y(i) = minY Then
+                    If sectionOutline.y(i) = minY Then
                         nLowest = nLowest + 1
                         ID_Str += i.ToString + ","
                     End If
@@ -267,24 +267,24 @@ Partial Module Module_ReadElements
                     If i2 = Val(ID_Str) Then Continue For
 
                     index += 1
-                    Lo(index) = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(i2), PRESSURE.y(i2))
-                    AL(index) = PRESSURE.x(i2) - PRESSURE.x(Val(ID_Str))
+                    Lo(index) = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(i2), sectionOutline.y(i2))
+                    AL(index) = sectionOutline.x(i2) - sectionOutline.x(Val(ID_Str))
                     ' Hashtable.Add throws on an equal key, so two corners in the same direction
                     ' end in the outer Catch as a geometry error.
                     hash.Add(AL(index) / Lo(index), i2)
                 Next
                 Dim SortedArray As IList
                 SortedArray = New SortedList(hash).GetValueList()
-                Dim Length1 = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(SortedArray(2)), PRESSURE.y(SortedArray(2)))
-                Dim Length2 = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(SortedArray(0)), PRESSURE.y(SortedArray(0)))
+                Dim Length1 = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(SortedArray(2)), sectionOutline.y(SortedArray(2)))
+                Dim Length2 = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(SortedArray(0)), sectionOutline.y(SortedArray(0)))
                 ' Side lengths are rounded to three decimals.
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 
                 GoTo SAVE_COLUMN
 GET_LENGTH:
-                Length1 = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(2), PRESSURE.y(2))
-                Length2 = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(3), PRESSURE.y(3))
+                Length1 = get_distance_two_points(sectionOutline.x(1), sectionOutline.y(1), sectionOutline.x(2), sectionOutline.y(2))
+                Length2 = get_distance_two_points(sectionOutline.x(2), sectionOutline.y(2), sectionOutline.x(3), sectionOutline.y(3))
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 SAVE_COLUMN:
@@ -426,16 +426,16 @@ CHECK_CROSS_SECTION_RECT:
             For ID_LEVEL As Integer = IDTop To IDBase - 1
                 NCOL = NCOL + 1
                 icount = icount + 1
-                Dim PRESSURE As ClosedLine_Structure
-                ReDim PRESSURE.x(Npoint), PRESSURE.y(Npoint)
+                Dim sectionOutline As ClosedLine_Structure
+                ReDim sectionOutline.x(Npoint), sectionOutline.y(Npoint)
 
                 For i = 1 To Npoint
-                    PRESSURE.x(i) = PointSet(i - 1).X * factor_Foot2Meter
-                    PRESSURE.y(i) = PointSet(i - 1).Y * factor_Foot2Meter
+                    sectionOutline.x(i) = PointSet(i - 1).X * factor_Foot2Meter
+                    sectionOutline.y(i) = PointSet(i - 1).Y * factor_Foot2Meter
                 Next
-                PRESSURE.ncorner = Npoint
+                sectionOutline.ncorner = Npoint
                 Dim xlocal As Single, ylocal As Single
-                Call PRESSURE.GetCentroid(xlocal, ylocal)
+                Call sectionOutline.GetCentroid(xlocal, ylocal)
                 COLUMNS(NCOL).x = xlocal
                 COLUMNS(NCOL).y = ylocal
                 COLUMNS(NCOL).label = INPUT.Name
@@ -487,18 +487,18 @@ CHECK_CROSS_SECTION_RECT:
                     End If
                 Next
                 If Not Npoint = 4 Then GoTo CHECK_CROSS_SECTION_RECT2
-                Dim EdgeLength1 As Single = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(3), PRESSURE.y(3))
-                Dim EdgeLength2 As Single = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(4), PRESSURE.y(4))
+                Dim EdgeLength1 As Single = get_distance_two_points(sectionOutline.x(1), sectionOutline.y(1), sectionOutline.x(3), sectionOutline.y(3))
+                Dim EdgeLength2 As Single = get_distance_two_points(sectionOutline.x(2), sectionOutline.y(2), sectionOutline.x(4), sectionOutline.y(4))
                 If Math.Abs(EdgeLength1 - EdgeLength2) > ZERO Then GoTo CHECK_CROSS_SECTION_RECT2
                 Dim FloorList As List(Of Single) = New List(Of Single)
                 For i As Int16 = 1 To 4
-                    FloorList.Add(PRESSURE.y(i))
+                    FloorList.Add(sectionOutline.y(i))
                 Next
                 Dim minY As Single = MinValue(FloorList)
                 Dim nLowest As Integer = 0
                 Dim ID_Str As String = ""
                 For i As Int16 = 1 To 4
-                    If PRESSURE.y(i) = minY Then
+                    If sectionOutline.y(i) = minY Then
                         nLowest = nLowest + 1
                         ID_Str += i.ToString + ","
                     End If
@@ -513,21 +513,21 @@ CHECK_CROSS_SECTION_RECT:
                     If i2 = Val(ID_Str) Then Continue For
 
                     index += 1
-                    Lo(index) = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(i2), PRESSURE.y(i2))
-                    AL(index) = PRESSURE.x(i2) - PRESSURE.x(Val(ID_Str))
+                    Lo(index) = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(i2), sectionOutline.y(i2))
+                    AL(index) = sectionOutline.x(i2) - sectionOutline.x(Val(ID_Str))
                     hash.Add(AL(index) / Lo(index), i2)
                 Next
                 Dim SortedArray As IList
                 SortedArray = New SortedList(hash).GetValueList()
-                Dim Length1 = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(SortedArray(2)), PRESSURE.y(SortedArray(2)))
-                Dim Length2 = get_distance_two_points(PRESSURE.x(Val(ID_Str)), PRESSURE.y(Val(ID_Str)), PRESSURE.x(SortedArray(0)), PRESSURE.y(SortedArray(0)))
+                Dim Length1 = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(SortedArray(2)), sectionOutline.y(SortedArray(2)))
+                Dim Length2 = get_distance_two_points(sectionOutline.x(Val(ID_Str)), sectionOutline.y(Val(ID_Str)), sectionOutline.x(SortedArray(0)), sectionOutline.y(SortedArray(0)))
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 
                 GoTo SAVE_COLUMN2
 GET_LENGTH2:
-                Length1 = get_distance_two_points(PRESSURE.x(1), PRESSURE.y(1), PRESSURE.x(2), PRESSURE.y(2))
-                Length2 = get_distance_two_points(PRESSURE.x(2), PRESSURE.y(2), PRESSURE.x(3), PRESSURE.y(3))
+                Length1 = get_distance_two_points(sectionOutline.x(1), sectionOutline.y(1), sectionOutline.x(2), sectionOutline.y(2))
+                Length2 = get_distance_two_points(sectionOutline.x(2), sectionOutline.y(2), sectionOutline.x(3), sectionOutline.y(3))
                 Length1 = Math.Round(Length1 * 1000) / 1000
                 Length2 = Math.Round(Length2 * 1000) / 1000
 SAVE_COLUMN2:
