@@ -1019,33 +1019,33 @@ Module Module_ModelSettings
                 Material.SoilEqstiff3 = str(2)
 
                 If Material.nSoilLayers <> 0 Then
-                    For ikesir = 1 To Material.nSoilLayers
+                    For ilayer = 1 To Material.nSoilLayers
                         str = Trim(sr.ReadLine).Split(",")
-                        Material.SoilLayers(ikesir, 1, 1) = str(0)
-                        Material.SoilLayers(ikesir, 2, 1) = str(1)
-                        Material.SoilLayers(ikesir, 3, 1) = str(2)
-                        Material.SoilLayers(ikesir, 4, 1) = str(3)
-                        Material.SoilLayers(ikesir, 5, 1) = str(4)
-                    Next ikesir
+                        Material.SoilLayers(ilayer, 1, 1) = str(0)
+                        Material.SoilLayers(ilayer, 2, 1) = str(1)
+                        Material.SoilLayers(ilayer, 3, 1) = str(2)
+                        Material.SoilLayers(ilayer, 4, 1) = str(3)
+                        Material.SoilLayers(ilayer, 5, 1) = str(4)
+                    Next ilayer
 
                     If Material.SoilSlope = 1 Then
-                        For ikesir = 1 To Material.nSoilLayers
+                        For ilayer = 1 To Material.nSoilLayers
                             str = Trim(sr.ReadLine).Split(",")
-                            Material.SoilLayers(ikesir, 1, 2) = str(0)
-                            Material.SoilLayers(ikesir, 2, 2) = str(1)
-                            Material.SoilLayers(ikesir, 3, 2) = str(2)
-                            Material.SoilLayers(ikesir, 4, 2) = str(3)
-                            Material.SoilLayers(ikesir, 5, 2) = str(4)
-                        Next ikesir
-                        For ikesir = 1 To Material.nSoilLayers
+                            Material.SoilLayers(ilayer, 1, 2) = str(0)
+                            Material.SoilLayers(ilayer, 2, 2) = str(1)
+                            Material.SoilLayers(ilayer, 3, 2) = str(2)
+                            Material.SoilLayers(ilayer, 4, 2) = str(3)
+                            Material.SoilLayers(ilayer, 5, 2) = str(4)
+                        Next ilayer
+                        For ilayer = 1 To Material.nSoilLayers
                             str = Trim(sr.ReadLine).Split(",")
-                            Material.SoilLayers(ikesir, 1, 3) = str(0)
-                            Material.SoilLayers(ikesir, 2, 3) = str(1)
-                            Material.SoilLayers(ikesir, 3, 3) = str(2)
-                            Material.SoilLayers(ikesir, 4, 3) = str(3)
-                            Material.SoilLayers(ikesir, 5, 3) = str(4)
+                            Material.SoilLayers(ilayer, 1, 3) = str(0)
+                            Material.SoilLayers(ilayer, 2, 3) = str(1)
+                            Material.SoilLayers(ilayer, 3, 3) = str(2)
+                            Material.SoilLayers(ilayer, 4, 3) = str(3)
+                            Material.SoilLayers(ilayer, 5, 3) = str(4)
 
-                        Next ikesir
+                        Next ilayer
                     End If
                 End If
 
