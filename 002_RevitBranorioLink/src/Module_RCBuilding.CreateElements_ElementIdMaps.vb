@@ -55,11 +55,11 @@ Partial Module Module_RCBuilding
 
 
         Dim nEachProgress As Integer = 8 ' theres are 8 type of element
-        Dim charWidth As Integer = 0
+        Dim runPreviousProgress As Integer = 0
 
         ' Walls go first because beams, columns, slabs and loads all take the wall id map.
         If Form1.WallCheckbox.Checked Then
-            charWidth = 0
+            runPreviousProgress = 0
             Form1.Label4.Text = " Importing structural elements: wall..."
             Form1.Label4.Refresh()
             getWallType(Command.rvtDoc)
@@ -71,7 +71,7 @@ Partial Module Module_RCBuilding
         If Form1.BeamCheckbox.Checked Then
             Form1.Label4.Text = " Importing structural elements: beam..."
             Form1.Label4.Refresh()
-            charWidth = 0
+            runPreviousProgress = 0
             getBeamType(Command.rvtDoc)
             If nAvailableBeamType > 0 AndAlso nAvailableBeamType > 0 Then
 
@@ -82,7 +82,7 @@ Partial Module Module_RCBuilding
         If Form1.ColumnCheckbox.Checked Then
             Form1.Label4.Text = " Importing structural elements: column..."
             Form1.Label4.Refresh()
-            charWidth = 0
+            runPreviousProgress = 0
             getColumnType(Command.rvtDoc)
             If nAvailableColumnType > 0 Then
 
@@ -94,7 +94,7 @@ Partial Module Module_RCBuilding
         If Form1.FloorCheckbox.Checked Then
             Form1.Label4.Text = " Importing structural elements: slab..."
             Form1.Label4.Refresh()
-            charWidth = 0
+            runPreviousProgress = 0
             getFloorType(Command.rvtDoc)
             If nAvailableFloorType > 0 Then
 
@@ -105,7 +105,7 @@ Partial Module Module_RCBuilding
         If Form1.LineloadCheckbox.Checked Then
             Form1.Label4.Text = " Importing elements: line loads..."
             Form1.Label4.Refresh()
-            charWidth = 0
+            runPreviousProgress = 0
             getLineloadType(Command.rvtDoc)
             If nAvailableLineloadType > 0 Then
                 CreateLiveload_All(elementIds_Wall, progress)
@@ -115,7 +115,7 @@ Partial Module Module_RCBuilding
         If Form1.PointloadCheckbox.Checked Then
             Form1.Label4.Text = " Importing elements: Point loads..."
             Form1.Label4.Refresh()
-            charWidth = 0
+            runPreviousProgress = 0
             getPointloadType(Command.rvtDoc)
             If nAvailablePointloadType > 0 Then
                 CreatePointload_All(elementIds_Wall, progress)
